@@ -1,0 +1,153 @@
+Option Strict On
+Option Explicit On 
+Option Infer Off
+
+
+Imports System.IO
+
+''' <summary>
+''' One 32-byte DBF field descriptor: 11 name bytes, type, 4-byte address, length and decimals, then
+''' reserved, work-area and flag bytes, 7 reserved bytes and the index flag.
+''' </summary>
+<System.Serializable(), CLSCompliant(True)> Public Class DBFFieldDescriptor
+    Private FieldName() As Char
+    Public FieldType As Char
+    Private FieldDataAddress As Int32
+    Public FieldLength As Byte
+    Public DecimalCount As Byte
+    Private Reserved_1 As Short
+    Private WorkAreaID As Byte
+    Private Reserved_2 As Short
+    Private FlagSet As Byte
+    Private Reserved_3() As Byte
+    Private IndexFieldFlag As Byte
+
+    Public ReadOnly Property Nombre() As String
+        Get
+            Dim i As Integer
+            Dim Result As String
+            Dim aux As Integer
+            Result = ""
+            ' Only the first ten characters are read. NUL characters are dropped and the result is
+            ' trimmed, so padded names come back bare.
+            For i = 0 To 9
+                aux = Asc(FieldName(i))
+                If aux <> 0 Then
+                    Result = Result & FieldName(i)
+                End If
+            Next i
+            Nombre = Trim(Result)
+        End Get
+    End Property
+
+    Friend Sub Lee(ByVal fs As System.IO.FileStream)
+        ' Lee and Escribe must keep the same field order and widths, or every later descriptor in
+        ' the stream is shifted.
+        Dim bw As New BinaryReader(fs, System.Text.Encoding.UTF7)
+
+        ReDim Reserved_3(6)
+        ReDim FieldName(10)
+        FieldName = bw.ReadChars(11)
+        FieldType = bw.ReadChar()
+        FieldDataAddress = bw.ReadInt32()
+        FieldLength = bw.ReadByte()
+        DecimalCount = bw.ReadByte()
+        Reserved_1 = bw.ReadInt16()
+        WorkAreaID = bw.ReadByte()
+        Reserved_2 = bw.ReadInt16()
+        FlagSet = bw.ReadByte()
+        Reserved_3 = bw.ReadBytes(7)
+        IndexFieldFlag = bw.ReadByte()
+    End Sub
+
+    Friend Sub Escribe(ByVal fs As System.IO.FileStream)
+        Dim bw As New BinaryWriter(fs)
+
+        ' Chars are written with the writer's default UTF-8 encoding. That is one byte each only
+        ' for ASCII, which keeps the record at 32 bytes.
+        bw.Write(FieldName)
+        bw.Write(FieldType)
+        bw.Write(FieldDataAddress)
+        bw.Write(FieldLength)
+        bw.Write(DecimalCount)
+        bw.Write(Reserved_1)
+        bw.Write(WorkAreaID)
+        bw.Write(Reserved_2)
+        bw.Write(FlagSet)
+        bw.Write(Reserved_3)
+        bw.Write(IndexFieldFlag)
+    End Sub
+
+    Public Sub New(ByVal newFieldName As String, ByVal newFieldType As Char, ByVal newFieldLength As Byte, ByVal newDecimalCount As Byte)
+        Dim i As Integer
+        Dim FieldNameChar(10) As Char
+
+        For i = 0 To 10
+            FieldNameChar(i) = Chr(0)
+        Next
+
+        ReDim FieldName(10)
+
+        ' Past the end of the name Mid yields an empty string, which CChar turns into a NUL. Short
+        ' names are NUL-padded and longer ones cut to 11 characters.
+        For i = 0 To 10
+            FieldName(i) = CChar(Mid(newFieldName, i + 1, 1))
+        Next
+
+        Select Case newFieldType
+
+            Case "C"c
+                FieldType = newFieldType
+                ' Character fields are capped at 253 and numeric ones at 17, so "N" with length 20
+                ' is stored as 17.
+                FieldLength = CByte(Math.Min(253, newFieldLength))
+
+            Case "N"c
+                FieldType = newFieldType
+                FieldLength = CByte(Math.Min(17, newFieldLength))
+
+            Case "L"c
+                FieldType = newFieldType
+                FieldLength = 1
+
+            Case "D"c
+                FieldType = newFieldType
+                FieldLength = 8
+
+            Case "F"c
+                FieldType = newFieldType
+                FieldLength = 20
+
+            Case "I"c
+                FieldType = newFieldType
+                FieldLength = 4
+
+            Case "O"c
+                FieldType = newFieldType
+                FieldLength = 8
+
+            ' Unknown types become character fields with the requested length, without the 253
+            ' cap.
+            Case Else
+                FieldType = "C"c
+                FieldLength = newFieldLength
+
+        End Select
+
+
+        FieldDataAddress = 0
+        DecimalCount = newDecimalCount
+        Reserved_1 = 0
+        WorkAreaID = 0
+        Reserved_2 = 0
+        FlagSet = 0
+        ReDim Reserved_3(6)
+        For i = 0 To 6
+            Reserved_3(i) = 0
+        Next
+        IndexFieldFlag = 0
+
+
+    End Sub
+
+End Class
