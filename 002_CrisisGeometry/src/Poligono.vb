@@ -135,6 +135,39 @@ End Enum
         Me.GetBounds(Pmax, Pmin, True)
         Return Math.Abs((Pmax.x - Pmin.x) * (Pmax.y - Pmin.y))
     End Function
+    ''' <summary>
+    ''' A copy that owns its vertices: later changes to the original do not reach it.
+    ''' </summary>
+    Sub IgualaCon(ByVal originalPol As Poligono)
+        mvarNombrePol = originalPol.mvarNombrePol
+        mvarAtributo = originalPol.mvarAtributo
+        ReDim mvarVertice(originalPol.Nver)
+        For i As Integer = 0 To originalPol.Nver
+            If originalPol.mvarVertice(i) Is Nothing Then
+                mvarVertice(i) = New PointType
+            Else
+                mvarVertice(i) = New PointType(originalPol.mvarVertice(i))
+            End If
+        Next i
+    End Sub
+    ''' <summary>
+    ''' Area enclosed in the xy plane, whatever the order of the vertices. With the flag set, the
+    ''' vertices are read as degrees and converted to kilometres about vertex 1, giving km2.
+    ''' </summary>
+    Function Area(Optional ByVal CoordenadasEnGrados As Boolean = False) As Double
+        Dim suma As Double = 0
+        Dim Pi, Pj As PointType
+        For i As Integer = 1 To Me.Nver
+            Pi = mvarVertice(i)
+            Pj = mvarVertice(If(i = Me.Nver, 1, i + 1))
+            If CoordenadasEnGrados Then
+                Pi = Pi.KiloNormaliza(mvarVertice(1))
+                Pj = Pj.KiloNormaliza(mvarVertice(1))
+            End If
+            suma += (Pi.x * Pj.y - Pj.x * Pi.y) / 2
+        Next i
+        Return Math.Abs(suma)
+    End Function
     Sub Nombra(ByVal Name As String)
         mvarNombrePol = Name
     End Sub
@@ -534,6 +567,50 @@ End Enum
 
         Return (Tria)
 
+    End Function
+    ''' <summary>
+    ''' Plan 1, 2, 3 project onto XY, XZ and YZ: rows 1 and 2 of xy are the plane's axes and row 3
+    ''' the dropped one. Deldivide clips counterclockwise ears, so a clockwise projection is passed
+    ''' in reverse order. Returns Nothing, with the reason in mesg, when an ear cannot be found.
+    ''' </summary>
+    Function TriangulateInPlane(ByVal Plan As Short, ByRef mesg As String) As Triangulo()
+        Dim N As Short = CShort(Me.Nver)
+        Dim xy(3, N) As Double
+        Dim Ixy(N) As Short
+        Dim ixy3(3, N - 2) As Short
+        Dim m As Integer
+        Dim suma As Double = 0
+
+        For k As Integer = 1 To N
+            Dim P As PointType = mvarVertice(k)
+            Select Case Plan
+                Case 1 : xy(1, k) = P.x : xy(2, k) = P.y : xy(3, k) = P.z
+                Case 2 : xy(1, k) = P.x : xy(2, k) = P.z : xy(3, k) = P.y
+                Case 3 : xy(1, k) = P.y : xy(2, k) = P.z : xy(3, k) = P.x
+            End Select
+        Next k
+        For k As Integer = 1 To N
+            Dim j As Integer = If(k = N, 1, k + 1)
+            suma += xy(1, k) * xy(2, j) - xy(1, j) * xy(2, k)
+        Next k
+        If suma = 0 Then
+            mesg = "the polygon has no area in this plane"
+            Return Nothing
+        End If
+        For k As Integer = 1 To N
+            Ixy(k) = CShort(If(suma > 0, k, N - k + 1))
+        Next k
+
+        Call Deldivide(N, Ixy, xy, m, ixy3)
+
+        For ifac As Integer = 1 To N - 2
+            If ixy3(1, ifac) = 0 Or ixy3(2, ifac) = 0 Or ixy3(3, ifac) = 0 Then
+                mesg = "no triangle could be cut at step " & ifac
+                Return Nothing
+            End If
+        Next ifac
+        mesg = ""
+        Return AcomodaTriangulos(Plan, xy, ixy3)
     End Function
     ''' <summary>
     ''' Tries XY, then XZ, then YZ and returns the first success with errMsg empty; otherwise errMsg

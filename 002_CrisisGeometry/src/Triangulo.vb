@@ -196,6 +196,17 @@ Partial Public Class Triangulo
         Return LlenaConVertices(e1, e2, PointType.PuntoNulo)
     End Function
 
+    ''' <summary>
+    ''' Whether P lies inside the triangle's xy projection, its edges and vertices included.
+    ''' </summary>
+    Function InsideTriangulo(ByVal P As PointType) As Boolean
+        Dim d1, d2, d3 As Double
+        d1 = (V2.x - V1.x) * (P.y - V1.y) - (V2.y - V1.y) * (P.x - V1.x)
+        d2 = (V3.x - V2.x) * (P.y - V2.y) - (V3.y - V2.y) * (P.x - V2.x)
+        d3 = (V1.x - V3.x) * (P.y - V3.y) - (V1.y - V3.y) * (P.x - V3.x)
+        Return Not ((d1 < 0 Or d2 < 0 Or d3 < 0) And (d1 > 0 Or d2 > 0 Or d3 > 0))
+    End Function
+
     Function KiloNormalizaTriangulo(ByRef P0 As PointType) As Triangulo
 
         ' No le gusta al compilador que pase el método con los parametros
