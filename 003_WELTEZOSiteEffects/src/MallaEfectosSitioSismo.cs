@@ -23,7 +23,7 @@ namespace WELTEZO.SiteEffects
 
         public MallaEfectosSitioSismo() : base()
         {
-            PeriodoFundamental = new ModGRN(Enumeraciones.TipoVariable.Periodo);
+            PeriodoFundamental = new ModGRN(Enumeraciones.TipoVariable.TipoSingle);
         }
 
         public void OpenCreate(string newArchivoBase, int newTipos, double[] newAcel, double[] newPeriodos)
@@ -243,7 +243,7 @@ namespace WELTEZO.SiteEffects
             if (!PeriodoFundamental.InsideGrid(P))
                 return 0;
 
-            return PeriodoFundamental.GetZValue(P, TipoInterpolacion.Linear);
+            return PeriodoFundamental.GetZValue(P, TipoInterpolacion.BiCuadratic);
         }
 
         public FTSitioSismo GetSiteEffects(PointType P, double[] PeriodosDeseados)
@@ -296,7 +296,7 @@ namespace WELTEZO.SiteEffects
                 }
 
 
-                Indices = PeriodoFundamental.SacaIndices(P, TipoInterpolacion.Linear);
+                Indices = PeriodoFundamental.SacaIndices(P, TipoInterpolacion.BiCuadratic);
 
                 Sitio1 = GetPosicionEnBytes(Indices.X, Indices.Y, 1, 1, 1);
 
@@ -374,7 +374,7 @@ namespace WELTEZO.SiteEffects
         {
             Point Indices;
 
-            Indices = PeriodoFundamental.SacaIndices(Site, TipoInterpolacion.Linear);
+            Indices = PeriodoFundamental.SacaIndices(Site, TipoInterpolacion.BiCuadratic);
 
             return GetFT(Indices.X, Indices.Y, iTipo, iNivel, iPeriodo);
         }
@@ -386,7 +386,7 @@ namespace WELTEZO.SiteEffects
 
             double[] mvarSpectrum = new double[NumPeriodos + 1];
 
-            Indices = PeriodoFundamental.SacaIndices(Site, TipoInterpolacion.Linear);
+            Indices = PeriodoFundamental.SacaIndices(Site, TipoInterpolacion.BiCuadratic);
 
             if (Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(PeriodoFundamental.GetZ(Indices.X, Indices.Y)) <= 0)
             {
@@ -414,7 +414,7 @@ namespace WELTEZO.SiteEffects
             double Minimo = 1E+20;
             double Maximo = -1E+20;
 
-            mvarGh = new ModGRN(Enumeraciones.TipoVariable.Periodo, PeriodoFundamental.Nx, PeriodoFundamental.Ny, PeriodoFundamental.Xlo, PeriodoFundamental.Xhi, PeriodoFundamental.Ylo, PeriodoFundamental.Yhi, 0d, 0d);
+            mvarGh = new ModGRN(Enumeraciones.TipoVariable.TipoSingle, PeriodoFundamental.Nx, PeriodoFundamental.Ny, PeriodoFundamental.Xlo, PeriodoFundamental.Xhi, PeriodoFundamental.Ylo, PeriodoFundamental.Yhi, 0d, 0d);
 
             // The period index is taken by bracketing, not by interpolation, so the upper
             // tabulated period is used.

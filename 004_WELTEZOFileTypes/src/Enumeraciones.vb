@@ -48,3 +48,30 @@ Public Module Enumeraciones
         TamañoEnBytes = retValue
     End Function
 End Module
+
+''' <summary>
+''' How a grid is read at a point: LowerBounds takes the node below and to the left, Closest the
+''' nearest node, BiCuadratic interpolates among the four nodes around the point.
+''' </summary>
+<Serializable(), CLSCompliant(True)> _
+Public Enum TipoInterpolacion
+    LowerBounds = 1
+    Closest = 2
+    BiCuadratic = 3
+End Enum
+
+''' <summary>
+''' Shapefile shape type codes.
+''' </summary>
+<Serializable(), CLSCompliant(True)> _
+Public Enum TiposShape
+    Point = 1
+    PolyLine = 3
+    Polygon = 5
+    MultiPoint = 8
+    PointZ = 11
+    PolyLineZ = 13
+    PolygonZ = 15
+    MultiPointZ = 18
+    PolygonM = 25
+End Enum

@@ -83,7 +83,6 @@ Imports Crisis.Geometry
             newGRN.ReadGridHeader(br, True)
             fs.Close()
             br.Close()
-            newGRN.Clear()
             Return newGRN.MyGridHeader
         Catch ex As Exception
             fs.Close()

@@ -391,6 +391,7 @@ Imports System.Net
         Call WriteRecordDBF(DBFRec)
 
         mvarRecordDBF = DBFRec
+        Return True
     End Function
 
     ' ------------------------------------------------------------------------------ 
@@ -670,6 +671,18 @@ Imports System.Net
 
     End Function
 
+    ' Writes every record to a BNA text file: polylines part by part, the rest as outlines. The file
+    ' is opened here because Visual Basic file numbers belong to the assembly that opens them.
+    Public Sub EscribeBNA(ByVal Archivo As String)
+        Dim ifile As Integer = FreeFile()
+        FileOpen(ifile, Archivo, OpenMode.Output)
+        For i As Integer = 1 To NumRecords
+            LeeRecordSHP(i)
+            If ShapeType = 3 Or ShapeType = 13 Then RecordSHP.EscribePolilineaBNA(ifile) Else RecordSHP.EscribePoligonoBNA(ifile)
+        Next
+        FileClose(ifile)
+    End Sub
+
     Public Function Bounds() As Crisis.Geometry.BoundingBox
 
         ' ahora actualiza la Bounding Box
@@ -914,6 +927,7 @@ Imports System.Net
                     ' fallen in the cell so far. A previous value 4 with count 1 and a new
                     ' value 6 give (4·1 + 6) / 2 = 5.
                     Vnuevo = (vAnterior * ResultMatrix(IOpt.X, IOpt.Y) + ValorShape) / (ResultMatrix(IOpt.X, IOpt.Y) + 1)
+                    mapaResultado.PutPoint(IOpt.X, IOpt.Y, Vnuevo)
                     ResultMatrix(IOpt.X, IOpt.Y) += 1
             End Select
 

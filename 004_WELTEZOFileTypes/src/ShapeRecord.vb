@@ -119,7 +119,7 @@ Imports Crisis.Geometry
     ''' Parte is 1-based. With Parts {0, 5} and 9 points, part 1 has 5 points (0..4) and part 2
     ''' has 4 (5..8).
     ''' </summary>
-    Public ReadOnly Property NumPointsOfPart(ByVal Parte As Integer) As Integer
+    Default Public ReadOnly Property NumPointsOfPart(ByVal Parte As Integer) As Integer
         Get
             Dim last As Integer
             Dim first As Integer = Me.Parts(Parte - 1)

@@ -72,9 +72,9 @@
         For i = 2 To Nrels + 1
             If zz <= Zrel(i) Then Exit For
         Next i
-        DeltaR = (MatColor(i).R - MatColor(i - 1).R) / (Zrel(i) - Zrel(i - 1))
-        incG = (MatColor(i).G - MatColor(i - 1).G) / (Zrel(i) - Zrel(i - 1))
-        DeltaB = (MatColor(i).B - MatColor(i - 1).B) / (Zrel(i) - Zrel(i - 1))
+        DeltaR = (CInt(MatColor(i).R) - MatColor(i - 1).R) / (Zrel(i) - Zrel(i - 1))
+        incG = (CInt(MatColor(i).G) - MatColor(i - 1).G) / (Zrel(i) - Zrel(i - 1))
+        DeltaB = (CInt(MatColor(i).B) - MatColor(i - 1).B) / (Zrel(i) - Zrel(i - 1))
         ' Example with DefaultStructure: z 45 between 0 and 100 gives zz 0.45 on the 0.3 to
         ' 0.6 segment, so R 127.5, G 191.5, B 32, which Byte conversion rounds to 128, 192,
         ' 32.

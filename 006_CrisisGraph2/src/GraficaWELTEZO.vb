@@ -19,6 +19,19 @@ Imports WELTEZO.FileTypes
     Public BM As Bitmap
         ' Mapa de bits que contiene la representación del objeto.
 
+    ''' <summary>
+    ''' The logical scale is the zoom box and the pixel scale runs from 0 to width and height; BM is
+    ''' created by the first drawing that needs it.
+    ''' </summary>
+    Public Sub New(ByVal zoom As BoundingBox, ByVal width As Integer, ByVal height As Integer, _
+                   ByVal backColor As Color, ByVal font As Font)
+        PonEscalaLogica(zoom.Xmin, zoom.Xmax, zoom.Ymin, zoom.Ymax)
+        mvarEscPixels = New Rectangle(0, 0, width, height)
+        mvarBackColor = backColor
+        mvarFont = font
+        mvarBrush = Brushes.Black
+    End Sub
+
 
     Public ReadOnly Property EscalaLogica() As RectangleF
         Get
@@ -359,7 +372,7 @@ Imports WELTEZO.FileTypes
             For L = 0 To EscalaPixels.Height - 1
                 Punto.y = PixToLogY(L)
                 If topo.GeneralHeader.InsideGrid(Punto) Then
-                    ZZ = topo.SacaAltitud(Punto, WELTEZO.FileTypes.TipoInterpolacion.bilinear)
+                    ZZ = topo.SacaAltitud(Punto, WELTEZO.FileTypes.TipoInterpolacion.BiCuadratic)
                     ' Only points inside the grid with a numeric value count toward the range. The
                     ' rest keep Z = 0, and the second pass still paints them with the colour for
                     ' 0.

@@ -1,0 +1,124 @@
+Public Class ShapeTests
+    Private Shared Sub Anillo(ByVal r As ShapeRecord, ByVal x0 As Double, ByVal y0 As Double, ByVal x1 As Double, ByVal y1 As Double)
+        r.StartPart()
+        For Each p As Double() In {New Double() {x0, y0}, New Double() {x0, y1}, New Double() {x1, y1}, New Double() {x1, y0}, New Double() {x0, y0}}
+            r.AddPoint(New PointType(p(0), p(1), 0))
+        Next
+    End Sub
+
+    ''' <summary>Record 1: square 0..10 with a hole 4..6, "A", 3. Record 2: square 20..30 x 0..10, "B", 7.</summary>
+    Private Shared Function Zonas() As String
+        Dim base As String = Path.Combine(Nueva(), "zonas")
+        Dim s As New Shape
+        s.OpenCreate(base, TiposShape.Polygon, {Nothing, New DBFFieldDescriptor("NOMBRE", "C"c, 10, 0), New DBFFieldDescriptor("VALOR", "N"c, 8, 0)})
+        Dim r1 As New ShapeRecord(TiposShape.Polygon)
+        Anillo(r1, 0, 0, 10, 10)
+        Anillo(r1, 4, 4, 6, 6)
+        s.AddRecord(s.CreateDBFRecord(32, {Nothing, "A", 3}, 2), r1)
+        Dim r2 As New ShapeRecord(TiposShape.Polygon)
+        Anillo(r2, 20, 0, 30, 10)
+        s.AddRecord(s.CreateDBFRecord(32, {Nothing, "B", 7}, 2), r2)
+        s.Close()
+        Return base
+    End Function
+
+    ' J15: create, reopen, attribute queries, replace a record, areas, polygons, BNA, interior point.
+    <Fact>
+    Public Sub PolygonShapefile()
+        Dim base As String = Zonas()
+        Dim s As New Shape
+        Assert.True(s.OpenRead(base & ".shp"))
+        Assert.Equal(2, s.NumRecords)
+        Assert.Equal(2, s.NumCampos)
+        Assert.Equal(TiposShape.Polygon, CType(s.ShapeType, TiposShape))
+        s.LeeRecord(2)
+        Assert.Equal("B", Trim(s.GetCurrentValueOfField("NOMBRE")))
+        Assert.Equal(7.0, s.GetCurrentValueOfField("VALOR"))
+        Assert.Equal(30.0, s.Bounds.Xmax)
+
+        Assert.Equal("A", Trim(s.SacaAtributo(New PointType(2, 2, 0))(1)))
+        Assert.Equal("B", Trim(s.SacaAtributo(New PointType(25, 5, 0))(1)))
+        Assert.Null(s.SacaAtributo(New PointType(5, 5, 0)))
+        Assert.Null(s.SacaAtributo(New PointType(15, 5, 0)))
+        Assert.Null(s.SacaAtributo(New PointType(50, 5, 0)))
+        Assert.True(s.InsideShape(New PointType(2, 2, 0)))
+        Assert.False(s.InsideShape(New PointType(5, 5, 0)))
+
+        Dim orden() As Integer = {0, 1, 2}
+        Assert.Equal("B", Trim(s.SacaAtributoPoligonosOrdenados(New PointType(25, 5, 0), orden)(1)))
+        Assert.Equal("A", Trim(s.SacaAtributoPoligonosOrdenados(New PointType(2, 2, 0), orden)(1)))
+        Assert.Null(s.SacaAtributoPoligonosOrdenados(New PointType(15, 5, 0), orden))
+        Assert.Throws(Of IndexOutOfRangeException)(Function() s.SacaAtributoPoligonosOrdenados(New PointType(2, 2, 0), {0, 1}))
+
+        Assert.Equal(100.0, s.Area(2, 0), 6)
+        Assert.Equal(4.0, s.Area(1, 2), 6)
+        Dim pols() As Poligono = s.ConvertToPolygons(0, 0)
+        Assert.Equal(3, UBound(pols))
+        Assert.Equal(4, pols(3).Nver)
+        Assert.Equal(100.0, pols(3).Area, 6)
+
+        s.EscribeBNA(base & ".bna")
+        Dim lineas() As String = File.ReadAllLines(base & ".bna")
+        Assert.EndsWith(",11", lineas(0))
+        Assert.EndsWith(",5", lineas(12))
+        Assert.Equal(18, lineas.Length)
+
+        s.LeeRecordSHP(2)
+        Dim q As PointType = s.RecordSHP.SacaPuntoDentro()
+        Assert.InRange(q.x, 20.0, 30.0)
+        s.Close()
+
+        Assert.True(s.OpenReadWrite(base))
+        s.LeeRecord(2)
+        Assert.True(s.ReplaceCurrentDBFRecord(s.CreateDBFRecord(32, {Nothing, "C", 9}, 2)))
+        s.Close()
+        Assert.True(s.OpenRead(base))
+        s.LeeRecordDBF(2)
+        Assert.Equal(9.0, s.GetCurrentValueOfField("VALOR"))
+        Assert.Equal("C", Trim(s.GetCurrentValueOfField(1)))
+        s.Close()
+    End Sub
+
+    ' J16: polygon fields to a GRN grid next to the shapefile.
+    <Fact>
+    Public Sub RasterizaShapeToGrid()
+        Dim base As String = Zonas()
+        Assert.Empty(Shape.RasterizaShape(base, New ArrayList From {"VALOR"}, 1, 1, TipoVariable.TipoSingle))
+        Dim arch As String = Path.GetDirectoryName(base) & "\" & "VALOR.grd"
+        Dim g As New ModGRN(TipoVariable.TipoVacio)
+        Assert.Equal("", g.ReadGRNFromFile(arch))
+        File.Delete(arch)
+        Assert.Equal(31S, g.Nx)
+        Assert.Equal(3.0, g.GetZValue(New PointType(2, 2, 0), TipoInterpolacion.Closest))
+        Assert.Equal(0.0, g.GetZValue(New PointType(5, 5, 0), TipoInterpolacion.Closest))
+        Assert.Equal(0.0, g.GetZValue(New PointType(15, 5, 0), TipoInterpolacion.Closest))
+        Assert.Equal(7.0, g.GetZValue(New PointType(25, 7, 0), TipoInterpolacion.Closest))
+        Assert.Equal("No existe el campo OTRO", Shape.RasterizaShape(base, New ArrayList From {"OTRO"}, 1, 1, TipoVariable.TipoSingle)(0))
+    End Sub
+
+    ' J16: points to a BIL, summed and averaged per cell.
+    <Fact>
+    Public Sub RasterizaPoints()
+        Dim base As String = Path.Combine(Nueva(), "puntos")
+        Dim s As New Shape
+        s.OpenCreate(base, TiposShape.Point, {Nothing, New DBFFieldDescriptor("V", "N"c, 8, 0)})
+        For Each p As Double() In {New Double() {0, 0, 4}, New Double() {0.2, 0.1, 6}, New Double() {3, 2, 10}}
+            Dim r As New ShapeRecord(TiposShape.Point)
+            r.AddPoint(New PointType(p(0), p(1), 0))
+            s.AddRecord(s.CreateDBFRecord(32, {Nothing, p(2)}, 1), r)
+        Next
+        s.Close()
+        Assert.True(s.OpenRead(base))
+        Dim suma As MapaBIL = s.Rasteriza(base & "S", 1, 1, "V", "suma", 1)
+        Dim media As MapaBIL = s.Rasteriza(base & "P", 1, 1, "V", "PROMEDIO", 1)
+        Assert.Null(s.Rasteriza(base & "X", 1, 1, "V", "MAXIMO", 1))
+        s.Close()
+        Assert.Equal(5, suma.NCols)
+        Assert.Equal(10.0, suma.GetZ(0, 0, TipoInterpolacion.Closest))
+        Assert.Equal(10.0, suma.GetZ(3, 2, TipoInterpolacion.Closest))
+        Assert.Equal(5.0, media.GetZ(0, 0, TipoInterpolacion.Closest))
+        Assert.Equal(10.0, media.GetZ(3, 2, TipoInterpolacion.Closest))
+        suma.Close()
+        media.Close()
+    End Sub
+End Class
