@@ -25,7 +25,7 @@ Public Class AMENormal : Implements IAME
    Private mvarNumScenarios As Integer = 0
    Private mvarRandomType As TipoDistribucion
    Private mvarVariableType As Enumeraciones.TipoVariable
-   Private mvarMetaDatos As New MetaDatosCAPRA
+   Private mvarMetaDatos As New MetadatosCAPRA.MetaDatosCAPRA
    Private mvarActive As Boolean = True
 
    ''' <summary>
@@ -36,7 +36,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>True if active and False if inactive</value>
    ''' <returns>True if active and False if inactive</returns>
    ''' <remarks></remarks>
-   Public Property Active() As Boolean Implements IAMEEspecifico.Active
+   Public Property Active() As Boolean Implements IAMEComun.Active
       Get
          Return mvarActive
       End Get
@@ -58,7 +58,7 @@ Public Class AMENormal : Implements IAME
    ''' <summary>
    ''' Displays the Metadata for the AME in the standard CAPRA form
    ''' </summary>
-   Public Sub DisplayMetadata(Optional ByVal allowEdit As Boolean = False) Implements IAMEEspecifico.DisplayMetadata
+   Public Sub DisplayMetadata(Optional ByVal allowEdit As Boolean = False) Implements IAMEComun.DisplayMetadata
       Me.mvarMetaDatos.Display(allowEdit)
    End Sub
    Private mvarFileName As String = ""
@@ -68,7 +68,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Returns the filename of the AME</value>
    ''' <returns>Returns the filename of the AME</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property FileName() As String Implements IAMEEspecifico.FileName
+   Public ReadOnly Property FileName() As String Implements IAMEComun.FileName
       Get
          Return mvarFileName
       End Get
@@ -79,7 +79,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Returns the Frequency of the current scenario</value>
    ''' <returns>Returns the Frequency of the current scenario</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property currentScenarioFrequency() As Double
+   Public ReadOnly Property currentScenarioFrequency() As Double Implements IAMEEspecifico.currentScenarioFrequency
       Get
          Return mvarScenario.mvarFrequency
       End Get
@@ -91,7 +91,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Returns the Hazard Type for the AME</value>
    ''' <returns>>Returns the Hazard Type for the AME</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property HazardType() As TipoAmenaza Implements IAMEEspecifico.HazardType
+   Public ReadOnly Property HazardType() As TipoAmenaza Implements IAMEComun.HazardType
       Get
          Return mvarHazardType
       End Get
@@ -118,7 +118,7 @@ Public Class AMENormal : Implements IAME
    ''' <param name="newVariableType">Variable used to store the AME (Single, Double)</param>
    ''' <param name="newMetadatos">Metadata</param>
    ''' <remarks></remarks>
-   Public Sub New(ByVal newHazardType As TipoAmenaza, ByVal numInt As Integer, ByVal numMom As Integer, ByVal newRandomType As TipoDistribucion, ByVal newVariableType As Enumeraciones.TipoVariable, ByVal newMetadatos As MetaDatosCAPRA)
+   Public Sub New(ByVal newHazardType As TipoAmenaza, ByVal numInt As Integer, ByVal numMom As Integer, ByVal newRandomType As TipoDistribucion, ByVal newVariableType As Enumeraciones.TipoVariable, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
       mvarHazardType = newHazardType
       mvarNumIntensities = numInt
       mvarNumMoments = numMom
@@ -141,7 +141,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>The full name of the class</value>
    ''' <returns>The full name of the class</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property MyClassName() As String
+   Public ReadOnly Property MyClassName() As String Implements IAMEEspecifico.MyClassName
       Get
          Return "WELTEZO.HazardGrid.AMENormal"
       End Get
@@ -153,7 +153,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Returns the Metadata of the AME</value>
    ''' <returns>Returns the Metadata of the AME</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property Metadata() As MetaDatosCAPRA Implements IAMEEspecifico.Metadata
+   Public ReadOnly Property Metadata() As MetadatosCAPRA.MetaDatosCAPRA Implements IAMEComun.Metadata
       Get
          Return mvarMetaDatos
       End Get
@@ -164,7 +164,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Returns the number of intesities in the file</value>
    ''' <returns>Returns the number of intesities in the file</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property NumIntensities() As Integer Implements IAMEEspecifico.NumIntensities
+   Public ReadOnly Property NumIntensities() As Integer Implements IAMEComun.NumIntensities
       Get
          Return mvarNumIntensities
       End Get
@@ -175,7 +175,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Returns the number of Moments per intensity in the file</value>
    ''' <returns>Returns the number of Moments per intensity in the file</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property NumMoments() As Integer Implements IAMEEspecifico.NumMoments
+   Public ReadOnly Property NumMoments() As Integer Implements IAMEComun.NumMoments
       Get
          Return mvarNumMoments
       End Get
@@ -186,7 +186,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Returns the number of scenarios in the file</value>
    ''' <returns>Returns the number of scenarios in the file</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property NumScenarios() As Integer Implements IAMEEspecifico.NumScenarios
+   Public ReadOnly Property NumScenarios() As Integer Implements IAMEComun.NumScenarios
       Get
          Return mvarNumScenarios
       End Get
@@ -197,7 +197,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Returns a value from an enumerated variable containing the random distribution types</value>
    ''' <returns>Returns a value from an enumerated variable containing the random distribution types</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property RandomVariableType() As TipoDistribucion
+   Public ReadOnly Property RandomVariableType() As TipoDistribucion Implements IAMEComun.RandomVariableType
       Get
          Return mvarRandomType
       End Get
@@ -219,7 +219,7 @@ Public Class AMENormal : Implements IAME
    ''' <value>Yields the name (i.e. EARTHQUAKE, HURRICANE, etc.) of the current scenario</value>
    ''' <returns>Yields the name (i.e. EARTHQUAKE, HURRICANE, etc.) of the current scenario</returns>
    ''' <remarks></remarks>
-   Public ReadOnly Property currentScenarioName() As String
+   Public ReadOnly Property currentScenarioName() As String Implements IAMEEspecifico.currentScenarioName
       Get
          Return mvarScenario.mvarName
       End Get
@@ -311,7 +311,7 @@ Public Class AMENormal : Implements IAME
    ''' Closes the file and all other operations
    ''' </summary>
    ''' <remarks></remarks>
-   Public Sub Close()
+   Public Sub Close() Implements IAMEEspecifico.Close
       If Me.mvarFS IsNot Nothing Then
          If mvarFS.CanWrite Then
             'Rewrite the head with the new changes, namely the number of scenarios
@@ -425,7 +425,7 @@ Public Class AMENormal : Implements IAME
          ' A non-positive return period gives a Nothing entry instead of a map. Entry 0 of the
          ' result is always Nothing.
          If ReturnPeriod(i) > 0 Then
-            res(i) = New ModGRN(Enumeraciones.TipoVariable.P_Single, ComputationGrid.Nlo, ComputationGrid.Nla,
+            res(i) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla,
                                 ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0.0, 0.0)
             Zhi = +1.0E+20
             Zlo = -1.0E+20
@@ -514,7 +514,7 @@ Public Class AMENormal : Implements IAME
    ''' <param name="NumMoment">Number of moment</param>
    ''' <returns>The grid head containing the bounds (Zlo and Zhi)</returns>
    ''' <remarks></remarks>
-   Public Function GetBoundsXYZ(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As GridHeader
+   Public Function GetBoundsXYZ(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As GridHeader Implements IAMEEspecifico.GetBoundsXYZ
       Dim gh As GridHeader
       Dim oldescenario As Integer = mvarCurrentScenario
       Dim maxNx, maxNy As Int16
@@ -576,7 +576,7 @@ Public Class AMENormal : Implements IAME
                                  ByVal NumInt As Integer,
                                  ByVal NumMoment As Integer,
                                  ByVal Posicion As PointType,
-                                 ByVal Argumentos() As Double) As Double Implements IAMEEspecifico.GetIntensidad
+                                 Optional ByVal Argumentos() As Double = Nothing) As Double Implements IAMEEspecifico.GetIntensidad
 
       ' Scenario, intensity and moment numbers are all 1-based and checked before any file access.
       If NumScenario <= 0 Or NumScenario > mvarNumScenarios Then
@@ -599,7 +599,7 @@ Public Class AMENormal : Implements IAME
       If Not Me.CurrentScenarioGridHeader(NumInt, NumMoment).InsideGrid(Posicion) Then
          GetIntensidad = Double.NaN
       Else
-         GetIntensidad = mvarScenario.mvarGrids(NumInt, NumMoment).GetZValue(Posicion, TipoInterpolacion.I_Bilineal)
+         GetIntensidad = mvarScenario.mvarGrids(NumInt, NumMoment).GetZValue(Posicion, TipoInterpolacion.BiCuadratic)
       End If
 
    End Function
@@ -611,7 +611,7 @@ Public Class AMENormal : Implements IAME
    ''' <param name="numIntensity">Number of the intensity</param>
    ''' <param name="numMoment">Moment (1:median, 2: standard deviation)</param>
    ''' <remarks></remarks>
-   Public Sub GetIntensityGrid(ByRef Grid(,) As Double, ByVal numScenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer)
+   Public Sub GetIntensityGrid(ByRef Grid(,) As Double, ByVal numScenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer) Implements IAMEEspecifico.GetIntensityGrid
 
       Dim Head As GridHeader
       If numScenario <> mvarCurrentScenario Then

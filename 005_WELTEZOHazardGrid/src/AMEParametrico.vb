@@ -74,13 +74,13 @@ Public Class AMEParametrico
         End Get
     End Property
 
-    Public ReadOnly Property MyClassName() As String
+    Public ReadOnly Property MyClassName() As String Implements IAME.MyClassName
         Get
             Return "WELTEZO.HazardGrid.AMEParametrico"
         End Get
     End Property
 
-    Public ReadOnly Property CurrentScenario() As Object
+    Public ReadOnly Property CurrentScenario() As Object Implements IAME.CurrentScenario
         Get
             Return mvarEscPar
         End Get
@@ -250,7 +250,7 @@ Public Class AMEParametrico
 
                                         Dim VarAleat2 As New WELTEZO.RandomFunctions.VariableAleatoria 'aleatory variable
                                         VarAleat2.Central = Me.GetIntensidad(Ident, 1, 1, point)
-                                        FactAmpl = SiteEffects(iCorr).GetAmplification(point, 0, VarAleat2.Central, Periodos(NumIntensity))
+                                        FactAmpl = SiteEffects(iCorr).GetAmplification(point, 1, VarAleat2.Central, Periodos(NumIntensity))
                                         VarAleat.Central = VarAleat.Central * FactAmpl
 
                                         Exit For
@@ -295,7 +295,7 @@ Public Class AMEParametrico
 
             ' Return periods of zero or less leave a Nothing entry at that index.
             If ReturnPeriod(indice) > 0 Then
-                returnedModulo(indice) = New ModGRN(Enumeraciones.TipoVariable.Intensidades, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0.0#, 0.0#)
+                returnedModulo(indice) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0.0#, 0.0#)
                 ' Zini and Zmin are reused here as the running minimum and maximum of this map,
                 ' which are written into its header.
                 Zini = 1.0E+20
@@ -333,20 +333,20 @@ Public Class AMEParametrico
 
     End Function
 
-    Public ReadOnly Property CurrentScenarioGridHeader(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As FileTypes.GridHeader Implements IAMEHazard.CurrentScenarioGridHeader
+    Public ReadOnly Property CurrentScenarioGridHeader(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As FileTypes.GridHeader Implements IAME.CurrentScenarioGridHeader
         Get
             Return Me.mvarEscPar.CurrentScenarioHeader(NumIntensity, NumMoment)
         End Get
     End Property
 
-    Public Sub DrawBitMap(ByRef grafWELTEZO As Crisis.Graph2.GraficaWELTEZO, ByVal numEscenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer, ByVal ce As Crisis.Graph2.ColorStructure) Implements IAMEHazard.DrawBitMap
+    Public Sub DrawBitMap(ByRef grafWELTEZO As Crisis.Graph2.GraficaWELTEZO, ByVal numEscenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer, ByVal ce As Crisis.Graph2.ColorStructure) Implements IAME.DrawBitMap
         If numEscenario <> Me.mvarCurrentScenario Then
             Me.ReadScenario(numEscenario)
         End If
         Me.mvarEscPar.DrawBitMap(grafWELTEZO, numIntensity, numMoment, ce)
     End Sub
 
-    Public Function DrawPureBitMap(ByVal width As Integer, ByVal height As Integer, ByVal zoom As Crisis.Geometry.BoundingBox, ByVal numEscenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer, ByVal ce As Crisis.Graph2.ColorStructure) As System.Drawing.Bitmap Implements IAMEHazard.DrawPureBitMap
+    Public Function DrawPureBitMap(ByVal width As Integer, ByVal height As Integer, ByVal zoom As Crisis.Geometry.BoundingBox, ByVal numEscenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer, ByVal ce As Crisis.Graph2.ColorStructure) As System.Drawing.Bitmap Implements IAME.DrawPureBitMap
         If numEscenario <> Me.mvarCurrentScenario Then
             Me.ReadScenario(numEscenario)
         End If
@@ -355,7 +355,7 @@ Public Class AMEParametrico
         Return GraficaTemp.BM
     End Function
 
-    Public Function GetBoundsXYZ(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As GridHeader Implements IAMEHazard.GetBoundsXYZ 'not tested, complex related
+    Public Function GetBoundsXYZ(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As GridHeader Implements IAME.GetBoundsXYZ 'not tested, complex related
 
         Dim GrRet As GridHeader
         Dim mvarGH As New GridHeader
@@ -409,14 +409,14 @@ Public Class AMEParametrico
 
     End Function
 
-    Public ReadOnly Property BoundsXY() As Crisis.Geometry.BoundingBox Implements IAMEHazard.BoundsXY
+    Public ReadOnly Property BoundsXY() As Crisis.Geometry.BoundingBox Implements IAME.BoundsXY
         Get
             Return New Crisis.Geometry.BoundingBox(mvarMetaDatos.WestBound, mvarMetaDatos.EastBound, mvarMetaDatos.SouthBound, mvarMetaDatos.NorthBound)
         End Get
     End Property
 
 
-    Public Function GetIntensidad(ByVal NumScenario As Integer, ByVal NumInt As Integer, ByVal NumMoment As Integer, ByVal Posicion As Crisis.Geometry.PointType, Optional ByVal Argumentos() As Double = Nothing) As Double Implements IAMEHazard.GetIntensidad
+    Public Function GetIntensidad(ByVal NumScenario As Integer, ByVal NumInt As Integer, ByVal NumMoment As Integer, ByVal Posicion As Crisis.Geometry.PointType, Optional ByVal Argumentos() As Double = Nothing) As Double Implements IAME.GetIntensidad
 
         ' Out-of-range indices return -10000, while points outside the grid return NaN, so callers
         ' can tell the two apart.
@@ -438,7 +438,7 @@ Public Class AMEParametrico
 
     End Function
 
-    Public Sub GetIntensityGrid(ByRef Grid(,) As Double, ByVal numScenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer) Implements IAMEHazard.GetIntensityGrid 'gets a complete intensity grid
+    Public Sub GetIntensityGrid(ByRef Grid(,) As Double, ByVal numScenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer) Implements IAME.GetIntensityGrid 'gets a complete intensity grid
 
         If numScenario <> mvarCurrentScenario Then Me.ReadScenario(numScenario)
 
@@ -561,7 +561,7 @@ Public Class AMEParametrico
     End Sub
 
 
-    Public Sub ReadScenario(ByVal NumScenario As Integer) Implements IAMEHazard.ReadScenario
+    Public Sub ReadScenario(ByVal NumScenario As Integer) Implements IAME.ReadScenario
 
         ' Only one scenario is kept in memory. Asking for the scenario already loaded does not
         ' touch the file.
@@ -581,7 +581,7 @@ Public Class AMEParametrico
 
     Private mvarPointers() As Long
 
-    Public Property Active() As Boolean Implements IAME.Active, IAMEHazard.Active
+    Public Property Active() As Boolean Implements IAME.Active
         Get
             Return mvarActive
         End Get
@@ -590,29 +590,29 @@ Public Class AMEParametrico
         End Set
     End Property
 
-    Public ReadOnly Property CurrentScenarioNumber() As Integer Implements IAME.CurrentScenarioNumber, IAMEHazard.CurrentScenarioNumber
+    Public ReadOnly Property CurrentScenarioNumber() As Integer Implements IAME.CurrentScenarioNumber
         Get
             Return mvarCurrentScenario
         End Get
     End Property
 
-    Public ReadOnly Property currentScenarioFrequency() As Double Implements IAMEHazard.currentScenarioFrequency
+    Public ReadOnly Property currentScenarioFrequency() As Double Implements IAME.currentScenarioFrequency
         Get
             Return mvarEscPar.Frequency
         End Get
     End Property
 
-    Public ReadOnly Property currentScenarioName() As String Implements IAMEHazard.currentScenarioName
+    Public ReadOnly Property currentScenarioName() As String Implements IAME.currentScenarioName
         Get
             Return mvarEscPar.Name
         End Get
     End Property
 
-    Public Sub DisplayMetadata(Optional ByVal allowEdit As Boolean = False) Implements IAME.DisplayMetadata, IAMEHazard.DisplayMetadata
+    Public Sub DisplayMetadata(Optional ByVal allowEdit As Boolean = False) Implements IAME.DisplayMetadata
         Call mvarMetaDatos.Display(allowEdit)
     End Sub
 
-    Public ReadOnly Property FileName() As String Implements IAME.FileName, IAMEHazard.FileName
+    Public ReadOnly Property FileName() As String Implements IAME.FileName
         Get
             Return mvarFile
         End Get
@@ -622,7 +622,7 @@ Public Class AMEParametrico
     ''' Each scenario record starts with its name string followed by its frequency. Reading it here
     ''' moves the stream, which is harmless because ReadScenario always seeks first.
     ''' </summary>
-    Public ReadOnly Property Frequency(ByVal index As Integer) As Double Implements IAMEHazard.Frequency
+    Public ReadOnly Property Frequency(ByVal index As Integer) As Double Implements IAME.Frequency
         Get
             If index > 0 And index <= mvarNumScenarios Then
                 mvarFs.Position = mvarPointers(index) - 1
@@ -635,20 +635,20 @@ Public Class AMEParametrico
         End Get
     End Property
 
-    Public ReadOnly Property HazardType() As TipoAmenaza Implements IAMEHazard.HazardType
+    Public ReadOnly Property HazardType() As TipoAmenaza Implements IAME.HazardType
         Get
             Return TipoAmenaza.Sismo
         End Get
     End Property
 
-    Public ReadOnly Property Metadata() As MetadatosCAPRA.MetaDatosCAPRA Implements IAME.Metadata, IAMEHazard.Metadata
+    Public ReadOnly Property Metadata() As MetadatosCAPRA.MetaDatosCAPRA Implements IAME.Metadata
         Get
             Return mvarMetaDatos
         End Get
     End Property
 
 
-    Public ReadOnly Property NumIntensities() As Integer Implements IAMEHazard.NumIntensities
+    Public ReadOnly Property NumIntensities() As Integer Implements IAME.NumIntensities
         Get
             Return mvarNumIntensities
         End Get
@@ -657,13 +657,13 @@ Public Class AMEParametrico
     ''' <summary>
     ''' Moment 1 is the central value and moment 2 is the dispersion, as used in ComputeHazardMaps.
     ''' </summary>
-    Public ReadOnly Property NumMoments() As Integer Implements IAMEHazard.NumMoments
+    Public ReadOnly Property NumMoments() As Integer Implements IAME.NumMoments
         Get
             Return 2
         End Get
     End Property
 
-    Public ReadOnly Property NumScenarios() As Integer Implements IAMEHazard.NumScenarios
+    Public ReadOnly Property NumScenarios() As Integer Implements IAME.NumScenarios
         Get
             Return mvarNumScenarios
         End Get
@@ -673,14 +673,14 @@ Public Class AMEParametrico
     ''' Sets the distribution used in ComputeHazardMaps to turn median and dispersion into
     ''' exceedance probabilities.
     ''' </summary>
-    Public ReadOnly Property RandomVariableType() As RandomFunctions.TipoDistribucion
+    Public ReadOnly Property RandomVariableType() As RandomFunctions.TipoDistribucion Implements IAME.RandomVariableType
         Get
             Return WELTEZO.RandomFunctions.TipoDistribucion.LOGNORMAL
         End Get
     End Property
 
 
-    Public ReadOnly Property ScenarioName(ByVal index As Integer) As String Implements IAMEHazard.ScenarioName
+    Public ReadOnly Property ScenarioName(ByVal index As Integer) As String Implements IAME.ScenarioName
         Get
             If index > 0 And index <= mvarNumScenarios Then
                 mvarFs.Position = mvarPointers(index) - 1

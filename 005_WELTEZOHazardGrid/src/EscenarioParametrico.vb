@@ -70,7 +70,7 @@ Public Class EscenarioParametrico
             mvarImo(i) = Imo(i)
         Next
         For i As Integer = 1 To NPolAte
-            mvarPolate(i).IgualaCon(PolAte(i))
+            mvarPolate(i) = New Poligono(PolAte(i))
         Next
         ' This must come last because GeneraCabezas calls GetIntensity, which needs the
         ' origin, focus, polygons and models already set.

@@ -51,7 +51,7 @@ Partial Public Class HazardGridAntiguo
     Private mvarPeriodo() As Double
     Private mvarSismoPar As New SismoParametrico
 
-    Public MetaDatos As New MetaDatosCAPRA()
+    Public MetaDatos As New MetadatosCAPRA.MetaDatosCAPRA()
 
 #Region "Funciones de lectura"
     ReadOnly Property Modo() As TipoAME
@@ -204,10 +204,16 @@ Partial Public Class HazardGridAntiguo
 
         Select Case mvarModo
             Case TipoAME.Normal, TipoAME.Parametrico
-                Return ScenarioGrids(NumInt, NumMoment).GetZValue(Posicion, TipoInterpolacion.Bilineal)
+                Return ScenarioGrids(NumInt, NumMoment).GetZValue(Posicion, TipoInterpolacion.BiCuadratic)
             Case TipoAME.Lineal
-                ' Point lookups are refused for linear sets.
-                Throw New InvalidCastException("Ya no se soporta esto")
+                'Valor del punto más cercano: el renglón 1 guarda X, el 2 Y y el 3 el valor
+                Dim k As Integer, kCerca As Integer = 1
+                Dim d As Double, dCerca As Double = Double.MaxValue
+                For k = 1 To ScenarioGrids(NumInt, NumMoment).Nx
+                    d = (GetIntensidadIJ(NumScenario, NumInt, NumMoment, k, 1) - Posicion.x) ^ 2 + (GetIntensidadIJ(NumScenario, NumInt, NumMoment, k, 2) - Posicion.y) ^ 2
+                    If d < dCerca Then dCerca = d : kCerca = k
+                Next
+                Return GetIntensidadIJ(NumScenario, NumInt, NumMoment, kCerca, 3)
         End Select
     End Function
 
@@ -345,11 +351,88 @@ Partial Public Class HazardGridAntiguo
     End Sub
 
     ''' <summary>
+    ''' Lee lo que escriben WriteBase, WriteModelos, WritePeriodos y los métodos Add*: los
+    ''' metadatos, el encabezado, las frecuencias y nombres, los modelos y periodos del formato
+    ''' paramétrico, y coloca los apuntadores a cada escenario. Devuelve False si el archivo no
+    ''' existe o si sus modelos de atenuación no se pueden leer.
+    ''' </summary>
+    Function OpenRead(ByVal Archivo As String) As Boolean
+        Dim i As Integer, k As Integer
+        Dim Nombre() As Byte
+        Dim Longitud As Long
+        Dim Cabeza As New GridHeader
+
+        If Not File.Exists(Archivo) Then Return False
+
+        mvarFile = Archivo
+        mvarFs = New FileStream(Archivo, FileMode.Open, FileAccess.Read)
+        Dim br As New BinaryReader(mvarFs)
+
+        MetaDatos.leerBinario(br)
+        mvarVariableType = br.ReadInt32
+        mvarHazardType = br.ReadInt16
+        mvarModo = br.ReadInt16
+        mvarRandomType = br.ReadInt32
+        mvarNumIntensities = br.ReadInt32
+        mvarNumScenarios = br.ReadInt32
+        mvarNumMoments = br.ReadInt32
+
+        'Frecuencia y nombre de cada escenario; el nombre termina en el primer byte nulo
+        ReDim mvarFrequency(mvarNumScenarios)
+        ReDim mvarScenarioName(mvarNumScenarios)
+        For i = 1 To mvarNumScenarios
+            mvarFrequency(i) = br.ReadDouble
+            Nombre = br.ReadBytes(NumBytesNombre)
+            mvarScenarioName(i) = ""
+            For k = 0 To NumBytesNombre - 1
+                If Nombre(k) = 0 Then Exit For
+                mvarScenarioName(i) = mvarScenarioName(i) & Chr(Nombre(k))
+            Next
+        Next
+
+        'Modelos de atenuación y periodos del formato paramétrico
+        If mvarModo = TipoAME.Parametrico Then
+            If LeeModelos().Count > 0 Then
+                mvarFs.Close()
+                Return False
+            End If
+            ReDim mvarPeriodo(mvarNumIntensities)
+            For i = 1 To mvarNumIntensities
+                mvarPeriodo(i) = br.ReadDouble
+            Next
+        End If
+
+        'Apuntadores a cada escenario, contados desde 1 como en ReadScenario
+        ReDim mvarPointers(mvarNumScenarios + 1)
+        mvarPointers(1) = mvarFs.Position + 1
+        For i = 1 To mvarNumScenarios
+            Longitud = 0
+            If mvarModo = TipoAME.Parametrico Then
+                'El escenario paramétrico guarda su longitud después del encabezado
+                mvarFs.Position = mvarPointers(i) - 1
+                Cabeza.ReadGridHeader(br, True)
+                Longitud = br.ReadInt32
+            Else
+                'Un grid por intensidad y momento, cada uno con su propio encabezado
+                For k = 1 To mvarNumIntensities * mvarNumMoments
+                    mvarFs.Position = mvarPointers(i) - 1 + Longitud
+                    Cabeza.ReadGridHeader(br, True)
+                    Longitud = Longitud + ModGRN.HeaderLength + CLng(Cabeza.Nx) * CLng(Cabeza.Ny) * Enumeraciones.TamañoEnBytes(mvarVariableType)
+                Next
+            End If
+            mvarPointers(i + 1) = mvarPointers(i) + Longitud
+        Next
+
+        mvarCurrentScenario = 0
+        Return True
+    End Function
+
+    ''' <summary>
     ''' newFrec and newName are read from index 1 to newNumScenarios. Grids must then be added with
     ''' AddGRN per scenario, intensity by intensity and moment by moment, the order ReadScenario
     ''' reads them.
     ''' </summary>
-    Sub OpenWrite(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntenisities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetaDatosCAPRA)
+    Sub OpenWrite(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntenisities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
         Dim i As Integer
         MetaDatos.IgualaCon(newMetadatos)
 
@@ -371,7 +454,7 @@ Partial Public Class HazardGridAntiguo
         WriteBase(Archivo)
     End Sub
 
-    Sub OpenWriteLineal(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntenisities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetaDatosCAPRA)
+    Sub OpenWriteLineal(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntenisities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
 
         Dim i As Integer
 
@@ -399,7 +482,7 @@ Partial Public Class HazardGridAntiguo
     ''' One intensity per period, numbered from 1. File order is header, attenuation models,
     ''' periods, then the scenarios added with AddSismoPar or AddSismoParFromCRISIS.
     ''' </summary>
-    Sub OpenWriteParametrico(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal AtMod() As ModeloAtenuacion, ByVal Periodos() As Double, ByVal newMetadatos As MetaDatosCAPRA)
+    Sub OpenWriteParametrico(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal AtMod() As ModeloAtenuacion, ByVal Periodos() As Double, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
         Dim i As Integer, j As Integer, n As Integer
 
         'Sólo tiene sentido el paramétrico para sismos
@@ -824,6 +907,7 @@ Partial Public Class HazardGridAntiguo
         Dim PMalla As PointType
         Dim PGrid As Double
         Dim Prob(,) As Double
+        Dim Mapas() As ModGRN
 
 
         'número de períodos de retorno que el usuario requiere
@@ -941,7 +1025,7 @@ Partial Public Class HazardGridAntiguo
         NewScen = New HazardGridAntiguo
         ' Fixed file name in the application folder, overwritten on every call.
         nombreTemporal = My.Application.Info.DirectoryPath & "\" & "temporal.ame"
-        NewScen.OpenWriteLineal(nombreTemporal, mvarVariableType, mvarHazardType, mvarRandomType, 1, RetPeriodCount, 1, Periodo, Bloques, New MetaDatosCAPRA())
+        NewScen.OpenWriteLineal(nombreTemporal, mvarVariableType, mvarHazardType, mvarRandomType, 1, RetPeriodCount, 1, Periodo, Bloques, New MetadatosCAPRA.MetaDatosCAPRA())
         For NumGrid = 1 To RetPeriodCount
             GridTemporal = New ModGRN(mvarVariableType, PlantillaGRN.Nx, PlantillaGRN.Ny, PlantillaGRN.Xlo, PlantillaGRN.Xhi, PlantillaGRN.Ylo, PlantillaGRN.Yhi, Min(NumGrid), Max(NumGrid))
             For jpolate = 1 To NumLongitudesSpecialInt
@@ -959,12 +1043,12 @@ Partial Public Class HazardGridAntiguo
         NewScen = New HazardGridAntiguo
         NewScen.OpenRead(nombreTemporal)
 
-        ReDim ComputeHazardMapsLineal(RetPeriodCount)
+        ReDim Mapas(RetPeriodCount)
 
         For Gx = 1 To RetPeriodCount
             If ReturnPeriod(Gx) > 0 Then
 
-                ComputeHazardMapsLineal(Gx) = New ModGRN(4, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
+                Mapas(Gx) = New ModGRN(4, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
                 'Iterar GetIntensidadIJ y meterlo en el grid
                 MinMat = 1E+20 : MaxMat = -MinMat
                 For IX = 1 To ComputationGrid.Nlo
@@ -974,21 +1058,22 @@ Partial Public Class HazardGridAntiguo
                         PGrid = NewScen.GetIntensidad(Gx, 1, 1, PMalla, Nothing)
 
                         'Coloca la intensidad calculada en el grid
-                        ComputeHazardMapsLineal(Gx).SetZValue(IX, IY, PGrid)
+                        Mapas(Gx).SetZValue(IX, IY, PGrid)
 
                         'mantiene el registro de máximos y mínimos
                         MinMat = Math.Min(MinMat, PGrid)
                         MaxMat = Math.Max(MaxMat, PGrid)
                     Next
                 Next
-                ComputeHazardMapsLineal(Gx).SetZlo(MinMat)
-                ComputeHazardMapsLineal(Gx).SetZhi(MaxMat)
+                Mapas(Gx).SetZlo(MinMat)
+                Mapas(Gx).SetZhi(MaxMat)
 
             Else
-                ComputeHazardMapsLineal(Gx) = Nothing
+                Mapas(Gx) = Nothing
             End If
         Next
 
+        Return Mapas
     End Function
 
     Private Function ComputeHazardMapsNormal(ByVal ComputationGrid As MallaCalculo, ByVal NumIntensity As Integer, ByVal ReturnPeriod() As Double, ByVal NumIntensityPoints As Integer, ByVal Zini As Double, ByVal Zfin As Double) As ModGRN()
@@ -1008,6 +1093,7 @@ Partial Public Class HazardGridAntiguo
         Dim Vinit As VariableAleatoria
         Dim Grid As New Ordenadas()
         Dim mcMaxScenarios As Integer
+        Dim Mapas() As ModGRN
 
         ReDim Prob(ComputationGrid.Nlo, ComputationGrid.Nla, NumIntensityPoints)
         System.Array.Clear(Prob, 0, Prob.Length)
@@ -1063,14 +1149,14 @@ Partial Public Class HazardGridAntiguo
             Next
         Next
 
-        ReDim ComputeHazardMapsNormal(ReturnPeriodcount)
+        ReDim Mapas(ReturnPeriodcount)
 
         For ii = 1 To ReturnPeriodcount
             ' Nonpositive return periods leave Nothing in the result array, so callers must check
             ' each entry.
             If ReturnPeriod(ii) > 0 Then
 
-                ComputeHazardMapsNormal(ii) = New ModGRN(4, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
+                Mapas(ii) = New ModGRN(4, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
                 MinMat = 1.0E+20 : MaxMat = -MinMat
 
                 For j = 1 To ComputationGrid.Nlo
@@ -1081,29 +1167,31 @@ Partial Public Class HazardGridAntiguo
                         Next
                         HazInterp = Interpolation.AInterpola(AnInt, ProbExc, NumIntensityPoints, 1 / ReturnPeriod(ii), IndexBound)
                         'Escribe el valor computado en el grid
-                        ComputeHazardMapsNormal(ii).SetZValue(j, jj, HazInterp)
+                        Mapas(ii).SetZValue(j, jj, HazInterp)
 
                         MinMat = Math.Min(MinMat, HazInterp)
                         MaxMat = Math.Max(MaxMat, HazInterp)
                     Next
                 Next
-                ComputeHazardMapsNormal(ii).SetZlo(MinMat)
-                ComputeHazardMapsNormal(ii).SetZhi(MaxMat)
+                Mapas(ii).SetZlo(MinMat)
+                Mapas(ii).SetZhi(MaxMat)
 
             Else
 
-                ComputeHazardMapsNormal(ii) = Nothing
+                Mapas(ii) = Nothing
 
             End If
 
         Next
 
+        Return Mapas
     End Function
 
     ''' <summary>
-    ''' Header layout: Int32 variable type, Int16 hazard type, Int16 mode, Int32 random type, then
-    ''' Int32 intensities, scenarios and moments (24 bytes). Each scenario adds a Double frequency
-    ''' and a 40-byte name, so 3 scenarios give 24 + 3*48 = 168 bytes.
+    ''' Header layout: the metadata (32 bytes, rewritten in place by UpdateBounds), Int32 variable
+    ''' type, Int16 hazard type, Int16 mode, Int32 random type, then Int32 intensities, scenarios and
+    ''' moments (24 bytes). Each scenario adds a Double frequency and a 40-byte name, so 3 scenarios
+    ''' give 32 + 24 + 3*48 = 200 bytes.
     ''' </summary>
     Private Sub WriteBase(ByVal Archivo As String)
         Dim i As Integer, j As Integer
@@ -1115,6 +1203,7 @@ Partial Public Class HazardGridAntiguo
         mvarFs = New FileStream(Archivo, FileMode.Create, FileAccess.Write)
 
         Dim bw As New BinaryWriter(mvarFs)
+        MetaDatos.escribirBinario(bw)
         bw.Write(CInt(mvarVariableType))
         bw.Write(CShort(mvarHazardType))
         bw.Write(CShort(mvarModo))

@@ -119,7 +119,7 @@ Public Interface IAMEComun
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property Metadata() As MetaDatosCAPRA
+    ReadOnly Property Metadata() As MetadatosCAPRA.MetaDatosCAPRA
     ''' <summary>
     ''' A Visual Basic optional default is compiled into each call site, so changing False here
     ''' only affects callers once they are rebuilt.
@@ -183,7 +183,7 @@ Public Interface IAMEEspecifico
     ''' <param name="Argumentos">This is a placeholder for additional arguments like for examples, depth.</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Function GetIntensidad(ByVal NumScenario As Integer, ByVal NumInt As Integer, ByVal NumMoment As Integer, ByVal Posicion As PointType, ByVal Argumentos() As Double) As Double
+    Function GetIntensidad(ByVal NumScenario As Integer, ByVal NumInt As Integer, ByVal NumMoment As Integer, ByVal Posicion As PointType, Optional ByVal Argumentos() As Double = Nothing) As Double
     ''' <summary>
     ''' This method gets a full GRID of intensities givem the number of scenario, intensity and moment. The values are 
     ''' returned in the first parameter. All the access is made in the projected space.
@@ -228,4 +228,16 @@ Public Interface IAMEEspecifico
     ''' </summary>
     Event TerminoEscenarioAmenaza(ByVal avanceEnPorc As Double)
 
+    ReadOnly Property CurrentScenarioNumber() As Integer
+    Sub OpenWrite(ByVal fileName As String)
+    ReadOnly Property ScenarioName(ByVal index As Integer) As String
+    ReadOnly Property CurrentScenario() As Object
+
+End Interface
+
+''' <summary>
+''' The interface every hazard-file class implements and AMEFactory asks for.
+''' </summary>
+Public Interface IAME
+    Inherits IAMEComun, IAMEEspecifico
 End Interface
