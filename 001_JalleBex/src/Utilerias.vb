@@ -55,7 +55,7 @@ Friend Module modArreglos
 
         Dim A As Single
         Dim i, j As Integer
-        Dim ModGrid As New ModGRN(TipoVariable.gFloat, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, cabeza.Zlo, cabeza.Zhi)
+        Dim ModGrid As New ModGRN(TipoVariable.TipoSingle, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, cabeza.Zlo, cabeza.Zhi)
 
         For j = 1 To cabeza.Ny
             For i = 1 To cabeza.Nx
@@ -70,8 +70,8 @@ Friend Module modArreglos
     Public Function DeMallasAEscenarioNormal(Media(,) As Double, Sigma(,) As Double, cabeza As GridHeader, nombre As String, frecuencia As Double) As EscenarioNormal
         Dim k As New WELTEZO.HazardGrid.EscenarioNormal(1, 2, frecuencia, nombre)
 
-        k.mvarGrids(1, 1) = New ModGRN(TipoVariable.gFloat, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, 1.0E+20, -1.0E+20)
-        k.mvarGrids(1, 2) = New ModGRN(TipoVariable.gFloat, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, 1.0E+20, -1.0E+20)
+        k.mvarGrids(1, 1) = New ModGRN(TipoVariable.TipoSingle, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, 1.0E+20, -1.0E+20)
+        k.mvarGrids(1, 2) = New ModGRN(TipoVariable.TipoSingle, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, 1.0E+20, -1.0E+20)
 
         ' i walks Ny and j walks Nx, so Media and Sigma are indexed (x, y) like the other grids.
         For i As Integer = 1 To cabeza.Ny
@@ -116,7 +116,7 @@ Friend Module modElevMarea
                     uCoord = New PointType
                     uCoord = cabezaAux.GetCoordinates(uNodo.x, uNodo.y)
 
-                    MaxAlt = Topography.SacaAltitud(uCoord, TipoInterpolacion.ClosestPoint)
+                    MaxAlt = Topography.SacaAltitud(uCoord, TipoInterpolacion.Closest)
                     ' Only terrain below 15 is considered floodable; higher nodes are zeroed.
                     If MaxAlt < 15 Then
 
@@ -367,6 +367,21 @@ Public Structure Ciclon
         End Select
         Perturba_valor = X
     End Function
+End Structure
+
+''' <summary>
+''' Header of one hurricane in the .Enc, read with FileGet right after the file header; the fixed
+''' string lengths set the record size (54 bytes). ByteInicio is the 1-based byte position of its
+''' first advisory in the .Med.
+''' </summary>
+Public Structure CabezaCiclon
+    <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=20), VBFixedString(20)> Dim Nombre As String
+    Dim Fecha As Date
+    Dim NumMed As Integer
+    Dim VelMax As Single
+    Dim NumMedMax As Integer
+    Dim ByteInicio As Integer
+    <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=10), VBFixedString(10)> Dim Oceano As String
 End Structure
 
 Public Structure DATOS_AVISO
