@@ -61,7 +61,7 @@ Public Class JalleBexTests
 
     Private Function Topo() As ModTopo
         Dim Bil As New MapaBIL
-        Bil.LlenaHeaders("I", 17, 13, 16, -95, 23, 0.5, 0.5)
+        Bil.LlenaHeaders("I", 17, 13, 16, -95, 23, 0.5, -0.5)
         Bil.OpenCreate(IO.Path.Combine(Carpeta, "Topo"))
         For j As Integer = 1 To 17
             For i As Integer = 1 To 13

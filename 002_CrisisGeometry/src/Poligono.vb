@@ -487,8 +487,9 @@ End Enum
         Do
             If mvarVertice(i) = mvarVertice(i + 1) Then
                 Me.RemoveVertice(i)
+            Else
+                i += 1
             End If
-            i += 1
         Loop While i <= Me.Nver - 1
     End Sub
     ''' <summary>

@@ -131,13 +131,13 @@ Public Class Segmento
     End Function
 
     ''' <summary>
-    ''' Works in the xy plane only, and returns False when the boxes are disjoint. The strict bounds
-    ''' mean segments that only touch, as at a shared vertex, do not cross. (0,0)-(2,2) and
+    ''' Works in the xy plane only. The strict bounds mean segments that only touch, as at a shared
+    ''' vertex, do not cross. The box test is applied only to segments on one line; its strict
+    ''' Intersects gives False there for a shared end and for any horizontal or vertical pair. (0,0)-(2,2) and
     ''' (0,2)-(2,0) give ua = ub = 0.5 and do cross.
     ''' </summary>
     Shared Function TheseSegmentsCross(ByVal S1 As Segmento, ByVal S2 As Segmento) As Boolean
         ' acordate, para triangular las intersecciones no pueden contarse
-        If Not BoundingBoxesIntersect(S1, S2) Then Exit Function
         Dim psi As Double
         Dim P1, P2, P3, P4 As PointType
         ' P1,P2 son los vertices de S1
@@ -168,7 +168,7 @@ Public Class Segmento
         Else
             ' Lines are coincident; suppose they overlap for our funedit...
             Return ua = 0 And _
-               ub = 0
+               ub = 0 And BoundingBoxesIntersect(S1, S2)
         End If
     End Function
 

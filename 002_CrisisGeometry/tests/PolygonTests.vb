@@ -66,6 +66,19 @@ Public Class PolygonTests
     End Sub
 
     <Fact>
+    Public Sub QuitaDuplicados_AndCrossingsWithAxisSegments()
+        Dim P As Poligono = Pol(0, 0, 0, 0, 0, 0, 0, 0, 0, 2, 0, 0, 2, 2, 0, 0, 2, 0)
+        P.QuitaDuplicados()
+        Assert.Equal("0,0;2,0;2,2;0,2;", Orden(P))
+        ' Horizontal and vertical segments cross too; sharing only an end is still no crossing.
+        Dim S = Function(x1 As Double, y1 As Double, x2 As Double, y2 As Double) New Segmento(New PointType(x1, y1, 0), New PointType(x2, y2, 0))
+        Assert.True(Segmento.TheseSegmentsCross(S(1, 0, 1, 2), S(0, 1, 2, 1)))
+        Assert.True(Segmento.TheseSegmentsCross(S(0, 1, 4, 1), S(1, 0, 3, 3)))
+        Assert.False(Segmento.TheseSegmentsCross(S(0, 0, 2, 0), S(2, 0, 2, 2)))
+        Assert.False(Segmento.TheseSegmentsCross(S(0, 0, 1, 0), S(1, 0, 2, 0)))
+    End Sub
+
+    <Fact>
     Public Sub InsidePol_CountsLowerAndLeftEdgesOnly_SoNeighboursTile()
         Dim Q As Poligono = Cuadro(0, 0, 2)
         Assert.True(Q.InsidePol(New PointType(0, 1, 0)))   ' left edge

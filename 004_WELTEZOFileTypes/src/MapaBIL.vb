@@ -304,9 +304,8 @@ Public Class MapaBIL
             PrintLine(file, Me.DX)
             PrintLine(file, Me.Rot1)
             PrintLine(file, Me.Rot2)
-            ' DY is written negated, while Lee reads the fourth line back without changing its
-            ' sign.
-            PrintLine(file, -Me.DY)
+            ' DY is written with its own sign, as Lee reads it back: negative for north-up.
+            PrintLine(file, Me.DY)
             PrintLine(file, Me.X0)
             PrintLine(file, Me.Y0)
             FileClose(file)
@@ -586,7 +585,7 @@ Public Class MapaBIL
             Case 16
                 R = binReader.ReadInt16()
             Case 32
-                R = binReader.ReadSingle()
+                R = binReader.ReadInt32()
         End Select
 
         Return R

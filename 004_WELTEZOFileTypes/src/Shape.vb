@@ -316,9 +316,9 @@ Imports System.Net
 
         Dim PosPunto As Integer
 
-        ' Everything from the first "." on is dropped, wherever it appears in the path.
-        PosPunto = InStr(A, ".")
-        If PosPunto = 0 Then Return A
+        ' Only a "." after the last folder separator starts the extension.
+        PosPunto = InStrRev(A, ".")
+        If PosPunto <= Math.Max(InStrRev(A, "\"), InStrRev(A, "/")) Then Return A
         Return Mid(A, 1, PosPunto - 1)
 
     End Function
@@ -1475,7 +1475,7 @@ Imports System.Net
 
         If LastIndex = 0 Then
             LastIndex = 1
-            LeeRecord(1)
+            LeeRecord(Indicador(1))
             CurrentSHPRecord.Iguala(RecordSHP)
             CurrentDBFRecord.Iguala(RecordDBF)
         End If

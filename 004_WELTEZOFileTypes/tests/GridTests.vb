@@ -1,15 +1,15 @@
 Public Module Carpetas
-    ''' <summary>A fresh folder for the files a test writes (no dots: Shape cuts names at the first one).</summary>
+    ''' <summary>A fresh folder for the files a test writes.</summary>
     Public Function Nueva() As String
         Dim d As String = Path.Combine(Path.GetTempPath(), "wft" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(d)
         Return d
     End Function
 
-    ''' <summary>A 4 x 3 16-bit BIL whose cell (c, r) holds 10c + r, top-left centre (100, 50), 10 by 5.</summary>
+    ''' <summary>A 4 x 3 16-bit BIL whose cell (c, r) holds 10c + r, top-left centre (100, 50), 10 by 5, north-up.</summary>
     Public Sub EscribeBIL(ByVal base As String)
         Dim b As New MapaBIL
-        b.LlenaHeaders("I", 3, 4, 16, 100.0, 50.0, 10.0, 5.0)
+        b.LlenaHeaders("I", 3, 4, 16, 100.0, 50.0, 10.0, -5.0)
         b.OpenCreate(base)
         For c As Integer = 1 To 4
             For r As Integer = 1 To 3

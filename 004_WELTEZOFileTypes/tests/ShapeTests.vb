@@ -96,6 +96,41 @@ Public Class ShapeTests
         Assert.Equal("No existe el campo OTRO", Shape.RasterizaShape(base, New ArrayList From {"OTRO"}, 1, 1, TipoVariable.TipoSingle)(0))
     End Sub
 
+    ' A shapefile in a folder with a dot; the search order's first record; a 32-bit BIL from
+    ' Rasteriza written and read back keeps its values in place and a north-up BLW.
+    <Fact>
+    Public Sub DottedFolder_SearchOrder_And32BitBilRoundTrip()
+        Dim dir As String = Path.GetDirectoryName(Zonas())
+        Directory.Move(dir, dir & "v1.2")
+        Dim s As New Shape
+        Assert.True(s.OpenRead(Path.Combine(dir & "v1.2", "zonas.shp")))
+        Assert.Equal("B", Trim(s.SacaAtributoPoligonosOrdenados(New PointType(25, 5, 0), {0, 2, 1})(1)))
+        s.Close()
+
+        Dim base As String = Path.Combine(Nueva(), "puntos")
+        s = New Shape
+        s.OpenCreate(base, TiposShape.Point, {Nothing, New DBFFieldDescriptor("V", "N"c, 8, 0)})
+        For Each p As Double() In {New Double() {0, 0, 210002}, New Double() {3, 2, 30}}
+            Dim r As New ShapeRecord(TiposShape.Point)
+            r.AddPoint(New PointType(p(0), p(1), 0))
+            s.AddRecord(s.CreateDBFRecord(32, {Nothing, p(2)}, 1), r)
+        Next
+        s.Close()
+        Assert.True(s.OpenRead(base))
+        Dim m As MapaBIL = s.Rasteriza(base & "R", 1, 1, "V", "SUMA", 1)
+        s.Close()
+        m.Escribe()
+        m.Close()
+        Assert.Equal(-1.0, Val(File.ReadAllLines(base & "R.BLW")(3)))
+        m = New MapaBIL
+        Assert.True(m.OpenRead(base & "R"))
+        Assert.Equal(210002, m.GetPointRandom(1, 3))
+        m.LeeMalla()
+        Assert.Equal(210002.0, m.GetZ(0, 0, TipoInterpolacion.Closest))
+        Assert.Equal(30.0, m.GetZ(3, 2, TipoInterpolacion.Closest))
+        m.Close()
+    End Sub
+
     ' J16: points to a BIL, summed and averaged per cell.
     <Fact>
     Public Sub RasterizaPoints()

@@ -21,7 +21,7 @@ Imports WELTEZO.FileTypes
 
     ''' <summary>
     ''' The logical scale is the zoom box and the pixel scale runs from 0 to width and height; BM is
-    ''' created by the first drawing that needs it.
+    ''' not created here, only DibujaGRN and DibujaModTopo create it when it is missing.
     ''' </summary>
     Public Sub New(ByVal zoom As BoundingBox, ByVal width As Integer, ByVal height As Integer, _
                    ByVal backColor As Color, ByVal font As Font)

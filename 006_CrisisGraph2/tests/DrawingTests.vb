@@ -61,7 +61,7 @@ Public Class DrawingTests
         Dim base As String = Path.Combine(d, "dem")
         Dim mapa As New MapaBIL
         mapa.OpenCreate(base)
-        mapa.LlenaHeaders("I", 3, 3, 16, 0, 10, 5, 5)
+        mapa.LlenaHeaders("I", 3, 3, 16, 0, 10, 5, -5)
         For c As Integer = 1 To 3
             For r As Integer = 1 To 3
                 mapa.PutPoint(c, r, 100 * c)
