@@ -89,6 +89,7 @@ namespace WELTEZO.SiteEffects
             if (Errores.Count > 0)
                 return Errores;
 
+            PeriodoFundamental.Clear();
             PeriodoFundamental.ReadGRNFromFile(ArchivoBase + ".grd");
 
             mvarArchivoBase = ArchivoBase;
@@ -296,7 +297,7 @@ namespace WELTEZO.SiteEffects
                 }
 
 
-                Indices = PeriodoFundamental.SacaIndices(P, TipoInterpolacion.BiCuadratic);
+                Indices = PeriodoFundamental.SacaIndices(P, TipoInterpolacion.Closest);
 
                 Sitio1 = GetPosicionEnBytes(Indices.X, Indices.Y, 1, 1, 1);
 
@@ -324,9 +325,9 @@ namespace WELTEZO.SiteEffects
                     {
                         for (iDeseado = 1; iDeseado <= NumPeriodosDeseados; iDeseado++)
                         {
-                            // The returned index is always at least 1; for a target at or below
-                            // the first period it is 1, so iPeriodo - 1 reaches slot 0.
-                            iPeriodo = GetIndicePeriodo(PeriodosDeseados[iDeseado]);
+                            // The returned index is at least 2, so the pair iPeriodo - 1, iPeriodo
+                            // never reaches slot 0.
+                            iPeriodo = Math.Max(GetIndicePeriodo(PeriodosDeseados[iDeseado]), 2);
                             Periodo0 = mvarPeriodos[iPeriodo - 1];
                             Y0 = mvarEfectos[iTipo, iNivel, iPeriodo - 1];
                             Periodo1 = mvarPeriodos[iPeriodo];
@@ -374,7 +375,7 @@ namespace WELTEZO.SiteEffects
         {
             Point Indices;
 
-            Indices = PeriodoFundamental.SacaIndices(Site, TipoInterpolacion.BiCuadratic);
+            Indices = PeriodoFundamental.SacaIndices(Site, TipoInterpolacion.Closest);
 
             return GetFT(Indices.X, Indices.Y, iTipo, iNivel, iPeriodo);
         }
@@ -464,7 +465,7 @@ namespace WELTEZO.SiteEffects
         #region privatemethods
 
         /// <summary>
-        /// Returns the upper bracketing index. An Amax above the last level returns NumNiveles - 1,
+        /// Returns the upper bracketing index. An Amax at or above the last level returns NumNiveles,
         /// and one at or below the first level returns 1.
         /// </summary>
         int GetIndiceNivel(double Amax)
@@ -479,7 +480,7 @@ namespace WELTEZO.SiteEffects
             {
                 if (Amax >= mvarNivelAcel[NumNiveles])
                 {
-                    return NumNiveles - 1;
+                    return NumNiveles;
                 }
                 else
                 {
@@ -498,7 +499,7 @@ namespace WELTEZO.SiteEffects
 
         /// <summary>
         /// Same bracketing rule as GetIndiceNivel. Example: periods {0.1, 0.5, 1.0} with T = 0.3
-        /// give 2, and T = 2 gives 2.
+        /// give 2, and T = 2 gives 3.
         /// </summary>
         int GetIndicePeriodo(double T)
         {
@@ -511,7 +512,7 @@ namespace WELTEZO.SiteEffects
             {
                 if (T >= mvarPeriodos[NumPeriodos])
                 {
-                    return NumPeriodos - 1;
+                    return NumPeriodos;
                 }
                 else
                 {

@@ -86,16 +86,17 @@ public class SiteEffectsTests
         Assert.True(malla.ContainsSite(P));
         Assert.False(malla.ContainsSite(new PointType(2.5, 0, 0)));
 
+        // P's nearest node is (2,2), site 5.
         var efectos = malla.GetSiteEffects(P, new double[] { 0, 0.75 });
         Assert.Equal(2, efectos.TipoDeSuelo);
-        Assert.Equal(21.15, efectos.GetFTValue(1, 1, 1), 4);
-        Assert.Equal(22.15, efectos.GetFTValue(1, 2, 1), 4);
+        Assert.Equal(51.15, efectos.GetFTValue(1, 1, 1), 4);
+        Assert.Equal(52.15, efectos.GetFTValue(1, 2, 1), 4);
         var rocoso = malla.GetSiteEffects(new PointType(0, 0, 0), new double[] { 0, 0.75 });
         Assert.Equal(1f, rocoso.GetFTValue(1, 2, 1));
 
         Assert.Equal(new[] { 0, 22.1, 22.2 }, malla.GetSpectrum(P, 1, 2), new Tol());
         Assert.Equal(new[] { 0, 1.0, 1.0 }, malla.GetSpectrum(new PointType(0.2, 0.2, 0), 1, 2));
-        Assert.Equal(22.2, malla.GetAmplification(P, 1, 0.2, 0.75), 4);
+        Assert.Equal(52.2, malla.GetAmplification(P, 1, 0.2, 0.75), 4);
         Assert.Equal(1f, malla.GetAmplification(new PointType(0.2, 0.2, 0), 1, 0.2, 0.75));
 
         var g = malla.GetGrid(1, 1, 0.75);
@@ -103,6 +104,49 @@ public class SiteEffectsTests
         Assert.Equal(61.2, g.Zhi, 4);
         Assert.Equal(11.2, g.Zlo, 4);
         malla.Close();
+        Directory.Delete(dir, true);
+    }
+
+    // Issue 13: a 4x3 grid, 2 types, 2 levels, 3 periods, Ts stored as Double and read by a new object.
+    // Type 1 factor = 1000*site + 10*level + period index; type 2 is a flat 3.
+    [Fact]
+    public void SiteEffectsGridEndsAndNearestNode()
+    {
+        string dir = Path.Combine(Path.GetTempPath(), "wse" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(dir);
+        string b = Path.Combine(dir, "efectos");
+        double[] acel = { 0, 0.1, 0.3 }, per = { 0, 0.2, 0.5, 1.0 };
+        var ts = new ModGRN(Enumeraciones.TipoVariable.TipoDouble, 4, 3, 0, 3, 0, 2, 0.8, 0.8);
+        var malla = new MallaEfectosSitioSismo();
+        malla.OpenCreate(b, 2, acel, per);
+        for (int s = 1; s <= 12; s++)
+        {
+            ts.SetZValue((s - 1) % 4 + 1, (s - 1) / 4 + 1, 0.8);
+            var ft = new FTSitioSismo(2, acel, per);
+            for (int n = 1; n <= 2; n++)
+                for (int p = 1; p <= 3; p++)
+                {
+                    ft.SetFTValue(1, n, p, 1000 * s + 10 * n + p);
+                    ft.SetFTValue(2, n, p, 3);
+                }
+            malla.AddEfectosPunto(ft);
+        }
+        ts.WriteGRNToFile(b + ".grd");
+        malla.Close();
+
+        var leida = new MallaEfectosSitioSismo();
+        Assert.Empty(leida.OpenRead(b));
+        var nodo43 = new PointType(3, 2, 0);
+        Assert.Equal(0.8, leida.GetTs(nodo43), 6);
+        Assert.Equal(12011f, leida.GetFTValue(nodo43, 1, 1, 1));
+        Assert.Equal(12023f, leida.GetAmplification(nodo43, 1, 0.5, 2.0));
+        Assert.Equal(12021f, leida.GetAmplification(nodo43, 1, 0.3, 0.1));
+        var efectos = leida.GetSiteEffects(nodo43, new double[] { 0, 0.05, 1.0, 2.0 });
+        Assert.Equal(3f, efectos.GetFTValue(2, 1, 1));
+        Assert.Equal(12010.5, efectos.GetFTValue(1, 1, 1), 3);
+        Assert.Equal(12013f, efectos.GetFTValue(1, 1, 2));
+        Assert.Equal(12025f, efectos.GetFTValue(1, 2, 3));
+        leida.Close();
         Directory.Delete(dir, true);
     }
 
