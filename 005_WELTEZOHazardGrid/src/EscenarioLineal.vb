@@ -194,6 +194,8 @@ Public Class EscenarioLineal
                 ptoInic.x = g.PixToLogX(i)
                 ptoInic.y = g.PixToLogY(j)
                 myValue = GetZValueTriangular(ptoInic, numIntensity, numMoment)
+                ' Points off the mesh (NaN) are left undrawn, as the grid drawings leave points off their grid.
+                If Double.IsNaN(myValue) Then Continue For
                 ' Colours are scaled to this pair's Z range from its header.
                 myColor = colorStr.GetColor(myValue, cabeza.Zhi, cabeza.Zlo)
                 g.BM.SetPixel(i, j, myColor)

@@ -328,9 +328,6 @@ Partial Public Class HazardGridAntiguo
 
             'Se iguala el objeto del sismo paramétrico
             mvarSismoPar.IgualaCon(newHG.mvarSismoPar)
-
-            ' Parametric sets return here without copying ScenarioGrids.
-            Exit Sub
         End If
 
         ' Si los grids no existen salimos
@@ -343,8 +340,8 @@ Partial Public Class HazardGridAntiguo
 
         For i = 1 To nIntensities
             For j = 1 To nScenarios
-                ScenarioGrids(i, j) = New ModGRN(newHG.ScenarioGrids(i, j).Tipo)
-                ScenarioGrids(i, j).IgualaGridHeaderCon(newHG.ScenarioGrids(i, j))
+                ' The loaded grids are shared: ReadScenario builds new ones and never changes them.
+                ScenarioGrids(i, j) = newHG.ScenarioGrids(i, j)
             Next j
         Next i
 
@@ -876,6 +873,19 @@ Partial Public Class HazardGridAntiguo
                     'Poner linea gruesa
                     tipoMalla = 2
                 End If
+                'Cada valor se dibuja de su punto a los puntos medios con sus vecinos, en la escala de los valores (renglón 3)
+                Dim k As Integer, xm As Double, ym As Double, Zmin As Double = 1.0E+20, Zmax As Double = -1.0E+20
+                If grafWELTEZO.BM Is Nothing Then grafWELTEZO.BM = New Drawing.Bitmap(grafWELTEZO.EscalaPixels.Width, grafWELTEZO.EscalaPixels.Height)
+                With ScenarioGrids(numIntensity, numMoment)
+                    For k = 1 To .Nx
+                        Zmin = Math.Min(Zmin, CDbl(.GetZ(k, 3))) : Zmax = Math.Max(Zmax, CDbl(.GetZ(k, 3)))
+                    Next
+                    For k = 1 To .Nx - 1
+                        xm = (.GetZ(k, 1) + .GetZ(k + 1, 1)) / 2 : ym = (.GetZ(k, 2) + .GetZ(k + 1, 2)) / 2
+                        grafWELTEZO.DibujaLinea(.GetZ(k, 1), .GetZ(k, 2), xm, ym, ColorStructure.DefaultStructure().GetColor(.GetZ(k, 3), Zmax, Zmin), If(tipoMalla = 1, 1, 3), Drawing.Drawing2D.DashStyle.Solid)
+                        grafWELTEZO.DibujaLinea(xm, ym, .GetZ(k + 1, 1), .GetZ(k + 1, 2), ColorStructure.DefaultStructure().GetColor(.GetZ(k + 1, 3), Zmax, Zmin), If(tipoMalla = 1, 1, 3), Drawing.Drawing2D.DashStyle.Solid)
+                    Next
+                End With
         End Select
     End Sub
 

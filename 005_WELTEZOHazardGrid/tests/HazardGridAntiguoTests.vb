@@ -144,4 +144,52 @@ Public Class HazardGridAntiguoTests
         Assert.Equal(5.0, r.CurrentScenarioHeader(1, 1).Zhi)
         Assert.Equal(3.6, r.GetZValueTriangular(New PointType(0.8, 1.4, 0), 1, 1), 9)
     End Sub
+
+    ' Issue 14: a linear file drawn along its points in the ramp's colour for their values (0, 60 and
+    ' 100 at -100, -99.5 and -99), a cross-section scenario drawn in a view wider than its mesh, and
+    ' copies by IgualaCon of a file with a loaded scenario, linear (as normal files) and parametric.
+    <Fact>
+    Public Sub LinealDibujadoYCopiasDeEscenarioCargado()
+        Dim dir As String = Carpeta()
+        Dim hg As New HazardGridAntiguo
+        hg.OpenWriteLineal(Path.Combine(dir, "lineal.hg"), TipoVariable.TipoSingle, TipoAmenaza.Viento, TipoDistribucion.LogNormal, 1, 1, 1, {0, 0.01}, {"", "L"}, New MetadatosCAPRA.MetaDatosCAPRA)
+        Dim g As New ModGRN(TipoVariable.TipoSingle, 3, 3, -100, -99, 19, 20, 0, 0)
+        For k As Integer = 1 To 3
+            g.SetZValue(k, 1, -100.5 + 0.5 * k) : g.SetZValue(k, 2, 19.5) : g.SetZValue(k, 3, {0, 60, 100}(k - 1))
+        Next
+        hg.AddGRN(g) : hg.Close()
+        Dim r As New HazardGridAntiguo
+        r.OpenRead(Path.Combine(dir, "lineal.hg"))
+        ' 20 pixels a degree: the points fall on pixels 10, 20 and 30 of row 10, each value drawn to the midpoints.
+        Dim gr As New GraficaWELTEZO(New BoundingBox(-100.5, -98.5, 19, 20), 40, 20, Drawing.Color.White, Nothing)
+        r.DrawBitMap(gr, 1, 1, 1)
+        Dim ce As ColorStructure = ColorStructure.DefaultStructure()
+        ' Drawing on a transparent bitmap may round each channel by one.
+        For Each p() As Integer In {New Integer() {12, 0}, New Integer() {18, 60}, New Integer() {23, 60}, New Integer() {28, 100}}
+            Dim esperado As Drawing.Color = ce.GetColor(p(1), 100, 0), hay As Drawing.Color = gr.BM.GetPixel(p(0), 10)
+            Assert.InRange(Math.Abs(CInt(esperado.R) - hay.R) + Math.Abs(CInt(esperado.G) - hay.G) + Math.Abs(CInt(esperado.B) - hay.B) + Math.Abs(CInt(esperado.A) - hay.A), 0, 4)
+        Next
+
+        ' Two sections of two points; pixels off the unit square are left undrawn.
+        Dim Z(4, 1, 1) As Double
+        Z(4, 1, 1) = 1
+        Dim e As New EscenarioLineal({0, 0, 0, 1, 1}, {0, 0, 1, 0, 1}, Z, 2, 0.05, "S")
+        Dim gl As New GraficaWELTEZO(New BoundingBox(-1, 2, -1, 2), 30, 30, Drawing.Color.White, Nothing)
+        e.DrawBitMap(gl, 1, 1, ce)
+        Assert.Equal(0, gl.BM.GetPixel(2, 2).A)
+        Assert.Equal(200, gl.BM.GetPixel(13, 17).A)
+
+        Dim c As New HazardGridAntiguo
+        c.IgualaCon(r)
+        Assert.Equal(60.0, c.GetIntensidad(1, 1, 1, New PointType(-99.45, 19.5, 0), Nothing))
+        hg = New HazardGridAntiguo
+        hg.OpenWriteParametrico(Path.Combine(dir, "param.hg"), TipoVariable.TipoDouble, TipoAmenaza.Sismo, TipoDistribucion.LogNormal, 1, 2, {0, 0.01}, {"", "M7"}, Modelos(), {0, 0.0}, New MetadatosCAPRA.MetaDatosCAPRA)
+        hg.AddSismoParFromCRISIS(Cabeza(), 7, Foco(), Origen, New RegionSismo With {.Npolate = 0, .Imo = {1}, .TipoFuente = Enumerations.TipoSource.Puntual})
+        hg.Close()
+        r.OpenRead(Path.Combine(dir, "param.hg"))
+        Dim pga As Double = r.GetIntensidad(1, 1, 1, Origen, Nothing)
+        c.IgualaCon(r)
+        Assert.Equal(pga, c.GetIntensidad(1, 1, 1, Origen, Nothing))
+        r.Close()
+    End Sub
 End Class
