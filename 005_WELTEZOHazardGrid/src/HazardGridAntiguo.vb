@@ -875,6 +875,8 @@ Partial Public Class HazardGridAntiguo
                 End If
                 'Cada valor se dibuja de su punto a los puntos medios con sus vecinos, en la escala de los valores (renglón 3)
                 Dim k As Integer, xm As Double, ym As Double, Zmin As Double = 1.0E+20, Zmax As Double = -1.0E+20
+                Dim grosor As Integer = If(tipoMalla = 1, 1, 3)
+                Dim colorStr As ColorStructure = ColorStructure.DefaultStructure()
                 If grafWELTEZO.BM Is Nothing Then grafWELTEZO.BM = New Drawing.Bitmap(grafWELTEZO.EscalaPixels.Width, grafWELTEZO.EscalaPixels.Height)
                 With ScenarioGrids(numIntensity, numMoment)
                     For k = 1 To .Nx
@@ -882,8 +884,8 @@ Partial Public Class HazardGridAntiguo
                     Next
                     For k = 1 To .Nx - 1
                         xm = (.GetZ(k, 1) + .GetZ(k + 1, 1)) / 2 : ym = (.GetZ(k, 2) + .GetZ(k + 1, 2)) / 2
-                        grafWELTEZO.DibujaLinea(.GetZ(k, 1), .GetZ(k, 2), xm, ym, ColorStructure.DefaultStructure().GetColor(.GetZ(k, 3), Zmax, Zmin), If(tipoMalla = 1, 1, 3), Drawing.Drawing2D.DashStyle.Solid)
-                        grafWELTEZO.DibujaLinea(xm, ym, .GetZ(k + 1, 1), .GetZ(k + 1, 2), ColorStructure.DefaultStructure().GetColor(.GetZ(k + 1, 3), Zmax, Zmin), If(tipoMalla = 1, 1, 3), Drawing.Drawing2D.DashStyle.Solid)
+                        grafWELTEZO.DibujaLinea(.GetZ(k, 1), .GetZ(k, 2), xm, ym, colorStr.GetColor(.GetZ(k, 3), Zmax, Zmin), grosor, Drawing.Drawing2D.DashStyle.Solid)
+                        grafWELTEZO.DibujaLinea(xm, ym, .GetZ(k + 1, 1), .GetZ(k + 1, 2), colorStr.GetColor(.GetZ(k + 1, 3), Zmax, Zmin), grosor, Drawing.Drawing2D.DashStyle.Solid)
                     Next
                 End With
         End Select
