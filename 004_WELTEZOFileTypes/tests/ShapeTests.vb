@@ -6,6 +6,20 @@ Public Class ShapeTests
         Next
     End Sub
 
+    ''' <summary>A point shapefile in a fresh folder, one record (x, y, V) per point; returns its base name.</summary>
+    Private Shared Function Puntos(ByVal puntosXYV As Double()()) As String
+        Dim base As String = Path.Combine(Nueva(), "puntos")
+        Dim s As New Shape
+        s.OpenCreate(base, TiposShape.Point, {Nothing, New DBFFieldDescriptor("V", "N"c, 8, 0)})
+        For Each p As Double() In puntosXYV
+            Dim r As New ShapeRecord(TiposShape.Point)
+            r.AddPoint(New PointType(p(0), p(1), 0))
+            s.AddRecord(s.CreateDBFRecord(32, {Nothing, p(2)}, 1), r)
+        Next
+        s.Close()
+        Return base
+    End Function
+
     ''' <summary>Record 1: square 0..10 with a hole 4..6, "A", 3. Record 2: square 20..30 x 0..10, "B", 7.</summary>
     Private Shared Function Zonas() As String
         Dim base As String = Path.Combine(Nueva(), "zonas")
@@ -107,15 +121,7 @@ Public Class ShapeTests
         Assert.Equal("B", Trim(s.SacaAtributoPoligonosOrdenados(New PointType(25, 5, 0), {0, 2, 1})(1)))
         s.Close()
 
-        Dim base As String = Path.Combine(Nueva(), "puntos")
-        s = New Shape
-        s.OpenCreate(base, TiposShape.Point, {Nothing, New DBFFieldDescriptor("V", "N"c, 8, 0)})
-        For Each p As Double() In {New Double() {0, 0, 210002}, New Double() {3, 2, 30}}
-            Dim r As New ShapeRecord(TiposShape.Point)
-            r.AddPoint(New PointType(p(0), p(1), 0))
-            s.AddRecord(s.CreateDBFRecord(32, {Nothing, p(2)}, 1), r)
-        Next
-        s.Close()
+        Dim base As String = Puntos({New Double() {0, 0, 210002}, New Double() {3, 2, 30}})
         Assert.True(s.OpenRead(base))
         Dim m As MapaBIL = s.Rasteriza(base & "R", 1, 1, "V", "SUMA", 1)
         s.Close()
@@ -134,15 +140,8 @@ Public Class ShapeTests
     ' J16: points to a BIL, summed and averaged per cell.
     <Fact>
     Public Sub RasterizaPoints()
-        Dim base As String = Path.Combine(Nueva(), "puntos")
+        Dim base As String = Puntos({New Double() {0, 0, 4}, New Double() {0.2, 0.1, 6}, New Double() {3, 2, 10}})
         Dim s As New Shape
-        s.OpenCreate(base, TiposShape.Point, {Nothing, New DBFFieldDescriptor("V", "N"c, 8, 0)})
-        For Each p As Double() In {New Double() {0, 0, 4}, New Double() {0.2, 0.1, 6}, New Double() {3, 2, 10}}
-            Dim r As New ShapeRecord(TiposShape.Point)
-            r.AddPoint(New PointType(p(0), p(1), 0))
-            s.AddRecord(s.CreateDBFRecord(32, {Nothing, p(2)}, 1), r)
-        Next
-        s.Close()
         Assert.True(s.OpenRead(base))
         Dim suma As MapaBIL = s.Rasteriza(base & "S", 1, 1, "V", "suma", 1)
         Dim media As MapaBIL = s.Rasteriza(base & "P", 1, 1, "V", "PROMEDIO", 1)
