@@ -219,8 +219,8 @@ Public Structure Ciclon
         ' hours. For example, advisories 6 h apart at longitude -90 and -93 give a step of -0.5
         ' and points -90, -90.5 ... -92.5. The next gap starts at -93.
         For m = 1 To Cabeza.NumMed - 1
-            Fecha1 = Aviso(m).Fecha
-            Fecha2 = Aviso(m + 1).Fecha
+            Fecha1 = Aviso(m).Fecha + Aviso(m).Hora.TimeOfDay
+            Fecha2 = Aviso(m + 1).Fecha + Aviso(m + 1).Hora.TimeOfDay
             Duracion = DateDiff(DateInterval.Hour, Fecha1, Fecha2)
             ' The minimum of 1 keeps zero or negative gaps from dividing by zero and still emits
             ' the first advisory.
@@ -240,9 +240,11 @@ Public Structure Ciclon
                 avisosNormalizados.Add(x)
             Next
         Next
-        ' The last advisory is appended as stored, with no pressure cap. The returned list is
-        ' 0-based, unlike Aviso.
-        avisosNormalizados.Add(Aviso(Cabeza.NumMed))
+        ' The last advisory is appended with no pressure cap, its Fecha carrying the time of day
+        ' of its Hora like the hourly points. The returned list is 0-based, unlike Aviso.
+        Dim ultimo As DATOS_AVISO = Aviso(Cabeza.NumMed)
+        ultimo.Fecha = ultimo.Fecha + ultimo.Hora.TimeOfDay
+        avisosNormalizados.Add(ultimo)
         Return avisosNormalizados
     End Function
     Public Shared Function CargaHuracanes(ByVal ArchivoHuracanes As String) As Ciclon()

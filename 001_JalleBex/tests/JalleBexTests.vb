@@ -5,7 +5,7 @@ Imports Xunit
 
 ''' <summary>
 ''' One class, so the tests run one after another (the VB file numbers are shared). Input: storms
-''' with advisories every 24 h at midnight, a coast near longitude -92 with sea to the east, and a
+''' with advisories every 24 h at midnight (one 6 h apart), a coast near longitude -92 with sea to the east, and a
 ''' topography with sea, a low coastal plain and high ground west of -94.5.
 ''' </summary>
 Public Class JalleBexTests
@@ -123,6 +123,26 @@ Public Class JalleBexTests
         Dim U As Ciclon = H.Perturba_Trayectoria(0.5, 0)
         Assert.InRange(U.Aviso(1).Longitud, -89 - 0.87, -89 + 0.87)
         Assert.Equal(H.Aviso(3).Presion, U.Aviso(3).Presion)
+    End Sub
+
+    <Fact>
+    Public Sub TrayectoriaHorariaYSimulacionConAvisosDelMismoDia()
+        ' Advisories 6 h apart: 00, 06, 12 and 18 h on the first day, 00 and 06 h on the next.
+        Dim H As Ciclon = Huracan("Seis", #9/1/2001#, -89, 19, 960, 180, -89.5, 19, 955, 190, -90, 19, 950, 200, -90.5, 19, 955, 190, -91, 19, 960, 180, -91.5, 19, 970, 150)
+        For m As Integer = 1 To 6
+            H.Aviso(m).Fecha = #9/1/2001#.AddDays((m - 1) \ 4) : H.Aviso(m).Hora = Date.FromOADate(((m - 1) Mod 4) / 4)
+        Next
+        Dim T As ArrayList = Trayectoria(H, 1, 0)
+        Assert.Equal(31, T.Count)
+        For k As Integer = 1 To 30
+            Assert.Equal(CType(T(k - 1), DATOS_AVISO).Fecha.AddHours(1), CType(T(k), DATOS_AVISO).Fecha)
+        Next
+        Dim Cabeza As GridHeader = Malla(H, 0.5), Topografia As ModTopo = Topo()
+        Dim Viento, Lluvia, Marea As Single(,)
+        SimulaTrayectoria(T, H.Cabeza, Cabeza, Alturas(Cabeza, Topografia), Topografia, Costa(), 0, Viento, Lluvia, Marea)
+        For Each v As Single In Viento
+            Assert.False(Single.IsNaN(v) OrElse Single.IsInfinity(v))
+        Next
     End Sub
 
     <Fact>

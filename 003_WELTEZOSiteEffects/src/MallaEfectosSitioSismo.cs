@@ -387,7 +387,7 @@ namespace WELTEZO.SiteEffects
 
             double[] mvarSpectrum = new double[NumPeriodos + 1];
 
-            Indices = PeriodoFundamental.SacaIndices(Site, TipoInterpolacion.BiCuadratic);
+            Indices = PeriodoFundamental.SacaIndices(Site, TipoInterpolacion.Closest);
 
             if (Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(PeriodoFundamental.GetZ(Indices.X, Indices.Y)) <= 0)
             {
