@@ -139,9 +139,10 @@ public class SiteEffectsTests
         var nodo43 = new PointType(3, 2, 0);
         Assert.Equal(0.8, leida.GetTs(nodo43), 6);
         Assert.Equal(12011f, leida.GetFTValue(nodo43, 1, 1, 1));
-        Assert.Equal(new[] { 0, 12021.0, 12022.0, 12023.0 }, leida.GetSpectrum(nodo43, 1, 2));
+        double[] espectro = leida.GetSpectrum(nodo43, 1, 2);
+        Assert.Equal(new[] { 0, 12021.0, 12022.0, 12023.0 }, espectro);
         for (int p = 1; p <= 3; p++)
-            Assert.Equal(leida.GetFTValue(nodo43, 1, 2, p), leida.GetSpectrum(nodo43, 1, 2)[p]);
+            Assert.Equal(leida.GetFTValue(nodo43, 1, 2, p), espectro[p]);
         Assert.Equal(12023f, leida.GetAmplification(nodo43, 1, 0.5, 2.0));
         Assert.Equal(12021f, leida.GetAmplification(nodo43, 1, 0.3, 0.1));
         var efectos = leida.GetSiteEffects(nodo43, new double[] { 0, 0.05, 1.0, 2.0 });
