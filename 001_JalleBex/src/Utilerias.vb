@@ -122,7 +122,7 @@ Friend Module modElevMarea
 
 
                         '... Distancia punto por punto
-                        k = UBound(amaxSuma) - 1
+                        k = UBound(amaxSuma)
                         MinDist = 1.0E+50
                         r = 0
                         For h = 1 To k
@@ -258,32 +258,36 @@ Public Structure Ciclon
 
         ArchEncHuracanes = FreeFile()
         FileOpen(ArchEncHuracanes, ArchivoHuracanes & ".Enc", OpenMode.Binary)
-        FileGet(ArchEncHuracanes, Enc_Archivo)
-        ' Storms are stored at 1..Numero_Datos; index 0 is left default.
-        Dim Huracan(Enc_Archivo.Numero_Datos) As Ciclon
+        Try
+            FileGet(ArchEncHuracanes, Enc_Archivo)
+            ' Storms are stored at 1..Numero_Datos; index 0 is left default.
+            Dim Huracan(Enc_Archivo.Numero_Datos) As Ciclon
 
-        ArchMedHuracanes = FreeFile()
-        FileOpen(ArchMedHuracanes, ArchivoHuracanes & ".Med", OpenMode.Binary)
-        FileGet(ArchMedHuracanes, EncHuracan, 1)
+            ArchMedHuracanes = FreeFile()
+            FileOpen(ArchMedHuracanes, ArchivoHuracanes & ".Med", OpenMode.Binary)
+            FileGet(ArchMedHuracanes, EncHuracan, 1)
 
-        For i = 1 To Enc_Archivo.Numero_Datos
-            ' Storm headers in .Enc are read sequentially right after the file header.
-            FileGet(ArchEncHuracanes, Cabeza)
-            Huracan(i).Cabeza = Cabeza
-            Huracan(i).Initialize(Cabeza.NumMed + 1)
-            Pos = Cabeza.ByteInicio
-            For j = 1 To Cabeza.NumMed
-                ' Each record is read at an explicit byte position, and Len(Datos) is the stride.
-                ' The .Med layout therefore must match DATOS_AVISO field order and types exactly.
-                FileGet(ArchMedHuracanes, Datos, Pos)
-                Pos = Pos + Len(Datos)
-                Huracan(i).Aviso(j) = Datos
+            For i = 1 To Enc_Archivo.Numero_Datos
+                ' Storm headers in .Enc are read sequentially right after the file header.
+                FileGet(ArchEncHuracanes, Cabeza)
+                Huracan(i).Cabeza = Cabeza
+                Huracan(i).Initialize(Cabeza.NumMed + 1)
+                Pos = Cabeza.ByteInicio
+                For j = 1 To Cabeza.NumMed
+                    ' Each record is read at an explicit byte position, and Len(Datos) is the stride.
+                    ' The .Med layout therefore must match DATOS_AVISO field order and types exactly.
+                    FileGet(ArchMedHuracanes, Datos, Pos)
+                    Pos = Pos + Len(Datos)
+                    Huracan(i).Aviso(j) = Datos
+                Next
             Next
-        Next
 
-        FileClose(ArchEncHuracanes)
-        FileClose(ArchMedHuracanes)
-        Return Huracan
+            Return Huracan
+        Finally
+            ' A missing or short file still closes the files already opened.
+            FileClose(ArchEncHuracanes)
+            FileClose(ArchMedHuracanes)
+        End Try
     End Function
     Public Function Perturba_Trayectoria(ByVal IntPert As Single, ByVal TipoDist As Single) As Ciclon
         Dim i As Long
@@ -334,17 +338,17 @@ Public Structure Ciclon
         ArchTrayCiclon = FreeFile()
         FileOpen(ArchTrayCiclon, NomArch, OpenMode.Output)
 
-        ' Advisory rows are written first, and the summary and column-title line come after them.
-        For i = 1 To Cabeza.NumMed
-            PrintLine(ArchTrayCiclon, Aviso(i).Longitud & vbTab & Aviso(i).Latitud & vbTab & Aviso(i).Presion & vbTab & Aviso(i).Velocidad & vbTab & Aviso(i).Fecha & vbTab & Aviso(i).Hora)
-        Next
+        ' The summary and the column-title line come first, then the advisory rows.
         PrintLine(ArchTrayCiclon, "Nombre del Huracán: " & Cabeza.Nombre)
         PrintLine(ArchTrayCiclon, "Fecha: " & Cabeza.Fecha)
         PrintLine(ArchTrayCiclon, "Número de Avisos: " & Cabeza.NumMed)
         PrintLine(ArchTrayCiclon, "Velocidad Máxima (km/h): " & Cabeza.VelMax)
         PrintLine(ArchTrayCiclon, "Aviso de velocidad Máxima: " & Cabeza.NumMedMax)
         PrintLine(ArchTrayCiclon, " ")
-        PrintLine(ArchTrayCiclon, "Fecha" & vbTab & "Hora" & vbTab & "Longitud" & vbTab & "Latitud" & vbTab & "Presion (mb)" & vbTab & "Velocidad (km/h)")
+        PrintLine(ArchTrayCiclon, "Longitud" & vbTab & "Latitud" & vbTab & "Presion (mb)" & vbTab & "Velocidad (km/h)" & vbTab & "Fecha" & vbTab & "Hora")
+        For i = 1 To Cabeza.NumMed
+            PrintLine(ArchTrayCiclon, Aviso(i).Longitud & vbTab & Aviso(i).Latitud & vbTab & Aviso(i).Presion & vbTab & Aviso(i).Velocidad & vbTab & Aviso(i).Fecha & vbTab & Aviso(i).Hora)
+        Next
         FileClose(ArchTrayCiclon)
     End Sub
     Private Function Perturba_valor(ByVal X As Single, ByVal sigma As Single, Optional ByVal TipoDistribucion As Long = 0) As Single

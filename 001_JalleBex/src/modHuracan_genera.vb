@@ -245,9 +245,9 @@ Public Module modHuracan_genera
         'Declaración de constantes
         Dim pB As Single, Gravedad As Single, P0 As Double
         Dim PresTraslacion As Single, dpCalc As Single, Rm As Single
-        Dim HitaInundacion As Single, HitaCalc As Single, TemHita As Single
-        Dim VelCalc As Single, VelMax As Single, FuncHita As Single
-        Dim DerHitaSobreAlturaHita As Single
+        Dim HitaInundacion As Single, HitaCalc As Double, TemHita As Double
+        Dim VelCalc As Single, VelMax As Single, FuncHita As Double
+        Dim DerHitaSobreAlturaHita As Double
         '*******************************************************
         'fin de la declaración de constantes
         P0 = 1013 : pB = 0.000009
@@ -283,8 +283,9 @@ Public Module modHuracan_genera
             'inicial
             HitaCalc = (P0 - dpCalc) / 100
             ' Newton–Raphson solves η = Δp/100 + pB·V²·Rm·ln(D/η) / (g(D − η)), starting from the
-            ' pressure term. Each iterate must stay between 0 and the depth, or the log and the
-            ' divisor fail.
+            ' pressure term. The iterates rise to the root, which may lie past the depth (there the
+            ' log and the divisor are both negative); they are Double, since in Single the terms of
+            ' the derivative cancel near the depth and the steps go astray.
             Do 'Iteración
                 'Calcula la función y su derivada
                 FuncHita = (P0 - dpCalc) / 100 + pB * VelMax ^ 2 * Rm * Math.Log(BatiOjo / HitaCalc) / (Gravedad * (BatiOjo - HitaCalc)) - HitaCalc
@@ -294,8 +295,8 @@ Public Module modHuracan_genera
                 DerHitaSobreAlturaHita = DerHitaSobreAlturaHita - (pB * VelMax ^ 2 * Rm / (Gravedad * (BatiOjo - HitaCalc) * HitaCalc))
                 DerHitaSobreAlturaHita = DerHitaSobreAlturaHita - 1
                 TemHita = HitaCalc - FuncHita / DerHitaSobreAlturaHita
-                ' Iteration stops when two successive values agree to two decimals.
-                If Math.Round(HitaCalc, 2) = Math.Round(TemHita, 2) Then Exit Do
+                ' Iteration stops when two successive values differ by less than 0.005.
+                If Math.Abs(HitaCalc - TemHita) < 0.005 Then Exit Do
                 HitaCalc = TemHita
             Loop
             HitaInundacion = TemHita

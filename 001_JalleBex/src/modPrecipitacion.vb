@@ -61,8 +61,10 @@ Module modPrecipitacion
         If H >= 0 Then
             ' Height H = 0 gives 2.0, H = 1000 gives 1.30, and high ground approaches 0.9.
             AtRelieve = 0.9 + 1.1 * Math.Exp(-((H / 1000) ^ 2))
-        Else
-            AtRelieve = 2 * AtRelieve
+        ElseIf H < 0 Then
+            ' Ground below sea level takes the factor of sea level, 2.0. With no height (NaN) the
+            ' factor stays 0 and so does the rain.
+            AtRelieve = 2
         End If
         'calcula la precipitacion
         Calcula_Lluvia = FactTri * 6 * FRelie * AtRelieve

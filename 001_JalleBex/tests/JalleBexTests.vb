@@ -104,8 +104,8 @@ Public Class JalleBexTests
         Assert.DoesNotContain(Revision, Function(l) l.StartsWith("Huracán#: 1"))
         Assert.Equal(995.0F, H(2).Aviso(2).Presion)
         Dim Tray() As String = IO.File.ReadAllLines(IO.Path.Combine(Carpeta, "Trayectoria1.txt"))
-        Assert.StartsWith("-91" & vbTab & "19" & vbTab & "950" & vbTab & "200", Tray(1))
-        Assert.Equal("Número de Avisos: 3", Tray(5))
+        Assert.StartsWith("-91" & vbTab & "19" & vbTab & "950" & vbTab & "200", Tray(8))
+        Assert.Equal("Número de Avisos: 3", Tray(2))
     End Sub
 
     <Fact>
@@ -155,7 +155,7 @@ Public Class JalleBexTests
         Assert.InRange(Viento(11, 7), 100, 300)
         Assert.InRange(Viento(11, 1), 1, Viento(11, 7) / 2)
         Assert.True(Lluvia(9, 7) > Lluvia(4, 7) AndAlso Lluvia(4, 7) > 0)
-        Assert.Equal(0, Lluvia(13, 7))
+        Assert.True(Lluvia(13, 7) > 0)
         Assert.Equal(0, Lluvia(1, 7))
         ' Surge at coast points 2..60 only. At the landfall (point 31, latitude 19) the wind blows
         ' along the coast; about 1.2 degrees to either side it blows onshore and the surge peaks.
@@ -254,6 +254,32 @@ Public Class JalleBexTests
     Public Sub CalculaMareaCeroConPresion1013()
         Assert.Equal(0, Calcula_Marea(1013, 80, 150, 1, 100))
         Assert.True(Calcula_Marea(950, 80, 150, 1, 100) > 0)
+    End Sub
+
+    <Fact>
+    Public Sub ElevacionesMareaLeeElUltimoPuntoDePico()
+        ' The coast node (9, 7), -92, 19 at height 0, lies on the last of three peak points.
+        Dim Cabeza As GridHeader = Malla(Uno(), 0.5), Calc(Cabeza.Nx, Cabeza.Ny) As Boolean, E, D As Single(,)
+        Dim Picos() As PointType = {Nothing, New PointType(-92, 16, 1), New PointType(-92, 17.5, 1), New PointType(-92, 19, 2.5)}
+        Calc(9, 7) = True
+        elevacionesMarea(Calc, Cabeza, E, D, Nothing, Topo(), Picos, Picos, 0, 0, 0, 0)
+        Assert.Equal(2.5, E(9, 7))
+    End Sub
+
+    <Fact>
+    Public Sub CalculaMareaConVientoFuerteEnAguaProfundaTermina()
+        ' 320 km/h at 190 km from a 910 mb eye over 115 m: the root, 21.795, lies on a rounding step.
+        Dim T As Threading.Tasks.Task(Of Single) = Threading.Tasks.Task.Run(Function() Calcula_Marea(910, 190, 320, 1, 115))
+        Assert.True(T.Wait(10000))
+        Assert.InRange(T.Result, 21.79, 21.8)
+        ' 190 km/h at 490 km over 33 m: the root, 34.18, lies past the depth.
+        Assert.InRange(Calcula_Marea(950, 490, 190, 1, 33), 34.17, 34.19)
+    End Sub
+
+    <Fact>
+    Public Sub CalculaLluviaBajoElNivelDelMarConElFactorDelNivelDelMar()
+        Assert.True(Calcula_Lluvia(100, 0, 150, 0) > 0)
+        Assert.Equal(Calcula_Lluvia(100, 0, 150, 0), Calcula_Lluvia(100, -20, 150, 0))
     End Sub
 
     <Fact>
