@@ -312,55 +312,57 @@ End Enum
         fs = New FileStream(Archivo, FileMode.Open, FileAccess.Read, FileShare.None)
         bw = New BinaryReader(fs)
 
-        'Lee encabezados
-        NPol = bw.ReadInt32()
+        Try
+            'Lee encabezados
+            NPol = bw.ReadInt32()
 
-        ReDim ApuntadoresDePolis(0 To NPol)
+            ReDim ApuntadoresDePolis(0 To NPol)
 
-        'Neceamos saber si el polígono es válido
-        If (Kpol <= 0 Or Kpol > NPol) Then
+            'Neceamos saber si el polígono es válido
+            If (Kpol <= 0 Or Kpol > NPol) Then
+                fs.Close()
+                fs.Dispose()
+                bw.Close()
+                Return 0
+            End If
+
+            Me.Clear()
+
+            'lee apuntadores
+            For i = 1 To NPol
+                ApuntadoresDePolis(i) = bw.ReadInt32()
+            Next i
+
+            'Apúntale el polígono requerido a leer del archivo
+            fs.Position = ApuntadoresDePolis(Kpol) - 1
+            MaxVer = bw.ReadInt32()
+
+            'Lee información del polígono
+            mvarNombrePol = ""
+            Nom = bw.ReadChars(20)
+            For i = 0 To 19
+                mvarNombrePol = mvarNombrePol & Nom(i)
+            Next i
+            mvarAtributo = bw.ReadInt32()
+            ' The stored bounds are read only to move past them.
+            minx = bw.ReadSingle()
+            maxx = bw.ReadSingle()
+            miny = bw.ReadSingle()
+            maxy = bw.ReadSingle()
+
+            ReDim mvarVertice(MaxVer)
+
+            'Leemos los vértices
+            For i = 1 To MaxVer
+                xtmp = bw.ReadSingle()
+                ytmp = bw.ReadSingle()
+                mvarVertice(i) = New PointType(xtmp, ytmp, 0)
+            Next i
+        Finally
             fs.Close()
-            fs.Dispose()
             bw.Close()
-            Return 0
-        End If
-
-        Me.Clear()
-
-        'lee apuntadores
-        For i = 1 To NPol
-            ApuntadoresDePolis(i) = bw.ReadInt32()
-        Next i
-
-        'Apúntale el polígono requerido a leer del archivo
-        fs.Position = ApuntadoresDePolis(Kpol) - 1
-        MaxVer = bw.ReadInt32()
-
-        'Lee información del polígono
-        mvarNombrePol = ""
-        Nom = bw.ReadChars(20)
-        For i = 0 To 19
-            mvarNombrePol = mvarNombrePol & Nom(i)
-        Next i
-        mvarAtributo = bw.ReadInt32()
-        ' The stored bounds are read only to move past them.
-        minx = bw.ReadSingle()
-        maxx = bw.ReadSingle()
-        miny = bw.ReadSingle()
-        maxy = bw.ReadSingle()
-
-        ReDim mvarVertice(MaxVer)
-
-        'Leemos los vértices
-        For i = 1 To MaxVer
-            xtmp = bw.ReadSingle()
-            ytmp = bw.ReadSingle()
-            mvarVertice(i) = New PointType(xtmp, ytmp, 0)
-        Next i
-
-        fs.Close()
-        bw.Close()
-        fs.Dispose()
+            fs.Dispose()
+        End Try
 
         Return (MaxVer)
 
@@ -379,13 +381,15 @@ End Enum
         fs = New FileStream(Archivo, FileMode.Open, FileAccess.Read, FileShare.None)
         bw = New BinaryReader(fs)
 
-        'Lee encabezados
-        NPol = bw.ReadInt32()
-
-        ' The header stream must be closed here, because each polygon read below reopens the file
-        ' with FileShare.None.
-        fs.Close()
-        bw.Close()
+        Try
+            'Lee encabezados
+            NPol = bw.ReadInt32()
+        Finally
+            ' The header stream must be closed here, because each polygon read below reopens the
+            ' file with FileShare.None.
+            fs.Close()
+            bw.Close()
+        End Try
 
         ReDim Pol(0 To NPol)
 
@@ -414,24 +418,26 @@ End Enum
         ReDim Polis(0)
 
         FileOpen(kbna, Archivo, OpenMode.Input)
-        While Not (EOF(1))
-            MaxPol += 1
-            Input(kbna, an) : Input(kbna, ap) : Input(kbna, Vertices)
-            ReDim Preserve Polis(MaxPol)
-            Polis(MaxPol) = New Poligono(0)
-            ReDim Polis(MaxPol).mvarVertice(Vertices)
-            Polis(MaxPol).mvarNombrePol = an
-            Polis(MaxPol).PonAtributo(CInt(ap))
-            xmin = 1.0E+20 : ymin = 1.0E+20
-            xmax = -1.0E+20 : ymax = -1.0E+20
-            For i = 1 To Vertices
-                Input(kbna, xp) : Input(kbna, yp)
-                Polis(MaxPol).mvarVertice(i) = _
-                     New PointType(CDbl(xp), CDbl(yp), 0)
-            Next i
-        End While
-
-        FileClose(kbna)
+        Try
+            While Not (EOF(kbna))
+                MaxPol += 1
+                Input(kbna, an) : Input(kbna, ap) : Input(kbna, Vertices)
+                ReDim Preserve Polis(MaxPol)
+                Polis(MaxPol) = New Poligono(0)
+                ReDim Polis(MaxPol).mvarVertice(Vertices)
+                Polis(MaxPol).mvarNombrePol = an
+                Polis(MaxPol).PonAtributo(CInt(ap))
+                xmin = 1.0E+20 : ymin = 1.0E+20
+                xmax = -1.0E+20 : ymax = -1.0E+20
+                For i = 1 To Vertices
+                    Input(kbna, xp) : Input(kbna, yp)
+                    Polis(MaxPol).mvarVertice(i) = _
+                         New PointType(CDbl(xp), CDbl(yp), 0)
+                Next i
+            End While
+        Finally
+            FileClose(kbna)
+        End Try
         Return (MaxPol)
 
     End Function

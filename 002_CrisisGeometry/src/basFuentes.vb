@@ -71,8 +71,11 @@ Public Module basFuentes
     End Sub
 
     ' check the Delaunay triangulation
+    ' With SoloTriangulo set, a point bars the triangle only when it lies inside it or on its
+    ' edges, not merely inside its circumcircle.
     Friend Sub Delaunay(ByRef N As Integer, ByRef Ixy() As Short, ByRef xy(,) As Double, _
-                        ByRef j1 As Short, ByRef j2 As Short, ByRef j3 As Short, ByRef idel As Short)
+                        ByRef j1 As Short, ByRef j2 As Short, ByRef j3 As Short, ByRef idel As Short, _
+                        Optional ByVal SoloTriangulo As Boolean = False)
 
         Dim x0 As Double
         Dim y0 As Double
@@ -173,7 +176,11 @@ Public Module basFuentes
                 dely = xy(2, i) - y0
                 dsq = delx * delx + dely * dely
 
-                If dsq < rsq Then GoTo isouttacircum
+                If dsq < rsq And Not SoloTriangulo Then GoTo isouttacircum
+                ' Left of (or on) all three edges of the counter-clockwise triangle j1, j2, j3.
+                If SoloTriangulo And fcx * (xy(2, i) - y1) >= fcy * (xy(1, i) - x) _
+                    And dcx * (xy(2, i) - y2) >= dcy * (xy(1, i) - y) _
+                    And ecx * (xy(2, i) - y3) >= ecy * (xy(1, i) - z) Then GoTo isouttacircum
                 If dsq = rsq Then idel = 2
 jcontinue:
             Next
@@ -197,7 +204,10 @@ isouttacircum:
                           ByRef ixy3(,) As Short)
 
         ' Each pass clips one triangle into column m, so N vertices give N - 2 triangles; 5
-        ' vertices give 3. Ixy is consumed, with its entries zeroed as vertices go.
+        ' vertices give 3. Ixy is consumed, with its entries zeroed as vertices go. The ring must
+        ' run counter-clockwise. When no ear passes the circumcircle test, the first ear holding no
+        ' other vertex is clipped; when there is none either, as a clockwise ring can leave, the
+        ' passes stop, leaving column m and the later ones empty.
         Dim n1 As Integer
         m = 0
 
@@ -206,15 +216,18 @@ isouttacircum:
             ' n1 is passed in parentheses so it goes as a copy, and Delsplit's changes to N leave
             ' the loop counter alone.
             Call Delsplit((n1), Ixy, xy, ixy3, m)
+            ' A clipped vertex leaves Ixy(n1) zeroed.
+            If Ixy(n1) <> 0 Then Call Delsplit((n1), Ixy, xy, ixy3, m, True)
+            If Ixy(n1) <> 0 Then Exit For
         Next
     End Sub
 
     Friend Sub Delsplit(ByRef N As Integer, ByRef Ixy() As Short, ByRef xy(,) As Double, ByRef ixy3(,) As Short, _
-                        ByRef Ncol As Integer)
+                        ByRef Ncol As Integer, Optional ByVal SoloTriangulo As Boolean = False)
 
         ' At most one triangle is clipped per call: the first vertex whose triangle with its two
-        ' neighbours passes Delaunay. With three vertices left, the last triangle is taken without
-        ' a test.
+        ' neighbours passes Delaunay (given SoloTriangulo). With three vertices left, the last
+        ' triangle is taken without a test.
         Dim idel As Short
         Dim j As Integer
         Dim i1 As Integer
@@ -257,7 +270,7 @@ isouttacircum:
                 j2 = Ixy(j)
                 j3 = Ixy(i2)
 
-                Call Delaunay(N, Ixy, xy, j1, j2, j3, idel)
+                Call Delaunay(N, Ixy, xy, j1, j2, j3, idel, SoloTriangulo)
 
                 If idel = 1 Or idel = 2 Then
                     k1 = Ixy(i1)

@@ -152,6 +152,22 @@ Public Class PolygonTests
         CubreElPoligono(YZ, T, 6)
         Assert.Equal(-2.0, T(1)(1).x, 9)
 
+        ' No ear of this ring has an empty circumcircle, in either order: an ear holding no other
+        ' vertex is cut instead, and every vertex is used.
+        For Each W As Poligono In {Pol(0, 2, 0, 3, 2, 0, 1, 1, 0, 2, 1, 0, 4, 2, 0, 1, 3, 0), _
+                                   Pol(1, 3, 0, 4, 2, 0, 2, 1, 0, 1, 1, 0, 3, 2, 0, 0, 2, 0)}
+            T = W.Triangulate(errs)
+            CubreElPoligono(W, T, 3)
+            For k As Integer = 1 To UBound(T)
+                Assert.True(W.InsidePol(T(k).Centroide))
+            Next k
+        Next W
+        ' Given a clockwise square, Deldivide cuts nothing rather than a triangle of part of it.
+        Dim xy(,) As Double = {{0, 0, 0, 0, 0}, {0, 0, 0, 2, 2}, {0, 0, 2, 2, 0}, {0, 0, 0, 0, 0}}
+        Dim ixy3(3, 2) As Short, m As Integer
+        Deldivide(4S, New Short() {0, 1, 2, 3, 4}, xy, m, ixy3)
+        Assert.Equal(0S, ixy3(1, 2))
+
         ' No plane works for collinear points; too few vertices is reported as such.
         Assert.Null(Pol(0, 0, 0, 1, 1, 1, 2, 2, 2).Triangulate(errs))
         Assert.Equal(3, errs.Count)
