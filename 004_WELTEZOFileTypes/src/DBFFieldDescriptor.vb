@@ -43,7 +43,7 @@ Imports System.IO
     Friend Sub Lee(ByVal fs As System.IO.FileStream)
         ' Lee and Escribe must keep the same field order and widths, or every later descriptor in
         ' the stream is shifted.
-        Dim bw As New BinaryReader(fs, System.Text.Encoding.UTF7)
+        Dim bw As New BinaryReader(fs, System.Text.Encoding.Default)
 
         ReDim Reserved_3(6)
         ReDim FieldName(10)
@@ -61,10 +61,10 @@ Imports System.IO
     End Sub
 
     Friend Sub Escribe(ByVal fs As System.IO.FileStream)
-        Dim bw As New BinaryWriter(fs)
+        Dim bw As New BinaryWriter(fs, System.Text.Encoding.Default)
 
-        ' Chars are written with the writer's default UTF-8 encoding. That is one byte each only
-        ' for ASCII, which keeps the record at 32 bytes.
+        ' Chars are written in the code page the table records use, which Lee reads back. That
+        ' is one byte each in a single-byte code page, which keeps the record at 32 bytes.
         bw.Write(FieldName)
         bw.Write(FieldType)
         bw.Write(FieldDataAddress)

@@ -202,67 +202,70 @@ Public Class MapaBIL
             Dim Buffer As String
             Dim Cual As String
             FileOpen(file, ArchivoNombre, Microsoft.VisualBasic.OpenMode.Input)
-            ' The body runs before the EOF test, so the file must hold at least one line.
-            Do
-                Buffer = LineInput(file)
-                If Trim(Buffer) <> "" Then
-                    token = Split(Buffer, " ")
-                    n = UBound(token)
-                    Cual = token(0)
-                    Select Case Cual
-                        Case "BYTEORDER"
-                            ' BYTEORDER I
-                            ' LAYOUT    BIL
-                            ' NROWS     907
-                            ' NCOLS     896
-                            ' NBANDS    1
-                            ' NBITS     16
-                            ' BANDROWBYTES  1792
-                            ' TOTALROWBYTES 1792
-                            ' ULXMAP        330007.5
-                            ' ULYMAP        6110992.5
-                            ' XDIM          15.0
-                            ' YDIM          15.0
-                            ' BANDGAPBYTES  0
-                            ' SKIPBYTES     0
-                            ' NODATA        -32768
-                            BYTEORDER = token(n)
-                        Case "NROWS"
-                            NROWS = CInt(token(n))
-                        Case "NCOLS"
-                            NCOLS = CInt(token(n))
-                        Case "NBANDS"
-                            NBANDS = CInt(token(n))
-                        Case "NBITS"
-                            ' Val reads only '.' as the decimal point and stops at the first
-                            ' character it cannot parse. CByte then rejects values outside 0..255.
-                            NBITS = CByte(Val(token(n)))
-                        Case "ULXMAP"
-                            ' CDbl follows the current culture, unlike the Val used for NBITS and
-                            ' YDIM.
-                            ULXMAP = CDbl(token(n))
-                        Case "ULYMAP"
-                            ULYMAP = CDbl(token(n))
-                        Case "XDIM"
-                            XDIM = CDbl(token(n))
-                        Case "YDIM"
-                            YDIM = Val(token(n))
-                        Case "LAYOUT"
-                            LAYOUT = token(n)
-                        Case "SKIPBYTES"
-                            SKIPBYTES = CInt(token(n))
-                        Case "NODATA"
-                            NODATA = CDbl(token(n))
-                        Case "BANDROWBYTES"
-                            BANDROWBYTES = CInt(token(n))
-                        Case "TOTALROWBYTES"
-                            TOTALROWBYTES = CInt(token(n))
-                        Case "BANDGAPBYTES"
-                            BANDGAPBYTES = CInt(token(n))
-                    End Select
-                End If
-            Loop Until EOF(file)
-            FileClose(file)
+            Try
+                ' The body runs before the EOF test, so the file must hold at least one line.
+                Do
+                    Buffer = LineInput(file)
+                    If Trim(Buffer) <> "" Then
+                        token = Split(Buffer, " ")
+                        n = UBound(token)
+                        Cual = token(0)
+                        Select Case Cual
+                            Case "BYTEORDER"
+                                ' BYTEORDER I
+                                ' LAYOUT    BIL
+                                ' NROWS     907
+                                ' NCOLS     896
+                                ' NBANDS    1
+                                ' NBITS     16
+                                ' BANDROWBYTES  1792
+                                ' TOTALROWBYTES 1792
+                                ' ULXMAP        330007.5
+                                ' ULYMAP        6110992.5
+                                ' XDIM          15.0
+                                ' YDIM          15.0
+                                ' BANDGAPBYTES  0
+                                ' SKIPBYTES     0
+                                ' NODATA        -32768
+                                BYTEORDER = token(n)
+                            Case "NROWS"
+                                NROWS = CInt(token(n))
+                            Case "NCOLS"
+                                NCOLS = CInt(token(n))
+                            Case "NBANDS"
+                                NBANDS = CInt(token(n))
+                            Case "NBITS"
+                                ' Val reads only '.' as the decimal point and stops at the first
+                                ' character it cannot parse. CByte then rejects values outside 0..255.
+                                NBITS = CByte(Val(token(n)))
+                            Case "ULXMAP"
+                                ' CDbl follows the current culture, unlike the Val used for NBITS and
+                                ' YDIM.
+                                ULXMAP = CDbl(token(n))
+                            Case "ULYMAP"
+                                ULYMAP = CDbl(token(n))
+                            Case "XDIM"
+                                XDIM = CDbl(token(n))
+                            Case "YDIM"
+                                YDIM = Val(token(n))
+                            Case "LAYOUT"
+                                LAYOUT = token(n)
+                            Case "SKIPBYTES"
+                                SKIPBYTES = CInt(token(n))
+                            Case "NODATA"
+                                NODATA = CDbl(token(n))
+                            Case "BANDROWBYTES"
+                                BANDROWBYTES = CInt(token(n))
+                            Case "TOTALROWBYTES"
+                                TOTALROWBYTES = CInt(token(n))
+                            Case "BANDGAPBYTES"
+                                BANDGAPBYTES = CInt(token(n))
+                        End Select
+                    End If
+                Loop Until EOF(file)
+            Finally
+                FileClose(file)
+            End Try
             Return True
         End Function
     End Class
@@ -479,6 +482,7 @@ Public Class MapaBIL
         For JRow = 1 To CabezaBIL.NROWS
             For Icol = 1 To CabezaBIL.NCOLS
                 ZInt(Icol, JRow) = binReader.ReadInt32
+                If CabezaBIL.BYTEORDER = "M" Then ZInt(Icol, JRow) = Net.IPAddress.NetworkToHostOrder(ZInt(Icol, JRow))
             Next
         Next
     End Sub
@@ -491,6 +495,7 @@ Public Class MapaBIL
         For JRow = 1 To CabezaBIL.NROWS
             For Icol = 1 To CabezaBIL.NCOLS
                 ZShort(Icol, JRow) = binReader.ReadInt16
+                If CabezaBIL.BYTEORDER = "M" Then ZShort(Icol, JRow) = Net.IPAddress.NetworkToHostOrder(ZShort(Icol, JRow))
             Next
         Next
 

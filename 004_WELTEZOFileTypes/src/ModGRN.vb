@@ -309,68 +309,71 @@ Imports Crisis.Geometry
         Dim fsArch As FileStream = New FileStream(mvarArchivo, FileMode.Open, FileAccess.Read)
         Dim binFile As BinaryReader = New BinaryReader(fsArch)
 
-        'Obtiene los índices de la celda del punto de interés
-        Dim Indices As Point = SacaIndices(Punto, Metodo)
-        ' One-based byte position of cell (I,J), with rows of Nx cells. Example: Nx=10, 4-byte
-        ' cells, I=3 and J=2 give 1+56+4*12 = 105, so the seek goes to 104.
-        Dim pos As Long = 1 + HeaderLength + TamCelda * ((Indices.Y - 1) * Nx + (Indices.X - 1))
+        Try
+            'Obtiene los índices de la celda del punto de interés
+            Dim Indices As Point = SacaIndices(Punto, Metodo)
+            ' One-based byte position of cell (I,J), with rows of Nx cells. Example: Nx=10, 4-byte
+            ' cells, I=3 and J=2 give 1+56+4*12 = 105, so the seek goes to 104.
+            Dim pos As Long = 1 + HeaderLength + TamCelda * ((Indices.Y - 1) * Nx + (Indices.X - 1))
 
-        Select Case Metodo
-            Case TipoInterpolacion.LowerBounds, TipoInterpolacion.Closest
-                fsArch.Position = pos - 1
-                Select Case Tipo
-                    Case Enumeraciones.TipoVariable.TipoByte : GetZValueFromBinary = binFile.ReadByte()
-                    Case Enumeraciones.TipoVariable.TipoDouble : GetZValueFromBinary = binFile.ReadDouble()
-                    Case Enumeraciones.TipoVariable.TipoInteger : GetZValueFromBinary = binFile.ReadInt32()
-                    Case Enumeraciones.TipoVariable.TipoLong : GetZValueFromBinary = binFile.ReadInt64()
-                    Case Enumeraciones.TipoVariable.TipoShort : GetZValueFromBinary = binFile.ReadInt16()
-                    Case Enumeraciones.TipoVariable.TipoSingle : GetZValueFromBinary = binFile.ReadSingle()
-                End Select
-            Case TipoInterpolacion.BiCuadratic
-                ' Each of pos2..pos4 subtracts 1 itself, because pos is only decremented
-                ' afterwards. pos2 is the next cell in the row, pos4 is the same column in the
-                ' next row, and pos3 is the diagonal neighbour.
-                Dim pos2 As Long = pos + TamCelda - 1
-                Dim pos3 As Long = pos + (Nx + 1) * TamCelda - 1
-                Dim pos4 As Long = pos + Nx * TamCelda - 1
-                Dim z1 As Double, z2 As Double, z3 As Double, z4 As Double
-                pos -= 1
-                Select Case Tipo
-                    Case Enumeraciones.TipoVariable.TipoByte
-                        fsArch.Position = pos : z1 = binFile.ReadByte()
-                        fsArch.Position = pos2 : z2 = binFile.ReadByte()
-                        fsArch.Position = pos3 : z3 = binFile.ReadByte()
-                        fsArch.Position = pos4 : z4 = binFile.ReadByte()
-                    Case Enumeraciones.TipoVariable.TipoDouble
-                        fsArch.Position = pos : z1 = binFile.ReadDouble()
-                        fsArch.Position = pos2 : z2 = binFile.ReadDouble()
-                        fsArch.Position = pos3 : z3 = binFile.ReadDouble()
-                        fsArch.Position = pos4 : z4 = binFile.ReadDouble()
-                    Case Enumeraciones.TipoVariable.TipoInteger
-                        fsArch.Position = pos : z1 = binFile.ReadInt32()
-                        fsArch.Position = pos2 : z2 = binFile.ReadInt32()
-                        fsArch.Position = pos3 : z3 = binFile.ReadInt32()
-                        fsArch.Position = pos4 : z4 = binFile.ReadInt32()
-                    Case Enumeraciones.TipoVariable.TipoLong
-                        fsArch.Position = pos : z1 = binFile.ReadInt64()
-                        fsArch.Position = pos2 : z2 = binFile.ReadInt64()
-                        fsArch.Position = pos3 : z3 = binFile.ReadInt64()
-                        fsArch.Position = pos4 : z4 = binFile.ReadInt64()
-                    Case Enumeraciones.TipoVariable.TipoShort
-                        fsArch.Position = pos : z1 = binFile.ReadInt16()
-                        fsArch.Position = pos2 : z2 = binFile.ReadInt16()
-                        fsArch.Position = pos3 : z3 = binFile.ReadInt16()
-                        fsArch.Position = pos4 : z4 = binFile.ReadInt16()
-                    Case Enumeraciones.TipoVariable.TipoSingle
-                        fsArch.Position = pos : z1 = binFile.ReadSingle()
-                        fsArch.Position = pos2 : z2 = binFile.ReadSingle()
-                        fsArch.Position = pos3 : z3 = binFile.ReadSingle()
-                        fsArch.Position = pos4 : z4 = binFile.ReadSingle()
-                End Select
-                GetZValueFromBinary = Interpola(Punto, Indices, z1, z2, z3, z4)
-        End Select
-        fsArch.Close()
-        binFile.Close()
+            Select Case Metodo
+                Case TipoInterpolacion.LowerBounds, TipoInterpolacion.Closest
+                    fsArch.Position = pos - 1
+                    Select Case Tipo
+                        Case Enumeraciones.TipoVariable.TipoByte : GetZValueFromBinary = binFile.ReadByte()
+                        Case Enumeraciones.TipoVariable.TipoDouble : GetZValueFromBinary = binFile.ReadDouble()
+                        Case Enumeraciones.TipoVariable.TipoInteger : GetZValueFromBinary = binFile.ReadInt32()
+                        Case Enumeraciones.TipoVariable.TipoLong : GetZValueFromBinary = binFile.ReadInt64()
+                        Case Enumeraciones.TipoVariable.TipoShort : GetZValueFromBinary = binFile.ReadInt16()
+                        Case Enumeraciones.TipoVariable.TipoSingle : GetZValueFromBinary = binFile.ReadSingle()
+                    End Select
+                Case TipoInterpolacion.BiCuadratic
+                    ' Each of pos2..pos4 subtracts 1 itself, because pos is only decremented
+                    ' afterwards. pos2 is the next cell in the row, pos4 is the same column in the
+                    ' next row, and pos3 is the diagonal neighbour.
+                    Dim pos2 As Long = pos + TamCelda - 1
+                    Dim pos3 As Long = pos + (Nx + 1) * TamCelda - 1
+                    Dim pos4 As Long = pos + Nx * TamCelda - 1
+                    Dim z1 As Double, z2 As Double, z3 As Double, z4 As Double
+                    pos -= 1
+                    Select Case Tipo
+                        Case Enumeraciones.TipoVariable.TipoByte
+                            fsArch.Position = pos : z1 = binFile.ReadByte()
+                            fsArch.Position = pos2 : z2 = binFile.ReadByte()
+                            fsArch.Position = pos3 : z3 = binFile.ReadByte()
+                            fsArch.Position = pos4 : z4 = binFile.ReadByte()
+                        Case Enumeraciones.TipoVariable.TipoDouble
+                            fsArch.Position = pos : z1 = binFile.ReadDouble()
+                            fsArch.Position = pos2 : z2 = binFile.ReadDouble()
+                            fsArch.Position = pos3 : z3 = binFile.ReadDouble()
+                            fsArch.Position = pos4 : z4 = binFile.ReadDouble()
+                        Case Enumeraciones.TipoVariable.TipoInteger
+                            fsArch.Position = pos : z1 = binFile.ReadInt32()
+                            fsArch.Position = pos2 : z2 = binFile.ReadInt32()
+                            fsArch.Position = pos3 : z3 = binFile.ReadInt32()
+                            fsArch.Position = pos4 : z4 = binFile.ReadInt32()
+                        Case Enumeraciones.TipoVariable.TipoLong
+                            fsArch.Position = pos : z1 = binFile.ReadInt64()
+                            fsArch.Position = pos2 : z2 = binFile.ReadInt64()
+                            fsArch.Position = pos3 : z3 = binFile.ReadInt64()
+                            fsArch.Position = pos4 : z4 = binFile.ReadInt64()
+                        Case Enumeraciones.TipoVariable.TipoShort
+                            fsArch.Position = pos : z1 = binFile.ReadInt16()
+                            fsArch.Position = pos2 : z2 = binFile.ReadInt16()
+                            fsArch.Position = pos3 : z3 = binFile.ReadInt16()
+                            fsArch.Position = pos4 : z4 = binFile.ReadInt16()
+                        Case Enumeraciones.TipoVariable.TipoSingle
+                            fsArch.Position = pos : z1 = binFile.ReadSingle()
+                            fsArch.Position = pos2 : z2 = binFile.ReadSingle()
+                            fsArch.Position = pos3 : z3 = binFile.ReadSingle()
+                            fsArch.Position = pos4 : z4 = binFile.ReadSingle()
+                    End Select
+                    GetZValueFromBinary = Interpola(Punto, Indices, z1, z2, z3, z4)
+            End Select
+        Finally
+            fsArch.Close()
+            binFile.Close()
+        End Try
     End Function
 
 #End Region
@@ -434,8 +437,8 @@ Imports Crisis.Geometry
         Dim br As BinaryReader = New BinaryReader(fs)
         Try
             fs.Position = 0
-            ' Only the Catch path closes the stream.
             ReadGRNRandomByte(fs)
+            fs.Close()
         Catch ex As Exception
             fs.Close()
             Return "Error abriendo archivo GRN: " & ex.Message

@@ -231,8 +231,11 @@ Imports System.Net
         mvarRecordSHP = New ShapeRecord(0)
         mvarRecordDBF = New DBFRecord(True, 0)
 
-        LeeRecordSHP(1)
-        LeeRecordDBF(1)
+        ' A file with no records has no record 1 to read.
+        If NumRecordsSHX > 0 Then
+            LeeRecordSHP(1)
+            LeeRecordDBF(1)
+        End If
 
         BaseFile = BaseName
         ' Append mode marks a writable table. ReplaceCurrentDBFRecord accepts only this mode.
@@ -399,7 +402,8 @@ Imports System.Net
     ' ------------------------------------------------------------------------------ 
     Public Sub AddRecord(ByVal DBFRec As DBFRecord, ByVal SHPRec As ShapeRecord)
 
-        If OpenMode = OpenMode.Input Then
+        ' Only OpenCreate opens the .shp and .shx for writing; OpenReadWrite leaves them read-only.
+        If OpenMode <> OpenMode.Output Then
             MsgBox("Trying to write in a SHP file opened in read mode. No record was added",
                    MsgBoxStyle.Critical)
             Return
@@ -513,7 +517,8 @@ Imports System.Net
 
         Dim bs As BinaryReader
         Dim j, FieldPosition, RecordLengthdb As Integer
-        bs = New BinaryReader(fsDBF, System.Text.Encoding.UTF7)
+        ' Read in the code page that WriteRecordDBF writes through Asc.
+        bs = New BinaryReader(fsDBF, System.Text.Encoding.Default)
 
         ' The value array is resized in place, so any reference held to RecordDBF sees the
         ' newly read values.
@@ -556,12 +561,12 @@ Imports System.Net
         ShapeOffSet = OffsetRecordSHP(index) * 2
         fsSHP.Position = ShapeOffSet
         mvarCurrentRecord = index
-        ' Types 1, 3, 5, 8, 11, 13, 15 and 18 are read. Any other type leaves RecordSHP as
-        ' Nothing.
+        ' Types 1, 3, 5, 8, 11, 13, 15, 18 and 25 are read, PolygonM without its optional M values.
+        ' Any other type leaves RecordSHP as Nothing.
         Select Case HeaderSHP.ShapeType
             Case 1 ' Point
                 mvarRecordSHP.LeePoint(fsSHP)
-            Case 3, 5 'Polygons and polylines
+            Case 3, 5, 25 'Polygons and polylines
                 mvarRecordSHP.LeePolygonPolyLine(fsSHP)
             Case 8
                 mvarRecordSHP.LeeMultiPoint(fsSHP)
@@ -653,7 +658,7 @@ Imports System.Net
 
         Dim sValor As String
 
-        If index < 0 Or index > NumCampos Then
+        If index < 1 Or index > NumCampos Then
             Throw New IndexOutOfRangeException("Desde GetCurrentValueOfField; index= " & index)
         End If
 
@@ -1473,7 +1478,7 @@ Imports System.Net
         End If
 
 
-        If LastIndex = 0 Then
+        If LastIndex = 0 And NumRecords > 0 Then
             LastIndex = 1
             LeeRecord(Indicador(1))
             CurrentSHPRecord.Iguala(RecordSHP)
@@ -1593,31 +1598,37 @@ Imports System.Net
         Next
 
         NumCont = 0
-        For ix = 1 To i
-            For iy = 1 To j
+        ' A failed read or conversion closes the shapefile before the error goes on.
+        Try
+            For ix = 1 To i
+                For iy = 1 To j
 
-                ' Lee un punto del modelo de datos
-                Dim ShapePoint As New PointType()
-                ShapePoint = Resultados(1).GetCoordinates(ix, iy)
+                    ' Lee un punto del modelo de datos
+                    Dim ShapePoint As New PointType()
+                    ShapePoint = Resultados(1).GetCoordinates(ix, iy)
 
-                ' InsideShape applies the even/odd rule, and SacaAtributo then supplies the
-                ' first containing record's values.
-                If ShapeFile.InsideShape(ShapePoint) Then
-                    Dim registroDBF As New DBFRecord(True, ShapeFile.NumCampos)
-                    registroDBF = ShapeFile.SacaAtributo(ShapePoint)
-                    For NumCamp = 1 To Variables
-                        Dim valorVariable As Double = CDbl(registroDBF(NumCampo(NumCamp)))
-                        Resultados(NumCamp).SetZValue(ix, iy, valorVariable)
-                    Next
-                End If
+                    ' InsideShape applies the even/odd rule, and SacaAtributo then supplies the
+                    ' first containing record's values.
+                    If ShapeFile.InsideShape(ShapePoint) Then
+                        Dim registroDBF As New DBFRecord(True, ShapeFile.NumCampos)
+                        registroDBF = ShapeFile.SacaAtributo(ShapePoint)
+                        For NumCamp = 1 To Variables
+                            Dim valorVariable As Double = CDbl(registroDBF(NumCampo(NumCamp)))
+                            Resultados(NumCamp).SetZValue(ix, iy, valorVariable)
+                        Next
+                    End If
 
-                ' The event is fired
-                NumCont += 1
-                ' Progress is the percentage of cells visited. 50 of 200 cells gives 25.
-                RaiseEvent Avance(NumCont / (CDbl(i) * CDbl(j)) * 100.0)
+                    ' The event is fired
+                    NumCont += 1
+                    ' Progress is the percentage of cells visited. 50 of 200 cells gives 25.
+                    RaiseEvent Avance(NumCont / (CDbl(i) * CDbl(j)) * 100.0)
 
-            Next iy
-        Next ix
+                Next iy
+            Next ix
+        Catch
+            ShapeFile.Close()
+            Throw
+        End Try
 
         DirDestino = IO.Path.GetDirectoryName(datosgeo)
 

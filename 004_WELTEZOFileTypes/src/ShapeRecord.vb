@@ -80,8 +80,9 @@ Imports Crisis.Geometry
         ' requerimos la fifura inicial
         Me.mvarType = newtype
         ' The extreme values are replaced by the first AddPoint through Min and Max, so a
-        ' record built point by point ends with the exact box.
+        ' record built point by point ends with the exact box and Z and M ranges.
         Me.mvarBox = New BoundingBox(1.0E+20, -1.0E+20, 1.0E+20, -1.0E+20)
+        Me.mvarZmin = 1.0E+20 : Me.mvarZmax = -1.0E+20 : Me.mvarMmin = 1.0E+20 : Me.mvarMmax = -1.0E+20
         ' One part starting at vertex 0 with no points. NumPointsOfPart(1) then gives 0, which
         ' StartPart relies on to avoid opening an empty part.
         Me.mvarNumParts = 1
@@ -192,7 +193,7 @@ Imports Crisis.Geometry
     ''' <summary>
     ''' Casts a ray from Sitio towards +x. Each ring gets an even-odd count, and the point is
     ''' inside when an odd number of rings contain it, so a hole inside an outer ring cancels
-    ''' it. Types other than Polygon and PolygonZ fall through and return False.
+    ''' it. Types other than Polygon, PolygonZ and PolygonM fall through and return False.
     ''' </summary>
     Public Function InsideShapePolygon(ByVal Sitio As PointType) As Boolean
         ' Devuelve si el punto *Sitio* está dentro del polígono del actual.
@@ -200,7 +201,7 @@ Imports Crisis.Geometry
         Select Case CType(Me.mvarType, TiposShape)
             ' Si no es un tipo polygon no se considera ha de estar dentro
             Case TiposShape.PolygonZ, _
-                 TiposShape.Polygon
+                 TiposShape.Polygon, TiposShape.PolygonM
                 ' Cheap rejection before walking every vertex.
                 If Not Me.InsideRecordBounds(Sitio) Then Return False
 
@@ -321,7 +322,7 @@ Imports Crisis.Geometry
 
         Select Case mvarType
             ' Es una figura multiparte
-            Case 3, 5, 13, 15
+            Case 3, 5, 13, 15, 25
 
                 If Part > 0 Then
                     Dim first As Integer = Parts(Part - 1)

@@ -83,6 +83,33 @@ Public Class GridTests
         Assert.False(New MapaBIL().OpenRead(base & "x"))
     End Sub
 
+    ' A GRN read whole leaves its file free; a 16-bit BIL whose header declares big-endian (M)
+    ' order, with its bytes to match, gives the same cells.
+    <Fact>
+    Public Sub GrnFileReleased_BigEndianBil()
+        Dim arch As String = Path.Combine(Nueva(), "malla.grd")
+        Dim g As New ModGRN(TipoVariable.TipoSingle, 2, 2, 0, 1, 0, 1, 0, 0)
+        g.WriteGRNToFile(arch)
+        Assert.Equal("", New ModGRN(TipoVariable.TipoVacio).ReadGRNFromFile(arch))
+        Using f As New FileStream(arch, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
+
+        Dim base As String = Path.Combine(Nueva(), "dem")
+        EscribeBIL(base)
+        Dim datos() As Byte = File.ReadAllBytes(base & ".BIL")
+        For k As Integer = 0 To datos.Length - 2 Step 2
+            Array.Reverse(datos, k, 2)
+        Next
+        File.WriteAllBytes(base & ".BIL", datos)
+        File.WriteAllText(base & ".HDR", File.ReadAllText(base & ".HDR").Replace("BYTEORDER     I", "BYTEORDER     M"))
+        Dim m As New MapaBIL
+        Assert.True(m.OpenRead(base))
+        m.LeeMalla()
+        Assert.Equal(CShort(16), m.GetPoint(1, 1))
+        Assert.Equal(CShort(43), m.GetPoint(4, 3))
+        m.Close()
+    End Sub
+
     ' J17: altitudes over a BIL elevation model, NaN off it.
     <Fact>
     Public Sub ModTopoAltitudes()

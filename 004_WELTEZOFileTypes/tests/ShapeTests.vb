@@ -137,6 +137,62 @@ Public Class ShapeTests
         m.Close()
     End Sub
 
+    ' A PolygonM file (the polygon records relabelled, their optional M values left out) answers
+    ' point queries and rasterizes; table text with a plus sign reads back; a file with no
+    ' records opens; a Z record writes the Z and M ranges of its own points.
+    <Fact>
+    Public Sub PolygonM_PlusSign_EmptyFile_ZRange()
+        Dim base As String = Zonas()
+        Dim shp() As Byte = File.ReadAllBytes(base & ".shp")
+        Dim shx() As Byte = File.ReadAllBytes(base & ".shx")
+        BitConverter.GetBytes(25).CopyTo(shp, 32)
+        BitConverter.GetBytes(25).CopyTo(shx, 32)
+        For k As Integer = 0 To 1
+            BitConverter.GetBytes(25).CopyTo(shp, 2 * System.Net.IPAddress.NetworkToHostOrder(BitConverter.ToInt32(shx, 100 + 8 * k)) + 8)
+        Next
+        File.WriteAllBytes(base & ".shp", shp)
+        File.WriteAllBytes(base & ".shx", shx)
+        Dim s As New Shape
+        Assert.True(s.OpenRead(base))
+        Assert.True(s.InsideShape(New PointType(2, 2, 0)))
+        Assert.False(s.InsideShape(New PointType(5, 5, 0)))
+        Assert.Equal("B", Trim(s.SacaAtributo(New PointType(25, 5, 0))(1)))
+        s.Close()
+        Assert.Empty(Shape.RasterizaShape(base, New ArrayList From {"VALOR"}, 1, 1, TipoVariable.TipoSingle))
+        Dim g As New ModGRN(TipoVariable.TipoVacio)
+        Assert.Equal("", g.ReadGRNFromFile(Path.GetDirectoryName(base) & "\" & "VALOR.grd"))
+        Assert.Equal(7.0, g.GetZValue(New PointType(25, 7, 0), TipoInterpolacion.Closest))
+
+        Assert.True(s.OpenReadWrite(base))
+        Assert.True(s.ReplaceCurrentDBFRecord(s.CreateDBFRecord(32, {Nothing, "A+B", 4}, 2)))
+        s.Close()
+        Assert.True(s.OpenRead(base))
+        Assert.Equal("A+B", Trim(s.GetCurrentValueOfField("NOMBRE")))
+        Assert.Equal(4.0, s.GetCurrentValueOfField("VALOR"))
+        s.Close()
+
+        Dim vacio As String = Path.Combine(Nueva(), "vacio")
+        s = New Shape
+        s.OpenCreate(vacio, TiposShape.Polygon, {Nothing, New DBFFieldDescriptor("V", "N"c, 8, 0)})
+        s.Close()
+        Assert.True(s.OpenRead(vacio))
+        Assert.Equal(0, s.NumRecords)
+        Assert.Null(s.SacaAtributoPoligonosOrdenados(New PointType(1, 1, 0), {0}))
+        s.Close()
+
+        Dim z As String = Path.Combine(Nueva(), "z")
+        s = New Shape
+        s.OpenCreate(z, TiposShape.MultiPointZ, {Nothing, New DBFFieldDescriptor("V", "N"c, 8, 0)})
+        Dim r As New ShapeRecord(TiposShape.MultiPointZ)
+        r.AddPoint(New PointType(1, 1, 5), 2)
+        r.AddPoint(New PointType(2, 3, 7), 3)
+        s.AddRecord(s.CreateDBFRecord(32, {Nothing, 1}, 1), r)
+        s.Close()
+        ' The record's Zmin and Zmax follow its two points at byte 180, and Mmin and Mmax its z values.
+        Dim b() As Byte = File.ReadAllBytes(z & ".shp")
+        Assert.Equal({5.0, 7.0, 2.0, 3.0}, {BitConverter.ToDouble(b, 180), BitConverter.ToDouble(b, 188), BitConverter.ToDouble(b, 212), BitConverter.ToDouble(b, 220)})
+    End Sub
+
     ' J16: points to a BIL, summed and averaged per cell.
     <Fact>
     Public Sub RasterizaPoints()
