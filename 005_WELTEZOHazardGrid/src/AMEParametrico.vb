@@ -122,8 +122,8 @@ Public Class AMEParametrico
             Dim bw As New BinaryWriter(mvarFs)
 
             WriteHead(bw)
-            mvarFs.Close()
         End If
+        If Not (mvarFs Is Nothing) Then mvarFs.Close()
 
         mvarFile = ""
 
@@ -442,7 +442,7 @@ Public Class AMEParametrico
 
         If numScenario <> mvarCurrentScenario Then Me.ReadScenario(numScenario)
 
-        Dim mvarGH As GridHeader = Me.CurrentScenarioGridHeader(NumIntensities, numMoment)
+        Dim mvarGH As GridHeader = Me.CurrentScenarioGridHeader(numIntensity, numMoment)
 
         ReDim Grid(mvarGH.Nx, mvarGH.Ny)
         Dim x, y As Integer
@@ -507,11 +507,17 @@ Public Class AMEParametrico
 
         mvarFile = Archivo
 
+        If Not (mvarFs Is Nothing) Then mvarFs.Close()
         mvarFs = New FileStream(Archivo, FileMode.Open, FileAccess.Read)
 
         Dim br As New BinaryReader(mvarFs)
 
-        ReadHead(br)
+        Try
+            ReadHead(br)
+        Catch
+            mvarFs.Close()
+            Throw
+        End Try
 
         'We initialize the Attenuation and Modification objects
 
@@ -521,6 +527,8 @@ Public Class AMEParametrico
 
         Me.Atenua.Read(br, mvarNumIntensities)
         mvarEscPar = New EscenarioParametrico(Atenua)
+        ' The new scenario is empty, so no scenario is loaded until ReadScenario(1) below.
+        mvarCurrentScenario = 0
 
 
         ' Offsets are stored 1-based as position + 1, so every seek subtracts 1. Entry n + 1 marks

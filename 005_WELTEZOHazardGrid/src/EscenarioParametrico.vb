@@ -266,7 +266,7 @@ Public Class EscenarioParametrico
                 ' The header for this pair must be assigned before this call, since
                 ' GetIntensity first checks InsideGrid against it.
                 Dim Center As Double = GetIntensity(cz, IntensityIndex, Moment)
-                Dim ZophiZint As New PointType(gh.Xlo, gh.Xhi, 0)
+                Dim ZophiZint As New PointType(gh.Xlo, gh.Yhi, 0)
                 Dim Border As Double = GetIntensity(ZophiZint, IntensityIndex, Moment)
                 ' Zhi and Zlo set the colour range that DrawBitMap passes to
                 ' ColorStructure.GetColor.

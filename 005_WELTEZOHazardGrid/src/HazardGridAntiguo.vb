@@ -573,10 +573,10 @@ Partial Public Class HazardGridAntiguo
 
         ' Example: one polygon of 4 vertices gives HeaderLength + 160 fixed bytes + (4 + 4*16 + 4)
         ' = HeaderLength + 232.
-        SizeEscPar = SizeEscPar + 4 'Magnitud
-        SizeEscPar = SizeEscPar + 8 'Coordenadas foco
-        SizeEscPar = SizeEscPar + 24 '3 vectores unitarios de 3 coordenadas Double c/u
-        SizeEscPar = SizeEscPar + 72 '9 elem Dlihm y 9  elem Dlint 4 bytes (Integer) cada uno
+        SizeEscPar = SizeEscPar + 4 'Este tamaño (Integer)
+        SizeEscPar = SizeEscPar + 8 'Magnitud (Double)
+        SizeEscPar = SizeEscPar + 24 'Coordenadas foco, 3 Double
+        SizeEscPar = SizeEscPar + 72 '3 vectores unitarios de 3 coordenadas Double c/u
         SizeEscPar = SizeEscPar + 24 'Origen sismo 3 coordenadas double
         SizeEscPar = SizeEscPar + 4 'tipo de fuente sísmica (Enumeración)
         SizeEscPar = SizeEscPar + 16 'Cuatro coeficientes para la distancia de ruptura
@@ -1084,6 +1084,7 @@ Partial Public Class HazardGridAntiguo
                 Mapas(Gx) = Nothing
             End If
         Next
+        NewScen.Close()
 
         Return Mapas
     End Function
@@ -1324,7 +1325,7 @@ Partial Public Class HazardGridAntiguo
     Private Sub DibujaSismoParametrico(ByVal g As GraficaWELTEZO, ByVal numIntensity As Integer, ByVal numMoment As Integer)
         Dim pix, piy As Integer
         Dim Z As Double
-        Dim Zmax, Zmin As Double
+        Dim Zmax As Double = -1.0E+20, Zmin As Double = 1.0E+20
         Dim color As Drawing.Color
         Dim Point As New PointType
         Dim ix, Iy As Integer

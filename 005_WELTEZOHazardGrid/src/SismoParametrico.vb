@@ -60,8 +60,9 @@ Public Class SismoParametrico
     End Sub
 
     ''' <summary>
-    ''' Leaves the polygon and model-index arrays unset, so NumPolate is 0 until Lee or
-    ''' IgualaCon fills them.
+    ''' A scenario without polygons, all of whose sites take newAttMod. The class keeps model
+    ''' indices, not models, so newAttMod is model 1 of the list GetIntensidad receives (the
+    ''' models of the file AddSismoPar writes to).
     ''' </summary>
     Public Sub New(ByVal grdHeader As GridHeader, ByVal foco As ParamJB, ByVal newOrigen As PointType, ByVal newAttMod As ModeloAtenuacion, _
                    ByVal newMag As Double, ByVal newTipo As TipoSource, ByVal newK1 As Double, ByVal newK2 As Double)
@@ -72,6 +73,8 @@ Public Class SismoParametrico
         mvarTipoFuente = newTipo
         mvarK1 = newK1
         mvarK2 = newK2
+        ReDim mvarPolate(0), mvarImo(0)
+        mvarImo(0) = 1
     End Sub
 
     Public Sub Close()

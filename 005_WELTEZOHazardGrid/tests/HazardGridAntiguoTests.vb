@@ -72,11 +72,13 @@ Public Class HazardGridAntiguoTests
         Cerca(Math.Exp(L(2) + F200 * (L(3) - L(2))), CDbl(mapas(1).GetZ(1, 1)), 0.0001)
         Cerca(Math.Exp(L(3) + 0.5 * (L(4) - L(3))), CDbl(mapas(2).GetZ(2, 1)), 0.0001)
         Cerca(Math.Exp(L(2) + 0.5 * (L(3) - L(2))), CDbl(mapas(1).GetZ(2, 2)), 0.0001)
+        ' A second computation writes its temporary set again.
+        Assert.Equal(mapas(1).GetZ(1, 1), r.ComputeHazardMaps(New MallaCalculo(2, 2, -100, -99, 19, 20), 1, {0, 200, 1000}, 4, 0, 500)(1).GetZ(1, 1))
         r.Close()
     End Sub
 
     ' J24 and J26: a parametric file written with AddSismoParFromCRISIS, its 200-year map (the median,
-    ' frequency 0.01), and its scenario written again and read with Lee.
+    ' frequency 0.01), its scenario written again and read with Lee, and one built from its parts.
     <Fact>
     Public Sub ParametricoEscritoLeidoYSismoParametrico()
         Dim dir As String = Carpeta()
@@ -115,6 +117,16 @@ Public Class HazardGridAntiguoTests
         Assert.Equal(10.0, sp.Foco.Centro.z)
         Cerca(PgaEpicentro, sp.GetIntensidad(Origen, 1, 1, r.AttenuationModels, r.Periodos), 0.02)
         Assert.Equal(0.0, sp.GetIntensidad(New PointType(-98, 19.5, 0), 1, 1, r.AttenuationModels, r.Periodos))
+
+        ' A scenario built from its parts and model, queried, then added with AddSismoPar and read.
+        Dim nuevo As New SismoParametrico(Cabeza(), Foco(), Origen, r.AttenuationModels(1), 7, Enumerations.TipoSource.Puntual, 0, 0)
+        Cerca(PgaEpicentro, nuevo.GetIntensidad(Origen, 1, 1, r.AttenuationModels, r.Periodos), 0.02)
+        r.Close()
+        hg.OpenWriteParametrico(Path.Combine(dir, "nuevo.hg"), TipoVariable.TipoDouble, TipoAmenaza.Sismo, TipoDistribucion.LogNormal, 1, 2, {0, 0.01}, {"", "M7"}, Modelos(), {0, 0.0}, New MetadatosCAPRA.MetaDatosCAPRA)
+        hg.AddSismoPar(nuevo)
+        hg.Close()
+        Assert.True(r.OpenRead(Path.Combine(dir, "nuevo.hg")))
+        Cerca(PgaEpicentro, r.GetIntensidad(1, 1, 1, Origen, Nothing), 0.02)
         r.Close()
     End Sub
 

@@ -50,5 +50,12 @@ Public Class ParametricoTests
             Next
         Next
         ame.Close()
+
+        ' Close lets the file go, and opening it again loads scenario 1 afresh.
+        Using fs As New FileStream(arch, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
+        Assert.True(ame.OpenRead(arch))
+        Cerca(PgaEpicentro, ame.GetIntensidad(1, 1, 1, Origen), 0.02)
+        ame.Close()
     End Sub
 End Class
