@@ -165,6 +165,7 @@ Imports WELTEZO.FileTypes
         Area.DrawLine(PlumaFrontera, p1, p2)
         Area.DrawLine(PlumaFrontera, p2, p3)
         Area.DrawLine(PlumaFrontera, p3, p1)
+        Area.Dispose() : PlumaFrontera.Dispose()
     End Sub
 
     ' -----------------------------------------------------------------
@@ -190,6 +191,7 @@ Imports WELTEZO.FileTypes
             Area.DrawLine(PlumaFrontera, p1, p2)
             p1.X = p2.X : p1.Y = p2.Y
         Next K
+        Area.Dispose() : PlumaFrontera.Dispose()
     End Sub
 
     ' Dibuja el objeto Shape en el objeto bitmap BM con la pluma
@@ -248,6 +250,7 @@ Imports WELTEZO.FileTypes
                     End If
                 Next ix
         End Select
+        Area.Dispose()
     End Sub
     Public Shared Event Refresca()
     ''' <summary>
@@ -304,14 +307,17 @@ Imports WELTEZO.FileTypes
                 Dim hatchBrush = New Drawing2D.HatchBrush(Drawing2D.HatchStyle.DottedGrid, ColorRelleno, ColorRellenoTrans)
                 ' Winding fill covers self-overlapping regions fully instead of alternating them.
                 Area.FillPolygon(hatchBrush, ptsArray, Drawing2D.FillMode.Winding)
+                hatchBrush.Dispose()
             Else
                 Dim solidBrush = New SolidBrush(ColorRellenoTrans)
                 Area.FillPolygon(solidBrush, ptsArray, Drawing2D.FillMode.Winding)
+                solidBrush.Dispose()
             End If
         End If
         ' The boundary is drawn after the fill so it stays on top. DrawPolygon closes the last
         ' vertex back to the first.
         Area.DrawPolygon(PlumaFrontera, ptsArray)
+        Area.Dispose() : PlumaFrontera.Dispose()
     End Sub
 
     Public Sub DibujaPoligono(ByVal Poli As Poligono, _
@@ -340,12 +346,15 @@ Imports WELTEZO.FileTypes
             If Hatch Then
                 Dim hatchBrush = New Drawing2D.HatchBrush(Drawing2D.HatchStyle.DottedGrid, ColorRelleno, ColorRellenoTrans)
                 Area.FillPolygon(hatchBrush, ptsArray, Drawing2D.FillMode.Winding)
+                hatchBrush.Dispose()
             Else
                 Dim solidBrush = New SolidBrush(ColorRellenoTrans)
                 Area.FillPolygon(solidBrush, ptsArray, Drawing2D.FillMode.Winding)
+                solidBrush.Dispose()
             End If
         End If
         Area.DrawPolygon(PlumaFrontera, ptsArray)
+        Area.Dispose() : PlumaFrontera.Dispose()
     End Sub
 
     ' Dibuja un modelo digital de elevaciones basado en un malla
@@ -371,11 +380,12 @@ Imports WELTEZO.FileTypes
             Punto.x = PixToLogX(K)
             For L = 0 To EscalaPixels.Height - 1
                 Punto.y = PixToLogY(L)
+                Z(K, L) = Double.NaN
                 If topo.GeneralHeader.InsideGrid(Punto) Then
                     ZZ = topo.SacaAltitud(Punto, WELTEZO.FileTypes.TipoInterpolacion.BiCuadratic)
                     ' Only points inside the grid with a numeric value count toward the range. The
-                    ' rest keep Z = 0, and the second pass still paints them with the colour for
-                    ' 0.
+                    ' rest keep Z = NaN, and the second pass leaves their pixels unchanged, as
+                    ' DibujaGRN does off its grid.
                     If Not Double.IsNaN(ZZ) Then
                         Z(K, L) = ZZ
                         Zmin = Math.Min(ZZ, Zmin)
@@ -387,8 +397,10 @@ Imports WELTEZO.FileTypes
         For I = 0 To EscalaPixels.Width - 1
             For J = 0 To EscalaPixels.Height - 1
                 ZZ = Z(I, J)
-                Col = cl.GetColor(ZZ, Zmax, Zmin)
-                BM.SetPixel(I, J, Col)
+                If Not Double.IsNaN(ZZ) Then
+                    Col = cl.GetColor(ZZ, Zmax, Zmin)
+                    BM.SetPixel(I, J, Col)
+                End If
             Next
         Next
     End Sub
@@ -415,6 +427,7 @@ Imports WELTEZO.FileTypes
         p2.X = (x2 - mvarEscLogica.Left) * mvarEscPixels.Width / mvarEscLogica.Width
         p2.Y = (y2 - mvarEscLogica.Top) * mvarEscPixels.Height / mvarEscLogica.Height
         Area.DrawLine(p, p1, p2)
+        Area.Dispose() : p.Dispose()
     End Sub
 
     ' Dibuja unas lineas divisorias para apoyar visualmente la escala
@@ -456,6 +469,7 @@ Imports WELTEZO.FileTypes
         ' The ellipse box is Ancho pixels wide and centred on the point, so Ancho acts as the
         ' diameter.
         Area.FillEllipse(d, CSng(p2.X - (Ancho) / 2), CSng(p2.Y - (Ancho) / 2), Ancho, Ancho)
+        Area.Dispose() : d.Dispose()
     End Sub
 
     Public Sub DibujaRectangulo( _
@@ -470,6 +484,7 @@ Imports WELTEZO.FileTypes
         ' With the flipped vertical axis, passing (x1, y1) as the lower-left and (x2, y2) as the
         ' upper-right corner gives a rectangle of positive size.
         Area.FillRectangle(d, System.Drawing.Rectangle.FromLTRB(p1.X, p2.Y, p2.X, p1.Y))
+        Area.Dispose() : d.Dispose()
     End Sub
 
     ''' <summary>
@@ -489,12 +504,13 @@ Imports WELTEZO.FileTypes
         DeltaY = 1
         ' Halves or doubles the step until 5 to 11 ticks fit. Int floors, and Yf always lies one
         ' step past YgMax. With YgMin = 0 and YgMax = 20, step 1 gives N = 22, step 2 gives 12,
-        ' and step 4 gives Yf = 24 and N = 7.
+        ' and step 4 gives Yf = 24 and N = 7. A flat range (YgMin = YgMax) keeps step 1 and its
+        ' two ticks, since halving never adds one.
         Do
             Yi = DeltaY * Int(YgMin / DeltaY)
             Yf = DeltaY * (Int(YgMax / DeltaY) + 1)
             N = Int((Yf - Yi) / DeltaY) + 1
-            If N >= 5 And N <= 11 Then Exit Do
+            If N >= 5 And N <= 11 Or YgMin = YgMax Then Exit Do
             If N < 5 Then DeltaY = DeltaY / 2
             If N > 11 Then DeltaY = DeltaY * 2
         Loop
@@ -531,7 +547,7 @@ Imports WELTEZO.FileTypes
             Xi = DeltaX * Int(XgMin / DeltaX)
             Xf = DeltaX * (Int(XgMax / DeltaX) + 1)
             N = Int((Xf - Xi) / DeltaX + 1)
-            If N >= 5 And N <= 11 Then Exit Do
+            If N >= 5 And N <= 11 Or XgMin = XgMax Then Exit Do
             If N < 5 Then DeltaX = DeltaX / 2
             If N > 11 Then DeltaX = DeltaX * 2
         Loop
@@ -561,6 +577,7 @@ Imports WELTEZO.FileTypes
         If BM Is Nothing Then Exit Sub
         Area = Graphics.FromImage(BM)
         Area.Clear(mvarBackColor)
+        Area.Dispose()
     End Sub
     ''' <summary>
     ''' Measures with mvarFont on BM's surface, so BM must exist before any scale or label is drawn.
@@ -570,6 +587,7 @@ Imports WELTEZO.FileTypes
         Dim Tam As New SizeF
         Tam = Area.MeasureString(A, mvarFont)
         SacaAlturaTexto = Tam.Height
+        Area.Dispose()
     End Function
 
     Public Function SacaAnchoTexto(ByVal A As String) As Double
@@ -578,6 +596,7 @@ Imports WELTEZO.FileTypes
         Area = Graphics.FromImage(BM)
         Tam = Area.MeasureString(A, mvarFont)
         SacaAnchoTexto = Tam.Width
+        Area.Dispose()
     End Function
 
     Public Sub DibujaLetrero(ByVal A As String, _
@@ -586,6 +605,7 @@ Imports WELTEZO.FileTypes
         Dim Area As Graphics
         Area = Graphics.FromImage(BM)
         Area.DrawString(A, mvarFont, mvarBrush, x1enPixels, y1enPixels)
+        Area.Dispose()
     End Sub
 
     ' Funcion que convierte de 
@@ -780,6 +800,7 @@ Imports WELTEZO.FileTypes
         Else
             DibujaCirculo(Hor(1), Ver(1), ColorCurva, 10)
         End If
+        AreaGr.Dispose() : AreaHor.Dispose() : AreaVer.Dispose()
         ' Sale del proceso de dibujo de graficas
     End Function
 End Class

@@ -75,6 +75,17 @@ Public Class ChartTests
     End Sub
 
     <Fact>
+    Public Sub DibujaEscalas_FlatRange_StepOneTwoTicksAndLabels()
+        ' Constant data: each scale keeps step 1, with ticks at the value and one step past it.
+        Dim g As GraficaWELTEZO = DrawingTests.Grafica()
+        Dim yi, yf, xi, xf As Double, ny, nx As Integer
+        g.DibujaEscalaVer(5, 5, yi, yf, ny)
+        g.DibujaEscalaHor(7, 7, xi, xf, nx)
+        Assert.Equal("5 6 2 7 8 2", yi & " " & yf & " " & ny & " " & xi & " " & xf & " " & nx)
+        Assert.True(Oscuros(g.BM) > 0)
+    End Sub
+
+    <Fact>
     Public Sub ColorStructure_AndSacaColor_AtAndBetweenStops()
         Dim cs As ColorStructure = ColorStructure.DefaultStructure()
         Dim g As GraficaWELTEZO = DrawingTests.Grafica(conBM:=False)

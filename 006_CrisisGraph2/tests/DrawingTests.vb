@@ -76,7 +76,7 @@ Public Class DrawingTests
         Argb(200, 64, 64, 64, g.BM.GetPixel(25, 50))     ' altitude 150, bilinear
         Argb(200, 128, 128, 128, g.BM.GetPixel(50, 20))
         Argb(255, 255, 255, 255, g.BM.GetPixel(100, 0))
-        Argb(255, 0, 0, 0, g.BM.GetPixel(150, 50))       ' off the model: the colour for 0
+        Argb(0, 0, 0, 0, g.BM.GetPixel(150, 50))         ' off the model: untouched
     End Sub
 
     <Fact>
