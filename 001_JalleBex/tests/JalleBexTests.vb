@@ -251,9 +251,15 @@ Public Class JalleBexTests
     End Sub
 
     <Fact>
-    Public Sub CalculaMareaCeroConPresion1013()
+    Public Sub CalculaMareaCeroConPresion1013YTerminaConVientoFuerteEnAguaProfunda()
         Assert.Equal(0, Calcula_Marea(1013, 80, 150, 1, 100))
         Assert.True(Calcula_Marea(950, 80, 150, 1, 100) > 0)
+        ' 320 km/h at 190 km from a 910 mb eye over 115 m: the root, 21.795, lies on a rounding step.
+        Dim T As Threading.Tasks.Task(Of Single) = Threading.Tasks.Task.Run(Function() Calcula_Marea(910, 190, 320, 1, 115))
+        Assert.True(T.Wait(10000))
+        Assert.InRange(T.Result, 21.79, 21.8)
+        ' 190 km/h at 490 km over 33 m: the root, 34.18, lies past the depth.
+        Assert.InRange(Calcula_Marea(950, 490, 190, 1, 33), 34.17, 34.19)
     End Sub
 
     <Fact>
@@ -267,25 +273,12 @@ Public Class JalleBexTests
     End Sub
 
     <Fact>
-    Public Sub CalculaMareaConVientoFuerteEnAguaProfundaTermina()
-        ' 320 km/h at 190 km from a 910 mb eye over 115 m: the root, 21.795, lies on a rounding step.
-        Dim T As Threading.Tasks.Task(Of Single) = Threading.Tasks.Task.Run(Function() Calcula_Marea(910, 190, 320, 1, 115))
-        Assert.True(T.Wait(10000))
-        Assert.InRange(T.Result, 21.79, 21.8)
-        ' 190 km/h at 490 km over 33 m: the root, 34.18, lies past the depth.
-        Assert.InRange(Calcula_Marea(950, 490, 190, 1, 33), 34.17, 34.19)
-    End Sub
-
-    <Fact>
-    Public Sub CalculaLluviaBajoElNivelDelMarConElFactorDelNivelDelMar()
-        Assert.True(Calcula_Lluvia(100, 0, 150, 0) > 0)
-        Assert.Equal(Calcula_Lluvia(100, 0, 150, 0), Calcula_Lluvia(100, -20, 150, 0))
-    End Sub
-
-    <Fact>
-    Public Sub CalculaLluviaCeroMasAllaDe650Km()
+    Public Sub CalculaLluviaCeroMasAllaDe650KmYBajoElNivelDelMar()
         Assert.True(Calcula_Lluvia(600, 0, 150, 0) > 0)
         Assert.Equal(0, Calcula_Lluvia(651, 0, 150, 0))
+        ' Ground below sea level takes the sea-level relief factor.
+        Assert.True(Calcula_Lluvia(100, 0, 150, 0) > 0)
+        Assert.Equal(Calcula_Lluvia(100, 0, 150, 0), Calcula_Lluvia(100, -20, 150, 0))
     End Sub
 
     <Fact>

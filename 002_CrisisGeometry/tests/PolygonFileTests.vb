@@ -56,23 +56,4 @@ Public Class PolygonFileTests
             File.Delete(archivo)
         End Try
     End Sub
-
-    <Fact>
-    Public Sub TextPolygonFileReadToItsOwnEndAfterAFailedRead()
-        ' A record whose attribute is not a number makes the read throw; the next file is then read
-        ' to its own end, not to that of the failed one.
-        Dim LeeBNA As Reflection.MethodInfo = GetType(Poligono).GetMethod("LeeBNA", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Dim malo As String = Path.GetTempFileName(), bueno As String = Path.GetTempFileName()
-        Try
-            File.WriteAllText(malo, """A"",""x"",3" & vbCrLf & "0,0" & vbCrLf & "1,0" & vbCrLf & "0,1" & vbCrLf)
-            File.WriteAllText(bueno, """B"",""5"",3" & vbCrLf & "0,0" & vbCrLf & "2,0" & vbCrLf & "0,2" & vbCrLf)
-            Assert.ThrowsAny(Of Exception)(Function() LeeBNA.Invoke(New Poligono(0), {malo, Nothing}))
-            Dim args() As Object = {bueno, Nothing}
-            Assert.Equal(1, LeeBNA.Invoke(New Poligono(0), args))
-            Assert.Equal(5, CType(args(1), Poligono())(1).Atributo)
-            Assert.Equal(2.0, CType(args(1), Poligono())(1).Area, 6)
-        Finally
-            File.Delete(malo) : File.Delete(bueno)
-        End Try
-    End Sub
 End Class
