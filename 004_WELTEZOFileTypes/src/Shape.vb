@@ -821,8 +821,8 @@ Imports System.Net
 
         Catch ex As Exception
 
-            ReDim Poligonos(0)
-            Return Poligonos
+            ' A failed read or conversion goes on to the caller, so Area reports no false zero.
+            Throw
 
         End Try
 

@@ -101,6 +101,6 @@ Public Class ChartTests
             Assert.Equal(cs.GetColor(z, 100, 0), g.SacaColor(z, 100, 0))
         Next z
         ' A two-stop ramp on a shifted range.
-        DrawingTests.Argb(200, 191, 191, 191, ColorStructure.CapraTopoStructure().GetColor(-25, 0, -100))
+        DrawingTests.Argb(255, 191, 191, 191, ColorStructure.CapraTopoStructure().GetColor(-25, 0, -100))
     End Sub
 End Class

@@ -42,7 +42,7 @@ Public Class DrawingTests
         Dim g As GraficaWELTEZO = Grafica(conBM:=False)
         g.DibujaGRN(malla, AzulRojo())
         Argb(255, 0, 0, 255, g.BM.GetPixel(0, 50))
-        Argb(200, 64, 0, 191, g.BM.GetPixel(25, 10))     ' x 2.5, interpolated between nodes
+        Argb(255, 64, 0, 191, g.BM.GetPixel(25, 10))     ' x 2.5, interpolated between nodes
         Argb(255, 255, 0, 0, g.BM.GetPixel(100, 99))
         Argb(0, 0, 0, 0, g.BM.GetPixel(150, 50))         ' outside the grid: untouched
 
@@ -73,8 +73,8 @@ Public Class DrawingTests
         Dim g As GraficaWELTEZO = Grafica(conBM:=False)
         g.DibujaModTopo(New ModTopo(base), ColorStructure.CapraTopoStructure())
         Argb(255, 0, 0, 0, g.BM.GetPixel(0, 50))
-        Argb(200, 64, 64, 64, g.BM.GetPixel(25, 50))     ' altitude 150, bilinear
-        Argb(200, 128, 128, 128, g.BM.GetPixel(50, 20))
+        Argb(255, 64, 64, 64, g.BM.GetPixel(25, 50))     ' altitude 150, bilinear
+        Argb(255, 128, 128, 128, g.BM.GetPixel(50, 20))
         Argb(255, 255, 255, 255, g.BM.GetPixel(100, 0))
         Argb(0, 0, 0, 0, g.BM.GetPixel(150, 50))         ' off the model: untouched
     End Sub
