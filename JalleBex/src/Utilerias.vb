@@ -1,6 +1,5 @@
 Imports WELTEZO.FileTypes
 Imports WELTEZO.FileTypes.Enumeraciones
-Imports WELTEZO.MetadatosCAPRA.Instance
 Imports Microsoft.VisualBasic.ControlChars
 Imports Crisis.Geometry
 Imports WELTEZO.HazardGrid
