@@ -293,22 +293,22 @@ Public Structure Ciclon
         Dim dLon1, dLat1 As Single
         Dim dLon2, dLat2 As Single
         Dim Lon, Lat As Single
-        Dim HuraganPert As New Ciclon
+        Dim HuracanPert As New Ciclon
 
         Lon = Aviso(1).Longitud
         Lat = Aviso(1).Latitud
 
-        HuraganPert.Initialize(Cabeza.NumMed + 1)
-        HuraganPert.Cabeza = Me.Cabeza
+        HuracanPert.Initialize(Cabeza.NumMed + 1)
+        HuracanPert.Cabeza = Me.Cabeza
 
         Lon = Perturba_valor(Lon, IntPert, TipoDist)
         Lat = Perturba_valor(Lat, IntPert, TipoDist)
-        HuraganPert.Aviso(1).Longitud = Lon
-        HuraganPert.Aviso(1).Latitud = Lat
-        HuraganPert.Aviso(1).Fecha = Aviso(1).Fecha
-        HuraganPert.Aviso(1).Hora = Aviso(1).Hora
-        HuraganPert.Aviso(1).Presion = Aviso(1).Presion
-        HuraganPert.Aviso(1).Velocidad = Aviso(1).Velocidad
+        HuracanPert.Aviso(1).Longitud = Lon
+        HuracanPert.Aviso(1).Latitud = Lat
+        HuracanPert.Aviso(1).Fecha = Aviso(1).Fecha
+        HuracanPert.Aviso(1).Hora = Aviso(1).Hora
+        HuracanPert.Aviso(1).Presion = Aviso(1).Presion
+        HuracanPert.Aviso(1).Velocidad = Aviso(1).Velocidad
 
         ' Each step is perturbed and accumulated, so deviations compound along the track rather
         ' than scattering around the original points.
@@ -321,14 +321,14 @@ Public Structure Ciclon
 
             Lon += dLon2
             Lat += dLat2
-            HuraganPert.Aviso(i).Longitud = Lon
-            HuraganPert.Aviso(i).Latitud = Lat
-            HuraganPert.Aviso(i).Fecha = Aviso(i).Fecha
-            HuraganPert.Aviso(i).Hora = Aviso(i).Hora
-            HuraganPert.Aviso(i).Presion = Aviso(i).Presion
-            HuraganPert.Aviso(i).Velocidad = Aviso(i).Velocidad
+            HuracanPert.Aviso(i).Longitud = Lon
+            HuracanPert.Aviso(i).Latitud = Lat
+            HuracanPert.Aviso(i).Fecha = Aviso(i).Fecha
+            HuracanPert.Aviso(i).Hora = Aviso(i).Hora
+            HuracanPert.Aviso(i).Presion = Aviso(i).Presion
+            HuracanPert.Aviso(i).Velocidad = Aviso(i).Velocidad
         Next
-        Return HuraganPert
+        Return HuracanPert
     End Function
     Public Sub ImprimeAvisos(ByVal NomArch As String)
         Dim ArchTrayCiclon As Short
