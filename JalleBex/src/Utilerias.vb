@@ -52,14 +52,12 @@ Friend Module modArreglos
 
     Public Function DeMallaAGRN(ByVal malla(,) As Single, ByVal cabeza As GridHeader) As ModGRN
 
-        Dim A As Single
         Dim i, j As Integer
         Dim ModGrid As New ModGRN(TipoVariable.TipoSingle, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, cabeza.Zlo, cabeza.Zhi)
 
         For j = 1 To cabeza.Ny
             For i = 1 To cabeza.Nx
-                A = malla(i, j)
-                ModGrid.SetZValue(i, j, A)
+                ModGrid.SetZValue(i, j, malla(i, j))
             Next
         Next
 
@@ -67,7 +65,7 @@ Friend Module modArreglos
     End Function
 
     Public Function DeMallasAEscenarioNormal(Media(,) As Double, Sigma(,) As Double, cabeza As GridHeader, nombre As String, frecuencia As Double) As EscenarioNormal
-        Dim k As New WELTEZO.HazardGrid.EscenarioNormal(1, 2, frecuencia, nombre)
+        Dim k As New EscenarioNormal(1, 2, frecuencia, nombre)
 
         k.mvarGrids(1, 1) = New ModGRN(TipoVariable.TipoSingle, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, 1.0E+20, -1.0E+20)
         k.mvarGrids(1, 2) = New ModGRN(TipoVariable.TipoSingle, cabeza.Nx, cabeza.Ny, cabeza.Xlo, cabeza.Xhi, cabeza.Ylo, cabeza.Yhi, 1.0E+20, -1.0E+20)
@@ -92,7 +90,7 @@ Friend Module modElevMarea
     ''' Only nodes flagged in MallaPuntosCalc are computed; the rest keep the 0 that ReDim gives
     ''' them.
     ''' </summary>
-    Public Sub elevacionesMarea(ByVal MallaPuntosCalc(,) As Boolean, ByVal cabeza As GridHeader, ByRef MallaE(,) As Single, ByRef MallaD(,) As Single, ByVal Topo As ModGRN, ByVal Topography As WELTEZO.FileTypes.ModTopo, ByVal amaxSuma() As PointType, ByVal amaxDesv() As PointType, ByRef Emax As Single, ByRef Emin As Single, ByRef DesvMax As Single, ByRef DesvMin As Single)
+    Public Sub elevacionesMarea(ByVal MallaPuntosCalc(,) As Boolean, ByVal cabeza As GridHeader, ByRef MallaE(,) As Single, ByRef MallaD(,) As Single, ByVal Topo As ModGRN, ByVal Topography As ModTopo, ByVal amaxSuma() As PointType, ByVal amaxDesv() As PointType, ByRef Emax As Single, ByRef Emin As Single, ByRef DesvMax As Single, ByRef DesvMin As Single)
         Dim cabezaAux As GridHeader
 
         Dim dist, MinDist As Double
@@ -112,7 +110,6 @@ Friend Module modElevMarea
             For i As Integer = 1 To cabeza.Nx
                 If MallaPuntosCalc(i, j) Then
                     uNodo = New PointType(i, j, 0)
-                    uCoord = New PointType
                     uCoord = cabezaAux.GetCoordinates(uNodo.x, uNodo.y)
 
                     MaxAlt = Topography.SacaAltitud(uCoord, TipoInterpolacion.Closest)

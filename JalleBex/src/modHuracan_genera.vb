@@ -13,14 +13,11 @@ Public Module modHuracan_genera
         ' medio
         '*******************************************************
         'Declaracion de variables
-        Dim FVr As Single, VerVal As Single
-        Dim Temp As Single
-        Temp = Coefa(X, Nc) * X + Coefb(X, Nc) * X ^ 2 + CoefC(X, Nc) * X ^ 3 + CoefD(X, Nc) * X ^ 4
-        VerVal = CType(Temp, Single)
+        Dim VerVal As Single
+        VerVal = Coefa(X, Nc) * X + Coefb(X, Nc) * X ^ 2 + CoefC(X, Nc) * X ^ 3 + CoefD(X, Nc) * X ^ 4
         ' Capping the exponent at 0 keeps Fv at or below 1.
         If VerVal > 0 Then VerVal = 0
-        FVr = CType(10 ^ VerVal, Single)
-        Fv = FVr
+        Fv = CType(10 ^ VerVal, Single)
     End Function
     ''' <summary>
     ''' Coefa, Coefb, CoefC and CoefD share three branches: fixed values for X ≤ 0, a quadratic in
