@@ -315,9 +315,9 @@ Public Module modHuracan_genera
         Dim fc As Single, Alfa As Single, DeltaPresion As Single, PresionCentral As Single
         Dim RadioMin As Single, r0 As Single, Beta As Single, DirViento As Single
         Dim VelCalc As Single
-        Dim RadioMinSobreR0 As Single, Rmax As Single, FuerzaTraslacion As Double
+        Dim RadioMinSobreR0 As Single, Rmax As Single, VelTraslacion As Double
         Dim VelSitio As Single, VelSitioTra As Single, VelSitiomin As Double
-        Dim DeltaPresReal As Single, DistanciaHuracanKm As Double
+        Dim VelSitioReal As Single, DistanciaHuracanKm As Double
         '**************************************************************************************
         ' Obtiene los parametros del aviso actual
         Dim PresAviso As Double, VelMaxAviso As Double
@@ -338,7 +338,7 @@ Public Module modHuracan_genera
         ' infinite or undefined.
         HoraHuracan = DateDiff(DateInterval.Hour, avisoAnterior.Fecha, avisoActual.Fecha)
         'Calcula la velocidad de traslación
-        FuerzaTraslacion = DistanciaHuracan / HoraHuracan
+        VelTraslacion = DistanciaHuracan / HoraHuracan
         ' fc follows the form 2·phi·sin(latitude) at the current advisory.
         fc = 2 * phi * Math.Sin(Pi * AvisoNuevo.y / 180)
         PresionCentral = CType(PresAviso, Single)
@@ -386,16 +386,16 @@ Public Module modHuracan_genera
                 VelSitioTra = CType(Math.Cos(VelSitioTra - Pi / 2), Single)
             End If
             'calcula la VELOCIDAD DE VIENTO CON RESPECTO A LA MEDICIÓN PERPENDICULAR A PHI
-            VelSitio = 0.886 * (VelCalc * r0 + 0.5 * FuerzaTraslacion * VelSitioTra)
+            VelSitio = 0.886 * (VelCalc * r0 + 0.5 * VelTraslacion * VelSitioTra)
             If cabezaHuracan.Oceano = " Atlantico" Then
                 ' The gain grows with the storm's recorded VelMax and differs by ocean, using the
                 ' same exact match.
-                DeltaPresReal = VelSitio * (0.0012 * cabezaHuracan.VelMax + 1.1114)
+                VelSitioReal = VelSitio * (0.0012 * cabezaHuracan.VelMax + 1.1114)
             Else
-                DeltaPresReal = VelSitio * (0.002 * cabezaHuracan.VelMax + 0.9953)
+                VelSitioReal = VelSitio * (0.002 * cabezaHuracan.VelMax + 0.9953)
             End If
             ' Wind decays with distance: 100 gives a factor of 0.650 and 300 gives 0.275.
-            VelSitiomin = DeltaPresReal * Math.Exp(-0.0043 * DistanciaSitio)
+            VelSitiomin = VelSitioReal * Math.Exp(-0.0043 * DistanciaSitio)
             If VelSitiomin < 0 Then VelSitiomin = 0
         Else
             VelSitiomin = 0
