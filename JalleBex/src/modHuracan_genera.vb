@@ -353,7 +353,7 @@ Public Module modHuracan_genera
             End If
         End If
         ' Keeping the pressure below 1013 keeps the square root in r0 positive.
-        If PresionCentral >= 1013 Then PresionCentral = 1010
+        If PresionCentral >= P0 Then PresionCentral = 1010
         'La Fórmula requiere valores de p en mbar
         RadioMin = 0.4785 * PresionCentral - 413.01
         'provee un buffer para centro débil
