@@ -90,7 +90,7 @@ Public Class JalleBexTests
     End Function
 
     <Fact>
-    Public Sub J2_LeeRevisaEImprimeLaBase()
+    Public Sub LeeRevisaEImprimeLaBase()
         Dim Dos As Ciclon = Huracan("Dos", #8/1/2004#, -88, 21, 990, 120, -90, 20, 0, 160)
         EscribeBase(IO.Path.Combine(Carpeta, "Base"), Uno(), Dos)
         Dim H() As Ciclon = LeeHuracanes(IO.Path.Combine(Carpeta, "Base"), Carpeta)
@@ -109,7 +109,7 @@ Public Class JalleBexTests
     End Sub
 
     <Fact>
-    Public Sub J3_TrayectoriaHorariaYPerturbada()
+    Public Sub TrayectoriaHorariaYPerturbada()
         Dim H As Ciclon = Uno()
         Dim T As ArrayList = Trayectoria(H, 1, 0.5)
         Assert.Equal(49, T.Count)
@@ -146,7 +146,7 @@ Public Class JalleBexTests
     End Sub
 
     <Fact>
-    Public Sub J4_J5_J6_VientoLluviaYMareaDeUnaSimulacion()
+    Public Sub VientoLluviaYMareaDeUnaSimulacion()
         Dim H As Ciclon = Uno(), Cabeza As GridHeader = Malla(Uno(), 0.5), T As ModTopo = Topo()
         Dim Viento, Lluvia, Marea As Single(,)
         SimulaTrayectoria(Trayectoria(H, 1, 0), H.Cabeza, Cabeza, Alturas(Cabeza, T), T, Costa(), 0, Viento, Lluvia, Marea)
@@ -167,7 +167,7 @@ Public Class JalleBexTests
     End Sub
 
     <Fact>
-    Public Sub J6_J7_EstadisticasYProfundidadDeInundacion()
+    Public Sub EstadisticasYProfundidadDeInundacion()
         Dim H As Ciclon = Uno(), Cabeza As GridHeader = Malla(Uno(), 0.5), T As ModTopo = Topo()
         Dim Viento, Lluvia, Marea As Single(,)
         SimulaTrayectoria(Trayectoria(H, 1, 0), H.Cabeza, Cabeza, Alturas(Cabeza, T), T, Costa(), 0, Viento, Lluvia, Marea)
@@ -187,7 +187,7 @@ Public Class JalleBexTests
     End Sub
 
     <Fact>
-    Public Sub J8_LaVentanaCalculaYEscribeLosArchivosDeAmenaza()
+    Public Sub LaVentanaCalculaYEscribeLosArchivosDeAmenaza()
         EscribeBase(IO.Path.Combine(Carpeta, "Base"), Uno(), Huracan("Dos", #8/1/2004#, -88, 21, 990, 120, -90, 20, 960, 160))
         Topo()
         Using fs As New IO.FileStream(IO.Path.Combine(Carpeta, "Costa.pol"), IO.FileMode.Create), bw As New IO.BinaryWriter(fs)
