@@ -9,7 +9,7 @@ Public Class PointTests
     End Sub
 
     <Fact>
-    Public Sub J9_OperatorsKilometresRotationsAndFrames()
+    Public Sub OperatorsKilometresRotationsAndFrames()
         Dim A As New PointType(1, 2, 3), B As New PointType(4, 5, 6)
         Igual(New PointType(5, 7, 9), A + B)
         Igual(New PointType(-3, -3, -3), A - B)

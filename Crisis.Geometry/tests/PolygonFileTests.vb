@@ -29,7 +29,7 @@ Public Class PolygonFileTests
     End Sub
 
     <Fact>
-    Public Sub J11_PolygonFileReadOneAndAll()
+    Public Sub PolygonFileReadOneAndAll()
         Dim archivo As String = Path.Combine(Path.GetTempPath(), "pol2d_" & Guid.NewGuid.ToString("N") & ".pol")
         Try
             Escribe(archivo, {"Norte", "Sur"}, {11, 22}, _

@@ -24,7 +24,7 @@ Public Class PolygonTests
     End Function
 
     <Fact>
-    Public Sub J10_ContainmentMeasuresEditingAndTriangulation()
+    Public Sub ContainmentMeasuresEditingAndTriangulation()
         Dim Q As Poligono = Cuadro(0, 0, 2)
         Q.PonAtributo(7)
         Assert.True(Q.InsidePol(New PointType(1, 1, 0)))

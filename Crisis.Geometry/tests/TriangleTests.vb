@@ -7,7 +7,7 @@ Public Class TriangleTests
     End Function
 
     <Fact>
-    Public Sub J12_TrianglesSegmentsAndBoxes()
+    Public Sub TrianglesSegmentsAndBoxes()
         Dim T As Triangulo = Tri(0, 0, 0, 2, 0, 0, 0, 2, 0)
         Assert.Equal(2.0, T.Area, 6)
         Assert.Equal(111.12 * 111.12 / 2, Tri(0, 0, 0, 1, 0, 0, 0, 1, 0).Area(True), 0)
