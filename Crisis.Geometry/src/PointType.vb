@@ -151,7 +151,7 @@ Public Class PointType
         Dim Toleranza As Double
 
         DesKiloNormaliza = New PointType
-        Dim Aproximate As New PointType
+        Dim Aproximate As PointType
         ' distancia
         DistanceXY = Me.Magnitud
 

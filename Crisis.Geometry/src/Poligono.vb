@@ -304,7 +304,7 @@ End Enum
         Dim NPol As Integer
         Dim MaxVer As Integer
         Dim ApuntadoresDePolis() As Integer
-        Dim Nom As Char() = New Char(19) {}
+        Dim Nom As Char()
         Dim i As Integer
         Dim minx, maxx, miny, maxy As Single
         Dim xtmp, ytmp As Single
@@ -568,7 +568,6 @@ End Enum
                     P2.y = xy(1, ixy3(2, ifac)) : P2.z = xy(2, ixy3(2, ifac)) : P2.x = xy(3, ixy3(2, ifac))
                     P3.y = xy(1, ixy3(3, ifac)) : P3.z = xy(2, ixy3(3, ifac)) : P3.x = xy(3, ixy3(3, ifac))
             End Select
-            Tria(ifac) = New Triangulo
             Tria(ifac) = Triangulo.LlenaConVertices(P1, P2, P3)
         Next ifac
 

@@ -69,7 +69,6 @@ Public Class Segmento
 
         e1 = New PointType
         e2 = New PointType
-        meanPoint = New PointType
 
         meanPoint = V1 + (V2 - V1) / 2
 
@@ -102,7 +101,7 @@ Public Class Segmento
     ''' </summary>
     Function MinDistToSite(ByVal P0 As PointType, ByRef PCercano As PointType) As Double
         Dim L2, Proyeccion As Double
-        Dim v, w As New PointType
+        Dim v, w As PointType
         Dim dist1, dist2 As Double
 
         v = Me.V2 - Me.V1

@@ -69,7 +69,7 @@ Partial Public Class Triangulo
 #End Region
 
     Function DivideEn4() As Triangulo()
-        Dim m1, m2, m3 As New PointType
+        Dim m1, m2, m3 As PointType
         ' Indices run 0 to 4. Index 0 stays Nothing and the four quarter triangles sit at 1 to 4,
         ' with 2 as the middle one.
         Dim Nuevos(4) As Triangulo
@@ -102,11 +102,6 @@ Partial Public Class Triangulo
         Dim Proy, SitioCloser1, SitioCloser2, SitioCloser3 As New PointType
         Dim dist1, dist2, dist3, MinDist As Double
 
-        P0 = New PointType
-        Proy = New PointType
-        Spanned = New Triangulo
-        Vcentroide = New PointType
-        VectorNormalizado = New PointType
         ' Calculamos la base ortonormal desde el centroide a los puntos del triángulo
         Base = Me.SacaVectoresUnitarios
         Vcentroide = Me.Centroide
@@ -159,7 +154,7 @@ Partial Public Class Triangulo
         ' The frame is centred on the centroid: e1 points toward V2, e3 is the normal Ry × Rz, and
         ' e2 = e3 × e1 completes a right-handed set. A collinear triangle has a zero normal and
         ' gives NaN components.
-        Dim Rx, Ry, Rz, yux, uzux As New PointType
+        Dim Rx, Ry, Rz, yux, uzux As PointType
         Dim Centroide, e1, e2, e3 As New PointType
 
         Centroide.IgualaCon(Me.Centroide)
@@ -186,7 +181,6 @@ Partial Public Class Triangulo
 
         e1 = New PointType
         e2 = New PointType
-        meanPoint = New PointType
 
         meanPoint = V1 + (V2 - V1) / 2
 
