@@ -147,13 +147,10 @@ Public Class PointType
         Dim Distance As Single
         Dim kmX As Double
         Dim kmY As Double
-        Dim DistanceXY As Single
         Dim Toleranza As Double
 
         DesKiloNormaliza = New PointType
         Dim Aproximate As PointType
-        ' distancia
-        DistanceXY = Me.Magnitud
 
         ' The tolerance is 0.0005 km, half a metre, between the target and the reconverted point.
         Toleranza = 5 * 10 ^ (-4)
@@ -328,9 +325,7 @@ Public Class PointType
             base.x = -(base.y * v.y + base.z * v.z) / v.x
         End If
         'Find the third vector which is the cross product of the other two vectors
-        Dim temp As PointType = v & base
-
-        Return Triangulo.LlenaConVertices(base.Normaliza, temp.Normaliza, v.Normaliza)
+        Return Triangulo.LlenaConVertices(base.Normaliza, (v & base).Normaliza, v.Normaliza)
     End Function
 
     ''' <summary>

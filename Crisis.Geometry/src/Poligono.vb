@@ -445,13 +445,11 @@ End Enum
         Dim i As Integer, j As Integer, k As Integer
 
         Dim Nver As Integer
-        Dim area As Double
         Dim suma As Double
         Dim TempPol As Poligono
         Dim del As Double
 
         Nver = Me.Nver
-        area = Me.Area
 
         suma = 0
         del = 0
