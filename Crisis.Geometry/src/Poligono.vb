@@ -432,7 +432,7 @@ End Enum
                 For i = 1 To Vertices
                     Input(kbna, xp) : Input(kbna, yp)
                     Polis(MaxPol).mvarVertice(i) = _
-                         New PointType(CDbl(xp), CDbl(yp), 0)
+                         New PointType(xp, yp, 0)
                 Next i
             End While
         Finally
@@ -846,7 +846,7 @@ End Class
     ''' </summary>
     ReadOnly Property Ancho() As Double
         Get
-            Return CDbl(Xmax) - Xmin
+            Return Xmax - Xmin
         End Get
     End Property
     ReadOnly Property Alto() As Double
