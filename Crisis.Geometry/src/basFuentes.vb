@@ -81,9 +81,9 @@ Public Module basFuentes
         Dim delx As Double
         Dim dely As Double
         Dim dsq As Double
-        Dim x As Double
-        Dim y As Double
-        Dim z As Double
+        Dim x1 As Double
+        Dim x2 As Double
+        Dim x3 As Double
         Dim y1 As Double
         Dim y2 As Double
         Dim y3 As Double
@@ -106,21 +106,20 @@ Public Module basFuentes
         Dim i As Integer
         Dim j As Integer
 
-        ' x, y and z hold the x coordinates of j1, j2 and j3, and y1, y2, y3 hold their y
-        ' coordinates; row 1 of xy is x and row 2 is y.
-        x = xy(1, j1)
-        y = xy(1, j2)
-        z = xy(1, j3)
+        ' x1, y1 to x3, y3 are the coordinates of j1, j2 and j3: row 1 of xy is x and row 2 is y.
+        x1 = xy(1, j1)
+        x2 = xy(1, j2)
+        x3 = xy(1, j3)
         y1 = xy(2, j1)
         y2 = xy(2, j2)
         y3 = xy(2, j3)
 
-        dcx = z - y
-        ecx = x - z
-        fcx = y - x
-        dsx = z + y
-        esx = x + z
-        fsx = y + x
+        dcx = x3 - x2
+        ecx = x1 - x3
+        fcx = x2 - x1
+        dsx = x3 + x2
+        esx = x1 + x3
+        fsx = x2 + x1
         dcy = y3 - y2
         ecy = y1 - y3
         fcy = y2 - y1
@@ -148,7 +147,7 @@ Public Module basFuentes
         End If
         ' Check that the point (x,y) is not in the circumcircle formed
         '  from  the three selected points x1,x2,x3 and y1,y2,y3.
-        Call Circum(x, y1, y, y2, z, y3, x0, y0, rsq)
+        Call Circum(x1, y1, x2, y2, x3, y3, x0, y0, rsq)
 
         ' Clockwise (5) and collinear (4) triples stop here, so only counter-clockwise triangles
         ' reach the circle test.
@@ -176,9 +175,9 @@ Public Module basFuentes
 
                 If dsq < rsq And Not SoloTriangulo Then GoTo isouttacircum
                 ' Left of (or on) all three edges of the counter-clockwise triangle j1, j2, j3.
-                If SoloTriangulo And fcx * (xy(2, i) - y1) >= fcy * (xy(1, i) - x) _
-                    And dcx * (xy(2, i) - y2) >= dcy * (xy(1, i) - y) _
-                    And ecx * (xy(2, i) - y3) >= ecy * (xy(1, i) - z) Then GoTo isouttacircum
+                If SoloTriangulo And fcx * (xy(2, i) - y1) >= fcy * (xy(1, i) - x1) _
+                    And dcx * (xy(2, i) - y2) >= dcy * (xy(1, i) - x2) _
+                    And ecx * (xy(2, i) - y3) >= ecy * (xy(1, i) - x3) Then GoTo isouttacircum
                 If dsq = rsq Then idel = 2
 jcontinue:
             Next
