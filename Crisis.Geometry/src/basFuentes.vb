@@ -173,11 +173,11 @@ Public Module basFuentes
                 dely = xy(2, i) - y0
                 dsq = delx * delx + dely * dely
 
-                If dsq < rsq And Not SoloTriangulo Then GoTo isouttacircum
+                If dsq < rsq And Not SoloTriangulo Then GoTo isinsidecircum
                 ' Left of (or on) all three edges of the counter-clockwise triangle j1, j2, j3.
                 If SoloTriangulo And fcx * (xy(2, i) - y1) >= fcy * (xy(1, i) - x1) _
                     And dcx * (xy(2, i) - y2) >= dcy * (xy(1, i) - x2) _
-                    And ecx * (xy(2, i) - y3) >= ecy * (xy(1, i) - x3) Then GoTo isouttacircum
+                    And ecx * (xy(2, i) - y3) >= ecy * (xy(1, i) - x3) Then GoTo isinsidecircum
                 If dsq = rsq Then idel = 2
 jcontinue:
             Next
@@ -187,7 +187,7 @@ jcontinue:
             Exit Sub
         End If
 
-isouttacircum:
+isinsidecircum:
 
         idel = 3
         '  Mesh point is inside the circumcircle.
