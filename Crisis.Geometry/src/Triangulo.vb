@@ -96,7 +96,7 @@ Partial Public Class Triangulo
     ''' branch replaces it with a new point.
     ''' </summary>
     Function MinDistToSite(ByVal PSitio As PointType, ByRef Pcloser As PointType) As Double
-        Dim VectorNormalizado, Vcentroide As PointType
+        Dim VectorSitio, Vcentroide As PointType
         Dim Base, Spanned As Triangulo
         Dim P0, Vi1, Vi2, Vi3 As PointType
         Dim Proy, SitioCloser1, SitioCloser2, SitioCloser3 As New PointType
@@ -106,13 +106,13 @@ Partial Public Class Triangulo
         Base = Me.SacaVectoresUnitarios
         Vcentroide = Me.Centroide
 
-        VectorNormalizado = PSitio - Vcentroide
+        VectorSitio = PSitio - Vcentroide
 
         Vi1 = Me.V1 - Vcentroide
         Vi2 = Me.V2 - Vcentroide
         Vi3 = Me.V3 - Vcentroide
 
-        Proy = VectorNormalizado.Rota(Base.Vertice(1), Base.Vertice(2), Base.Vertice(3))
+        Proy = VectorSitio.Rota(Base.Vertice(1), Base.Vertice(2), Base.Vertice(3))
         Vi1 = Vi1.Rota(Base.Vertice(1), Base.Vertice(2), Base.Vertice(3))
         Vi2 = Vi2.Rota(Base.Vertice(1), Base.Vertice(2), Base.Vertice(3))
         Vi3 = Vi3.Rota(Base.Vertice(1), Base.Vertice(2), Base.Vertice(3))
