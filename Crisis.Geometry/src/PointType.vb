@@ -150,7 +150,7 @@ Public Class PointType
         Dim Toleranza As Double
 
         DesKiloNormaliza = New PointType
-        Dim Aproximate As PointType
+        Dim Approximate As PointType
 
         ' The tolerance is 0.0005 km, half a metre, between the target and the reconverted point.
         Toleranza = 5 * 10 ^ (-4)
@@ -168,13 +168,13 @@ Public Class PointType
             DesKiloNormaliza.x = PBase.x + kmX
             DesKiloNormaliza.y = PBase.y + kmY
             ' este punto aproximado ahora se kilonormaliza
-            Aproximate = DesKiloNormaliza.KiloNormaliza(PBase)
-            Distance = (Me - Aproximate).Magnitud
+            Approximate = DesKiloNormaliza.KiloNormaliza(PBase)
+            Distance = (Me - Approximate).Magnitud
             If Distance < Toleranza Then Exit Do
             ' Si el punto no se encuentra dentro de una cierta tolerancia,
             ' iteramos formula de aproximación de Newton
-            If Me.x <> 0 Then deltaX = deltaX * Aproximate.x / Me.x
-            If Me.y <> 0 Then deltaY = deltaY * Aproximate.y / Me.y
+            If Me.x <> 0 Then deltaX = deltaX * Approximate.x / Me.x
+            If Me.y <> 0 Then deltaY = deltaY * Approximate.y / Me.y
         Loop
 
         Return DesKiloNormaliza
