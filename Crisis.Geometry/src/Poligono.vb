@@ -9,7 +9,7 @@ Imports System.IO
     ClockWise = 1
 End Enum
 
-<Serializable(), CLSCompliant(True)> Public Partial Class Poligono
+<Serializable(), CLSCompliant(True)> Public Class Poligono
 
     Private mvarNombrePol As String
     Private mvarAtributo As Integer

@@ -1,6 +1,6 @@
 <Serializable()> _
 <CLSCompliant(True)> _
-Partial Public Class Triangulo
+Public Class Triangulo
 
     Private V1 As PointType
     Private V2 As PointType
