@@ -165,7 +165,7 @@ Public Class Segmento
             And ub > 0 _
             And ub < 1)
         Else
-            ' Lines are coincident; suppose they overlap for our funedit...
+            ' Lines are coincident; suppose they overlap.
             Return ua = 0 And _
                ub = 0 And BoundingBoxesIntersect(S1, S2)
         End If
