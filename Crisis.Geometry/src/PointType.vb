@@ -147,13 +147,10 @@ Public Class PointType
         Dim Distance As Single
         Dim kmX As Double
         Dim kmY As Double
-        Dim DistanceXY As Single
         Dim Toleranza As Double
 
         DesKiloNormaliza = New PointType
-        Dim Aproximate As New PointType
-        ' distancia
-        DistanceXY = Me.Magnitud
+        Dim Approximate As PointType
 
         ' The tolerance is 0.0005 km, half a metre, between the target and the reconverted point.
         Toleranza = 5 * 10 ^ (-4)
@@ -171,13 +168,13 @@ Public Class PointType
             DesKiloNormaliza.x = PBase.x + kmX
             DesKiloNormaliza.y = PBase.y + kmY
             ' este punto aproximado ahora se kilonormaliza
-            Aproximate = DesKiloNormaliza.KiloNormaliza(PBase)
-            Distance = (Me - Aproximate).Magnitud
+            Approximate = DesKiloNormaliza.KiloNormaliza(PBase)
+            Distance = (Me - Approximate).Magnitud
             If Distance < Toleranza Then Exit Do
             ' Si el punto no se encuentra dentro de una cierta tolerancia,
             ' iteramos formula de aproximación de Newton
-            If Me.x <> 0 Then deltaX = deltaX * Aproximate.x / Me.x
-            If Me.y <> 0 Then deltaY = deltaY * Aproximate.y / Me.y
+            If Me.x <> 0 Then deltaX = deltaX * Approximate.x / Me.x
+            If Me.y <> 0 Then deltaY = deltaY * Approximate.y / Me.y
         Loop
 
         Return DesKiloNormaliza
@@ -328,9 +325,7 @@ Public Class PointType
             base.x = -(base.y * v.y + base.z * v.z) / v.x
         End If
         'Find the third vector which is the cross product of the other two vectors
-        Dim temp As PointType = v & base
-
-        Return Triangulo.LlenaConVertices(base.Normaliza, temp.Normaliza, v.Normaliza)
+        Return Triangulo.LlenaConVertices(base.Normaliza, (v & base).Normaliza, v.Normaliza)
     End Function
 
     ''' <summary>

@@ -9,7 +9,7 @@ Imports System.IO
     ClockWise = 1
 End Enum
 
-<Serializable(), CLSCompliant(True)> Public Partial Class Poligono
+<Serializable(), CLSCompliant(True)> Public Class Poligono
 
     Private mvarNombrePol As String
     Private mvarAtributo As Integer
@@ -304,7 +304,7 @@ End Enum
         Dim NPol As Integer
         Dim MaxVer As Integer
         Dim ApuntadoresDePolis() As Integer
-        Dim Nom As Char() = New Char(19) {}
+        Dim Nom As Char()
         Dim i As Integer
         Dim minx, maxx, miny, maxy As Single
         Dim xtmp, ytmp As Single
@@ -432,7 +432,7 @@ End Enum
                 For i = 1 To Vertices
                     Input(kbna, xp) : Input(kbna, yp)
                     Polis(MaxPol).mvarVertice(i) = _
-                         New PointType(CDbl(xp), CDbl(yp), 0)
+                         New PointType(xp, yp, 0)
                 Next i
             End While
         Finally
@@ -445,13 +445,11 @@ End Enum
         Dim i As Integer, j As Integer, k As Integer
 
         Dim Nver As Integer
-        Dim area As Double
         Dim suma As Double
         Dim TempPol As Poligono
         Dim del As Double
 
         Nver = Me.Nver
-        area = Me.Area
 
         suma = 0
         del = 0
@@ -568,7 +566,6 @@ End Enum
                     P2.y = xy(1, ixy3(2, ifac)) : P2.z = xy(2, ixy3(2, ifac)) : P2.x = xy(3, ixy3(2, ifac))
                     P3.y = xy(1, ixy3(3, ifac)) : P3.z = xy(2, ixy3(3, ifac)) : P3.x = xy(3, ixy3(3, ifac))
             End Select
-            Tria(ifac) = New Triangulo
             Tria(ifac) = Triangulo.LlenaConVertices(P1, P2, P3)
         Next ifac
 
@@ -849,7 +846,7 @@ End Class
     ''' </summary>
     ReadOnly Property Ancho() As Double
         Get
-            Return CDbl(Xmax) - Xmin
+            Return Xmax - Xmin
         End Get
     End Property
     ReadOnly Property Alto() As Double
