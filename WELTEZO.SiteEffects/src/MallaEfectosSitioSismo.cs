@@ -1,6 +1,4 @@
 using System;
-using System.Linq;
-using System.Runtime;
 using System.Runtime.CompilerServices;
 using System.Collections;
 using System.IO;
