@@ -35,8 +35,8 @@ namespace WELTEZO.SiteEffects
             Ts = 0;
             Suelo = 0;
 
-            NNiveles = (int)Microsoft.VisualBasic.Information.UBound(newAcel, 1);
-            NPeriodos = (int)Microsoft.VisualBasic.Information.UBound(newPeriodos, 1);
+            NNiveles = Microsoft.VisualBasic.Information.UBound(newAcel, 1);
+            NPeriodos = Microsoft.VisualBasic.Information.UBound(newPeriodos, 1);
 
             FT = new Single[newNumTipos + 1, NNiveles + 1, NPeriodos + 1];
             Periodos = new double[NPeriodos + 1];
@@ -94,7 +94,7 @@ namespace WELTEZO.SiteEffects
                 }
                 else
                 {
-                    return (int)Microsoft.VisualBasic.Information.UBound(FT, 3);
+                    return Microsoft.VisualBasic.Information.UBound(FT, 3);
                 }
             }
         }
@@ -109,7 +109,7 @@ namespace WELTEZO.SiteEffects
                 }
                 else
                 {
-                    return (int)Microsoft.VisualBasic.Information.UBound(FT, 2);
+                    return Microsoft.VisualBasic.Information.UBound(FT, 2);
                 }
             }
         }
@@ -124,7 +124,7 @@ namespace WELTEZO.SiteEffects
                 }
                 else
                 {
-                    return (int)Microsoft.VisualBasic.Information.UBound(FT, 1);
+                    return Microsoft.VisualBasic.Information.UBound(FT, 1);
                 }
             }
         }

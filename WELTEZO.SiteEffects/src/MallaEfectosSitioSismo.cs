@@ -38,8 +38,8 @@ namespace WELTEZO.SiteEffects
 
             // UBound returns the highest index, so element 0 of newAcel and newPeriodos is never
             // written; only indices 1..N go to the file.
-            NNiveles = (int)Microsoft.VisualBasic.Information.UBound(newAcel, 1);
-            NPeriodos = (int)Microsoft.VisualBasic.Information.UBound(newPeriodos, 1);
+            NNiveles = Microsoft.VisualBasic.Information.UBound(newAcel, 1);
+            NPeriodos = Microsoft.VisualBasic.Information.UBound(newPeriodos, 1);
 
             bw = new BinaryWriter(mvarFs);
 
@@ -96,15 +96,15 @@ namespace WELTEZO.SiteEffects
 
             mvarBr = new BinaryReader(mvarFs);
 
-            mvarNumTiposSismo = (int)mvarBr.ReadInt32();
+            mvarNumTiposSismo = mvarBr.ReadInt32();
 
             int NumNiveles;
             int NumPeriodos;
             int i;
             int j;
 
-            NumNiveles = (int)mvarBr.ReadInt32();
-            NumPeriodos = (int)mvarBr.ReadInt32();
+            NumNiveles = mvarBr.ReadInt32();
+            NumPeriodos = mvarBr.ReadInt32();
 
             mvarNivelAcel = new double[NumNiveles + 1];
 
@@ -167,7 +167,7 @@ namespace WELTEZO.SiteEffects
         {
             get
             {
-                return (int)(3 * 4 + (NumPeriodos + NumNiveles) * 8);
+                return 3 * 4 + (NumPeriodos + NumNiveles) * 8;
             }
         }
 
@@ -178,7 +178,7 @@ namespace WELTEZO.SiteEffects
                 if (mvarPeriodos == null)
                     return 0;
                 else
-                    return (int)Microsoft.VisualBasic.Information.UBound(mvarPeriodos, 1);
+                    return Microsoft.VisualBasic.Information.UBound(mvarPeriodos, 1);
             }
         }
 
@@ -189,7 +189,7 @@ namespace WELTEZO.SiteEffects
                 if (mvarNivelAcel == null)
                     return 0;
                 else
-                    return (int)Microsoft.VisualBasic.Information.UBound(mvarNivelAcel, 1);
+                    return Microsoft.VisualBasic.Information.UBound(mvarNivelAcel, 1);
             }
         }
 
@@ -197,7 +197,7 @@ namespace WELTEZO.SiteEffects
         {
             get
             {
-                return (int)mvarNumTiposSismo;
+                return mvarNumTiposSismo;
             }
         }
 
@@ -250,7 +250,7 @@ namespace WELTEZO.SiteEffects
             FTSitioSismo objFT;
             Single[, ,] mvarEfectos;
 
-            int NumPeriodosDeseados = (int)Microsoft.VisualBasic.Information.UBound(PeriodosDeseados, 1);
+            int NumPeriodosDeseados = Microsoft.VisualBasic.Information.UBound(PeriodosDeseados, 1);
 
             mvarEfectos = new Single[mvarNumTiposSismo + 1, NumNiveles + 1, NumPeriodos + 1];
             objFT = new FTSitioSismo(this.mvarNumTiposSismo, mvarNivelAcel, PeriodosDeseados);
