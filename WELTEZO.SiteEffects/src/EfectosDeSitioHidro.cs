@@ -11,7 +11,7 @@ namespace WELTEZO.SiteEffects
         /// <summary>
         /// Copies both byte factors from EH; EH must not be null.
         /// </summary>
-        public void Iguala(WELTEZO.SiteEffects.EfectosDeSitioHidro EH)
+        public void Iguala(EfectosDeSitioHidro EH)
         {
             FE = EH.FE;
             FR = EH.FR;

@@ -393,10 +393,10 @@ namespace WELTEZO.SiteEffects
                             for (int k = 1; k <= Esf.NumTiposSismo; k++)
                             {
                                 Esf.FT[k, j, i]
-                                    = (System.Single)((1d + 23d * System.Math.Pow(Esf.Periodos[i], 1.8d))
-                                                      / (1d + 22d * System.Math.Pow(Esf.Periodos[i], 3.35d))
-                                                        / ((1d + 25d * System.Math.Pow(Esf.Periodos[i], 1.5d))
-                                                            / (1d + 35d * System.Math.Pow(Esf.Periodos[i], 2.94d)))
+                                    = (Single)((1d + 23d * Math.Pow(Esf.Periodos[i], 1.8d))
+                                               / (1d + 22d * Math.Pow(Esf.Periodos[i], 3.35d))
+                                                 / ((1d + 25d * Math.Pow(Esf.Periodos[i], 1.5d))
+                                                     / (1d + 35d * Math.Pow(Esf.Periodos[i], 2.94d)))
                                        );
                             }
                         }
@@ -416,10 +416,10 @@ namespace WELTEZO.SiteEffects
                             for (int k = 1; k <= Esf.NumTiposSismo; k++)
 
                                 Esf.FT[k, j, i]
-                                    = (System.Single)((0.9d + 8.6d * System.Math.Pow(Esf.Periodos[i], 1.2d))
-                                                        / (1d + 5d * System.Math.Pow(Esf.Periodos[i], 2.8d))
-                                                        / ((1d + 25d * System.Math.Pow(Esf.Periodos[i], 1.5d))
-                                                            / (1.0d + 35d * System.Math.Pow(Esf.Periodos[i], 2.94d)))
+                                    = (Single)((0.9d + 8.6d * Math.Pow(Esf.Periodos[i], 1.2d))
+                                                 / (1d + 5d * Math.Pow(Esf.Periodos[i], 2.8d))
+                                                 / ((1d + 25d * Math.Pow(Esf.Periodos[i], 1.5d))
+                                                     / (1.0d + 35d * Math.Pow(Esf.Periodos[i], 2.94d)))
                                        );
                         }
 

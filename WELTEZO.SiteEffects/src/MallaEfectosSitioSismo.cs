@@ -425,8 +425,8 @@ namespace WELTEZO.SiteEffects
                 {
                     mvarValorFT = LeeMallaFTSinRevisar(iNx, iNy, iTipo, iNivel, iPeriodo);
                     mvarGh.SetZValue(iNx, iNy, mvarValorFT);
-                    Minimo = System.Math.Min(Minimo, mvarValorFT);
-                    Maximo = System.Math.Max(Maximo, mvarValorFT);
+                    Minimo = Math.Min(Minimo, mvarValorFT);
+                    Maximo = Math.Max(Maximo, mvarValorFT);
                 }
             }
 
