@@ -532,18 +532,18 @@ namespace WELTEZO.SiteEffects
         long GetPosicionEnBytes(int Ix, int Jy, int iTipo, int iNivel, int iPeriodo)
         {
             long mvarByte;
-            long NumBytes1Sitio;
+            long NumValores1Sitio;
             int Sitio;
 
             // This is the count of floats per site, not bytes; the value is multiplied by 4
             // further down.
-            NumBytes1Sitio = NumTipos * NumNiveles * NumPeriodos;
+            NumValores1Sitio = NumTipos * NumNiveles * NumPeriodos;
 
             // Nodes are numbered row by row, so Ix varies fastest. Example: with Nx = 10, node (3,
             // 2) is site 12.
             Sitio = (Jy - 1) * PeriodoFundamental.Nx + (Ix - 1);
 
-            mvarByte = Sitio * NumBytes1Sitio;
+            mvarByte = Sitio * NumValores1Sitio;
 
             mvarByte += (iTipo - 1) * NumNiveles * NumPeriodos;
 
