@@ -282,7 +282,6 @@ namespace WELTEZO.SiteEffects
             double mvarDif2;
             double mvarFT1;
             double mvarFT2;
-            double mvarAceleracion;
 
             if (TipoSismo == 0)
             {
@@ -303,16 +302,14 @@ namespace WELTEZO.SiteEffects
             }
             else
             {
-                mvarAceleracion = nivelAceleracion;
-
-                if (mvarAceleracion <= Acel[1])
+                if (nivelAceleracion <= Acel[1])
                 {
                     iNivelSup = 1;
                     iNivelInf = 1;
                 }
                 else
                 {
-                    if (mvarAceleracion >= Acel[NumNiveles])
+                    if (nivelAceleracion >= Acel[NumNiveles])
                     {
                         iNivelSup = NumNiveles;
                         iNivelInf = NumNiveles;
