@@ -11,7 +11,7 @@ public class SiteEffectsTests
     static readonly double[] Acel = { 0, 0.1, 0.3 };
     static readonly double[] Periodos = { 0, 0.5, 1.0 };
 
-    // J18: factors set and read, interpolated between levels and clamped beyond them, per type and averaged.
+    // Factors set and read, interpolated between levels and clamped beyond them, per type and averaged.
     [Fact]
     public void TransferFunctionAmplitude()
     {
@@ -34,7 +34,7 @@ public class SiteEffectsTests
         Assert.Equal(0f, ft.GetFTValue(2, 2, 1));
     }
 
-    // J18: the standard soil curves, never below 1.
+    // The standard soil curves, never below 1.
     [Fact]
     public void StandardSoilCurves()
     {
@@ -52,7 +52,7 @@ public class SiteEffectsTests
         Assert.Equal(1f, FTSitioSismo.FTFuera(9, T).GetFTValue(1, 1, 2));
     }
 
-    // J19: a site-effects grid written node by node, read back and queried.
+    // A site-effects grid written node by node, read back and queried.
     [Fact]
     public void SiteEffectsGridFile()
     {
@@ -107,7 +107,7 @@ public class SiteEffectsTests
         Directory.Delete(dir, true);
     }
 
-    // Issue 13: a 4x3 grid, 2 types, 2 levels, 3 periods, Ts stored as Double and read by a new object.
+    // A 4x3 grid, 2 types, 2 levels, 3 periods, Ts stored as Double and read by a new object.
     // Type 1 factor = 1000*site + 10*level + period index; type 2 is a flat 3.
     [Fact]
     public void SiteEffectsGridEndsAndNearestNode()
