@@ -1,6 +1,4 @@
 using System;
-using System.Linq;
-using System.Runtime;
 using System.Runtime.CompilerServices;
 
 namespace WELTEZO.SiteEffects
@@ -37,8 +35,8 @@ namespace WELTEZO.SiteEffects
             Ts = 0;
             Suelo = 0;
 
-            NNiveles = (int)Microsoft.VisualBasic.Information.UBound(newAcel, 1);
-            NPeriodos = (int)Microsoft.VisualBasic.Information.UBound(newPeriodos, 1);
+            NNiveles = Microsoft.VisualBasic.Information.UBound(newAcel, 1);
+            NPeriodos = Microsoft.VisualBasic.Information.UBound(newPeriodos, 1);
 
             FT = new Single[newNumTipos + 1, NNiveles + 1, NPeriodos + 1];
             Periodos = new double[NPeriodos + 1];
@@ -96,7 +94,7 @@ namespace WELTEZO.SiteEffects
                 }
                 else
                 {
-                    return (int)Microsoft.VisualBasic.Information.UBound(FT, 3);
+                    return Microsoft.VisualBasic.Information.UBound(FT, 3);
                 }
             }
         }
@@ -111,7 +109,7 @@ namespace WELTEZO.SiteEffects
                 }
                 else
                 {
-                    return (int)Microsoft.VisualBasic.Information.UBound(FT, 2);
+                    return Microsoft.VisualBasic.Information.UBound(FT, 2);
                 }
             }
         }
@@ -126,7 +124,7 @@ namespace WELTEZO.SiteEffects
                 }
                 else
                 {
-                    return (int)Microsoft.VisualBasic.Information.UBound(FT, 1);
+                    return Microsoft.VisualBasic.Information.UBound(FT, 1);
                 }
             }
         }
@@ -284,7 +282,6 @@ namespace WELTEZO.SiteEffects
             double mvarDif2;
             double mvarFT1;
             double mvarFT2;
-            double mvarAceleracion;
 
             if (TipoSismo == 0)
             {
@@ -305,16 +302,14 @@ namespace WELTEZO.SiteEffects
             }
             else
             {
-                mvarAceleracion = nivelAceleracion;
-
-                if (mvarAceleracion <= Acel[1])
+                if (nivelAceleracion <= Acel[1])
                 {
                     iNivelSup = 1;
                     iNivelInf = 1;
                 }
                 else
                 {
-                    if (mvarAceleracion >= Acel[NumNiveles])
+                    if (nivelAceleracion >= Acel[NumNiveles])
                     {
                         iNivelSup = NumNiveles;
                         iNivelInf = NumNiveles;
@@ -395,10 +390,10 @@ namespace WELTEZO.SiteEffects
                             for (int k = 1; k <= Esf.NumTiposSismo; k++)
                             {
                                 Esf.FT[k, j, i]
-                                    = (System.Single)((1d + 23d * System.Math.Pow(Esf.Periodos[i], 1.8d))
-                                                      / (1d + 22d * System.Math.Pow(Esf.Periodos[i], 3.35d))
-                                                        / ((1d + 25d * System.Math.Pow(Esf.Periodos[i], 1.5d))
-                                                            / (1d + 35d * System.Math.Pow(Esf.Periodos[i], 2.94d)))
+                                    = (Single)((1d + 23d * Math.Pow(Esf.Periodos[i], 1.8d))
+                                               / (1d + 22d * Math.Pow(Esf.Periodos[i], 3.35d))
+                                                 / ((1d + 25d * Math.Pow(Esf.Periodos[i], 1.5d))
+                                                     / (1d + 35d * Math.Pow(Esf.Periodos[i], 2.94d)))
                                        );
                             }
                         }
@@ -418,10 +413,10 @@ namespace WELTEZO.SiteEffects
                             for (int k = 1; k <= Esf.NumTiposSismo; k++)
 
                                 Esf.FT[k, j, i]
-                                    = (System.Single)((0.9d + 8.6d * System.Math.Pow(Esf.Periodos[i], 1.2d))
-                                                        / (1d + 5d * System.Math.Pow(Esf.Periodos[i], 2.8d))
-                                                        / ((1d + 25d * System.Math.Pow(Esf.Periodos[i], 1.5d))
-                                                            / (1.0d + 35d * System.Math.Pow(Esf.Periodos[i], 2.94d)))
+                                    = (Single)((0.9d + 8.6d * Math.Pow(Esf.Periodos[i], 1.2d))
+                                                 / (1d + 5d * Math.Pow(Esf.Periodos[i], 2.8d))
+                                                 / ((1d + 25d * Math.Pow(Esf.Periodos[i], 1.5d))
+                                                     / (1.0d + 35d * Math.Pow(Esf.Periodos[i], 2.94d)))
                                        );
                         }
 

@@ -1,6 +1,4 @@
 using System;
-using System.Linq;
-using System.Runtime;
 using System.Runtime.CompilerServices;
 using System.Collections;
 using System.IO;
@@ -40,8 +38,8 @@ namespace WELTEZO.SiteEffects
 
             // UBound returns the highest index, so element 0 of newAcel and newPeriodos is never
             // written; only indices 1..N go to the file.
-            NNiveles = (int)Microsoft.VisualBasic.Information.UBound(newAcel, 1);
-            NPeriodos = (int)Microsoft.VisualBasic.Information.UBound(newPeriodos, 1);
+            NNiveles = Microsoft.VisualBasic.Information.UBound(newAcel, 1);
+            NPeriodos = Microsoft.VisualBasic.Information.UBound(newPeriodos, 1);
 
             bw = new BinaryWriter(mvarFs);
 
@@ -98,15 +96,15 @@ namespace WELTEZO.SiteEffects
 
             mvarBr = new BinaryReader(mvarFs);
 
-            mvarNumTiposSismo = (int)mvarBr.ReadInt32();
+            mvarNumTiposSismo = mvarBr.ReadInt32();
 
             int NumNiveles;
             int NumPeriodos;
             int i;
             int j;
 
-            NumNiveles = (int)mvarBr.ReadInt32();
-            NumPeriodos = (int)mvarBr.ReadInt32();
+            NumNiveles = mvarBr.ReadInt32();
+            NumPeriodos = mvarBr.ReadInt32();
 
             mvarNivelAcel = new double[NumNiveles + 1];
 
@@ -169,7 +167,7 @@ namespace WELTEZO.SiteEffects
         {
             get
             {
-                return (int)(3 * 4 + (NumPeriodos + NumNiveles) * 8);
+                return 3 * 4 + (NumPeriodos + NumNiveles) * 8;
             }
         }
 
@@ -180,7 +178,7 @@ namespace WELTEZO.SiteEffects
                 if (mvarPeriodos == null)
                     return 0;
                 else
-                    return (int)Microsoft.VisualBasic.Information.UBound(mvarPeriodos, 1);
+                    return Microsoft.VisualBasic.Information.UBound(mvarPeriodos, 1);
             }
         }
 
@@ -191,7 +189,7 @@ namespace WELTEZO.SiteEffects
                 if (mvarNivelAcel == null)
                     return 0;
                 else
-                    return (int)Microsoft.VisualBasic.Information.UBound(mvarNivelAcel, 1);
+                    return Microsoft.VisualBasic.Information.UBound(mvarNivelAcel, 1);
             }
         }
 
@@ -199,7 +197,7 @@ namespace WELTEZO.SiteEffects
         {
             get
             {
-                return (int)mvarNumTiposSismo;
+                return mvarNumTiposSismo;
             }
         }
 
@@ -252,7 +250,7 @@ namespace WELTEZO.SiteEffects
             FTSitioSismo objFT;
             Single[, ,] mvarEfectos;
 
-            int NumPeriodosDeseados = (int)Microsoft.VisualBasic.Information.UBound(PeriodosDeseados, 1);
+            int NumPeriodosDeseados = Microsoft.VisualBasic.Information.UBound(PeriodosDeseados, 1);
 
             mvarEfectos = new Single[mvarNumTiposSismo + 1, NumNiveles + 1, NumPeriodos + 1];
             objFT = new FTSitioSismo(this.mvarNumTiposSismo, mvarNivelAcel, PeriodosDeseados);
@@ -427,8 +425,8 @@ namespace WELTEZO.SiteEffects
                 {
                     mvarValorFT = LeeMallaFTSinRevisar(iNx, iNy, iTipo, iNivel, iPeriodo);
                     mvarGh.SetZValue(iNx, iNy, mvarValorFT);
-                    Minimo = System.Math.Min(Minimo, mvarValorFT);
-                    Maximo = System.Math.Max(Maximo, mvarValorFT);
+                    Minimo = Math.Min(Minimo, mvarValorFT);
+                    Maximo = Math.Max(Maximo, mvarValorFT);
                 }
             }
 
@@ -534,18 +532,18 @@ namespace WELTEZO.SiteEffects
         long GetPosicionEnBytes(int Ix, int Jy, int iTipo, int iNivel, int iPeriodo)
         {
             long mvarByte;
-            long NumBytes1Sitio;
+            long NumValores1Sitio;
             int Sitio;
 
             // This is the count of floats per site, not bytes; the value is multiplied by 4
             // further down.
-            NumBytes1Sitio = NumTipos * NumNiveles * NumPeriodos;
+            NumValores1Sitio = NumTipos * NumNiveles * NumPeriodos;
 
             // Nodes are numbered row by row, so Ix varies fastest. Example: with Nx = 10, node (3,
             // 2) is site 12.
             Sitio = (Jy - 1) * PeriodoFundamental.Nx + (Ix - 1);
 
-            mvarByte = Sitio * NumBytes1Sitio;
+            mvarByte = Sitio * NumValores1Sitio;
 
             mvarByte += (iTipo - 1) * NumNiveles * NumPeriodos;
 
