@@ -1,6 +1,3 @@
-Imports System.Text
-Imports System.String
-
 ''' <summary>
 ''' One attribute row: a deletion flag plus one value per field.
 ''' </summary>

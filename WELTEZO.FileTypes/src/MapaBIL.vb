@@ -1,9 +1,7 @@
 Option Strict On
 
-Imports WELTEZO.Geometria
 Imports System.Drawing
 Imports System.IO
-Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Holds one band of cells in memory as arrays indexed (column, row) from 1. The .HDR header and

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Drawing
 
 Imports Crisis.Geometry
-Imports WELTEZO.Enumeraciones
 Imports System.Net
 
 ''' <summary>
