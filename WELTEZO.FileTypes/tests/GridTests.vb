@@ -23,7 +23,7 @@ Public Module Carpetas
 End Module
 
 Public Class GridTests
-    ' J13: a GRN written and read back; in-memory and from-file lookups agree for every method.
+    ' A GRN written and read back; in-memory and from-file lookups agree for every method.
     <Fact>
     Public Sub GrnRoundTripAndLookups()
         Dim g As New ModGRN(TipoVariable.TipoSingle, 5, 4, 0, 8, 10, 16, 1.0E+20, -1.0E+20)
@@ -62,7 +62,7 @@ Public Class GridTests
         Assert.False(r.InsideGrid(New PointType(8.5, 12, 0)))
     End Sub
 
-    ' J14: a BIL written with its .HDR/.BLW and read back, by cell, straight from the file and interpolated.
+    ' A BIL written with its .HDR/.BLW and read back, by cell, straight from the file and interpolated.
     <Fact>
     Public Sub BilRoundTrip()
         Dim base As String = Path.Combine(Nueva(), "dem")
@@ -110,7 +110,7 @@ Public Class GridTests
         m.Close()
     End Sub
 
-    ' J17: altitudes over a BIL elevation model, NaN off it.
+    ' Altitudes over a BIL elevation model, NaN off it.
     <Fact>
     Public Sub ModTopoAltitudes()
         Dim base As String = Path.Combine(Nueva(), "topo")

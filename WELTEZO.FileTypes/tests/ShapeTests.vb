@@ -36,7 +36,7 @@ Public Class ShapeTests
         Return base
     End Function
 
-    ' J15: create, reopen, attribute queries, replace a record, areas, polygons, BNA, interior point.
+    ' Create, reopen, attribute queries, replace a record, areas, polygons, BNA, interior point.
     <Fact>
     Public Sub PolygonShapefile()
         Dim base As String = Zonas()
@@ -93,7 +93,7 @@ Public Class ShapeTests
         s.Close()
     End Sub
 
-    ' J16: polygon fields to a GRN grid next to the shapefile.
+    ' Polygon fields to a GRN grid next to the shapefile.
     <Fact>
     Public Sub RasterizaShapeToGrid()
         Dim base As String = Zonas()
@@ -193,7 +193,7 @@ Public Class ShapeTests
         Assert.Equal({5.0, 7.0, 2.0, 3.0}, {BitConverter.ToDouble(b, 180), BitConverter.ToDouble(b, 188), BitConverter.ToDouble(b, 212), BitConverter.ToDouble(b, 220)})
     End Sub
 
-    ' J16: points to a BIL, summed and averaged per cell.
+    ' Points to a BIL, summed and averaged per cell.
     <Fact>
     Public Sub RasterizaPoints()
         Dim base As String = Puntos({New Double() {0, 0, 4}, New Double() {0.2, 0.1, 6}, New Double() {3, 2, 10}})
