@@ -43,21 +43,21 @@ Imports System.IO
     Friend Sub Lee(ByVal fs As System.IO.FileStream)
         ' Lee and Escribe must keep the same field order and widths, or every later descriptor in
         ' the stream is shifted.
-        Dim bw As New BinaryReader(fs, System.Text.Encoding.Default)
+        Dim br As New BinaryReader(fs, System.Text.Encoding.Default)
 
         ReDim Reserved_3(6)
         ReDim FieldName(10)
-        FieldName = bw.ReadChars(11)
-        FieldType = bw.ReadChar()
-        FieldDataAddress = bw.ReadInt32()
-        FieldLength = bw.ReadByte()
-        DecimalCount = bw.ReadByte()
-        Reserved_1 = bw.ReadInt16()
-        WorkAreaID = bw.ReadByte()
-        Reserved_2 = bw.ReadInt16()
-        FlagSet = bw.ReadByte()
-        Reserved_3 = bw.ReadBytes(7)
-        IndexFieldFlag = bw.ReadByte()
+        FieldName = br.ReadChars(11)
+        FieldType = br.ReadChar()
+        FieldDataAddress = br.ReadInt32()
+        FieldLength = br.ReadByte()
+        DecimalCount = br.ReadByte()
+        Reserved_1 = br.ReadInt16()
+        WorkAreaID = br.ReadByte()
+        Reserved_2 = br.ReadInt16()
+        FlagSet = br.ReadByte()
+        Reserved_3 = br.ReadBytes(7)
+        IndexFieldFlag = br.ReadByte()
     End Sub
 
     Friend Sub Escribe(ByVal fs As System.IO.FileStream)

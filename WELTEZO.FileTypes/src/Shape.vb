@@ -854,7 +854,7 @@ Imports System.Net
         Dim i As Integer
         Dim NumFieldIndex As Integer
         Dim IOpt As New Point
-        Dim ResultMatrix(0, 0) As Integer
+        Dim CountMatrix(0, 0) As Integer
         Dim OperacionMayus As String = UCase(Operacion)
 
         ' 1 Only point shapes are rasterized
@@ -903,7 +903,7 @@ Imports System.Net
         mapaResultado.LlenaHeaders("I", ny, nx, 32, xi, yu, Dx, -DY)
 
         If OperacionMayus = "PROMEDIO" Then
-            ReDim ResultMatrix(nx, ny)
+            ReDim CountMatrix(nx, ny)
         End If
 
         ' 5 for each record in the DBF...
@@ -927,12 +927,12 @@ Imports System.Net
                 Case "PROMEDIO"
                     Dim vAnterior As Single, Vnuevo As Single
                     vAnterior = CSng(mapaResultado.GetPoint(IOpt.X, IOpt.Y))
-                    ' This is a running mean, where ResultMatrix holds how many points have
+                    ' This is a running mean, where CountMatrix holds how many points have
                     ' fallen in the cell so far. A previous value 4 with count 1 and a new
                     ' value 6 give (4·1 + 6) / 2 = 5.
-                    Vnuevo = (vAnterior * ResultMatrix(IOpt.X, IOpt.Y) + ValorShape) / (ResultMatrix(IOpt.X, IOpt.Y) + 1)
+                    Vnuevo = (vAnterior * CountMatrix(IOpt.X, IOpt.Y) + ValorShape) / (CountMatrix(IOpt.X, IOpt.Y) + 1)
                     mapaResultado.PutPoint(IOpt.X, IOpt.Y, Vnuevo)
-                    ResultMatrix(IOpt.X, IOpt.Y) += 1
+                    CountMatrix(IOpt.X, IOpt.Y) += 1
             End Select
 
         Next
@@ -1196,14 +1196,14 @@ Imports System.Net
 
         Public Sub Lee(ByVal fs As FileStream)
 
-            Dim bw As BinaryReader
-            bw = New BinaryReader(fs)
+            Dim bs As BinaryReader
+            bs = New BinaryReader(fs)
 
 
             ' Lee does not seek. Entries are read one after another from wherever the stream
             ' stands.
-            Me.Offset = IPAddress.NetworkToHostOrder(bw.ReadInt32)
-            Me.ContentLength = IPAddress.NetworkToHostOrder(bw.ReadInt32)
+            Me.Offset = IPAddress.NetworkToHostOrder(bs.ReadInt32)
+            Me.ContentLength = IPAddress.NetworkToHostOrder(bs.ReadInt32)
 
         End Sub
 

@@ -212,7 +212,7 @@ Imports Crisis.Geometry
                 Dim NIntersec As Integer    'Número de intersecciones
                 Dim totalIntersec As Integer    'Intersecciones totales
 
-                Dim siguiente As Integer    ' siguiente con divisor circular
+                Dim anterior As Integer    ' anterior con divisor circular
                 Dim In_Out As Integer   ' 1 if inside that part; 0 if outside it
                 Dim TotalInParts As Integer  ' the sum of all In_Out to count the number of inner rings
 
@@ -239,16 +239,16 @@ Imports Crisis.Geometry
                         For i = 0 To partPoints - 1
                             ' Index of the previous vertex, wrapping vertex 0 to the last one,
                             ' so the edge that closes the ring is also tested.
-                            siguiente = (i + partPoints - 1) Mod partPoints
+                            anterior = (i + partPoints - 1) Mod partPoints
 
                             ' Half-open rule: one end must be strictly above 0 and the other
                             ' at or below. A vertex lying exactly on the ray is counted once,
                             ' horizontal edges never count, and the denominator below cannot
                             ' be 0.
-                            If (y(i) > 0 And y(siguiente) <= 0) Or (y(siguiente) > 0 And y(i) <= 0) Then
+                            If (y(i) > 0 And y(anterior) <= 0) Or (y(anterior) > 0 And y(i) <= 0) Then
                                 ' Gives the x where the edge meets y = 0. For an edge from
                                 ' (2,-1) to (4,1): (2*1 - 4*(-1)) / (1 - (-1)) = 3.
-                                xint = (x(i) * y(siguiente) - x(siguiente) * y(i)) / (y(siguiente) - y(i))
+                                xint = (x(i) * y(anterior) - x(anterior) * y(i)) / (y(anterior) - y(i))
                                 ' Only crossings to the right of Sitio count. A crossing
                                 ' exactly at Sitio (0) does not.
                                 If xint > 0 Then
