@@ -272,21 +272,21 @@ Imports Crisis.Geometry
                 Return CDbl(GetZ(Index.X, Index.Y))
             Case TipoInterpolacion.BiCuadratic
                 'Usa la coordenada local
-                Dim I_ As Double = 1.0# + (Punto.x - Xlo) * (Nx - 1) / (Xhi - Xlo)
-                ' The upper clamp keeps JDx+1 within Nx. At x=Xhi, JDx=Nx-1 and IDx=1, so all the
-                ' weight goes to z2. Only the upper side is clamped.
-                Dim JDx As Integer = Math.Min(CInt(Int(I_)), Nx - 1)
-                Dim IDx As Double = I_ - JDx
-                Dim HDx As Double = 1.0# - IDx
-                Dim J_ As Double = 1.0# + (Punto.y - Ylo) * (Ny - 1) / (Yhi - Ylo)
-                Dim KDx As Integer = Math.Min(CInt(Int(J_)), Ny - 1)
-                Dim JDy As Double = J_ - KDx
-                Dim HDy As Double = 1.0# - JDy
-                Dim z1 As Double = CDbl(GetZ(JDx, KDx))
-                Dim z2 As Double = CDbl(GetZ(JDx + 1, KDx))
-                Dim z3 As Double = CDbl(GetZ(JDx + 1, KDx + 1))
-                Dim z4 As Double = CDbl(GetZ(JDx, KDx + 1))
-                Return HDx * HDy * z1 + HDy * IDx * z2 + JDy * IDx * z3 + HDx * JDy * z4
+                Dim col As Double = 1.0# + (Punto.x - Xlo) * (Nx - 1) / (Xhi - Xlo)
+                ' The upper clamp keeps icolumn+1 within Nx. At x=Xhi, icolumn=Nx-1 and tx=1, so all
+                ' the weight goes to z2. Only the upper side is clamped.
+                Dim icolumn As Integer = Math.Min(CInt(Int(col)), Nx - 1)
+                Dim tx As Double = col - icolumn
+                Dim txm As Double = 1.0# - tx
+                Dim row As Double = 1.0# + (Punto.y - Ylo) * (Ny - 1) / (Yhi - Ylo)
+                Dim irow As Integer = Math.Min(CInt(Int(row)), Ny - 1)
+                Dim ty As Double = row - irow
+                Dim tym As Double = 1.0# - ty
+                Dim z1 As Double = CDbl(GetZ(icolumn, irow))
+                Dim z2 As Double = CDbl(GetZ(icolumn + 1, irow))
+                Dim z3 As Double = CDbl(GetZ(icolumn + 1, irow + 1))
+                Dim z4 As Double = CDbl(GetZ(icolumn, irow + 1))
+                Return txm * tym * z1 + tym * tx * z2 + ty * tx * z3 + txm * ty * z4
             ' For a Double result, Nothing becomes 0, so an unknown method returns 0.
             Case Else : Return Nothing
         End Select
