@@ -80,11 +80,6 @@ Imports System.IO
 
     Public Sub New(ByVal newFieldName As String, ByVal newFieldType As Char, ByVal newFieldLength As Byte, ByVal newDecimalCount As Byte)
         Dim i As Integer
-        Dim FieldNameChar(10) As Char
-
-        For i = 0 To 10
-            FieldNameChar(i) = Chr(0)
-        Next
 
         ReDim FieldName(10)
 

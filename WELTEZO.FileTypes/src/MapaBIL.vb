@@ -598,7 +598,6 @@ Public Class MapaBIL
         Dim DX, DY, DXm, DYm, W1, W2, W3, W4 As Double
         Dim P2, P3, P4 As Point
         Dim Z1, Z2, Z3, Z4 As Double
-        Dim Zout As Double
         Dim XCelda, YCelda As Double
         ' -100000 marks a point outside the grid.
         If Indices.X = 0 Or Indices.Y = 0 Then Return -100000
@@ -635,8 +634,7 @@ Public Class MapaBIL
                 W2 = DX * DYm
                 W3 = DX * DY
                 W4 = DXm * DY
-                Zout = Z1 * W1 + Z2 * W2 + Z3 * W3 + Z4 * W4
-                Return Zout
+                Return Z1 * W1 + Z2 * W2 + Z3 * W3 + Z4 * W4
 
         End Select
     End Function

@@ -434,7 +434,6 @@ Imports Crisis.Geometry
         If Arch = "" Then Return "El nombre del archivo GRN está en blanco"
         If Not File.Exists(Arch) Then Return "No existe el archivo " & Arch
         Dim fs As FileStream = New FileStream(Arch, FileMode.Open, FileAccess.Read)
-        Dim br As BinaryReader = New BinaryReader(fs)
         Try
             fs.Position = 0
             ReadGRNRandomByte(fs)

@@ -409,11 +409,8 @@ Imports System.Net
         End If
 
         Dim IndiceRec As New SHPIndexRecord
-        Dim bw As BinaryWriter
         Dim Offset, OffsetIndex As Long
         Dim ShapeOffset, ActualFileLength As Integer
-
-        bw = New BinaryWriter(fsDBF)
 
         ' Record numbers are 1-based, so the counter is raised before any offset is computed
         ' from it.
@@ -1274,7 +1271,6 @@ Imports System.Net
         Dim ValVac As String = Space(Longitud)
         CadenaBase = ""
         Dim sVal As String
-        Dim mibyte(0) As Char
 
         Select Case Campos(NCampo).FieldType
 
@@ -1603,14 +1599,12 @@ Imports System.Net
                 For iy = 1 To j
 
                     ' Lee un punto del modelo de datos
-                    Dim ShapePoint As New PointType()
-                    ShapePoint = Resultados(1).GetCoordinates(ix, iy)
+                    Dim ShapePoint As PointType = Resultados(1).GetCoordinates(ix, iy)
 
                     ' InsideShape applies the even/odd rule, and SacaAtributo then supplies the
                     ' first containing record's values.
                     If ShapeFile.InsideShape(ShapePoint) Then
-                        Dim registroDBF As New DBFRecord(True, ShapeFile.NumCampos)
-                        registroDBF = ShapeFile.SacaAtributo(ShapePoint)
+                        Dim registroDBF As DBFRecord = ShapeFile.SacaAtributo(ShapePoint)
                         For NumCamp = 1 To Variables
                             Dim valorVariable As Double = CDbl(registroDBF(NumCampo(NumCamp)))
                             Resultados(NumCamp).SetZValue(ix, iy, valorVariable)

@@ -476,10 +476,6 @@ Imports Crisis.Geometry
         Dim myHeader As New SHPRecordHeader
         Dim myBinReader As BinaryReader
         Dim I As Integer
-        Dim readPoint As PointType
-        Dim ContentLength As Integer
-
-        readPoint = New PointType
 
         ' The reader is not disposed, because disposing a BinaryReader also closes fs, which
         ' the caller keeps using.
@@ -515,8 +511,7 @@ Imports Crisis.Geometry
         Next I
         ' 52 = 8 header + 4 type + 32 box + 4 + 4 counts. One part with 5 points gives 52 + 4
         ' + 80 = 136 bytes, which is 68 words.
-        ContentLength = 52 + 4 * Me.NumParts + 16 * Me.NumPoints
-        LeePolygonPolyLine = ContentLength \ 2
+        LeePolygonPolyLine = (52 + 4 * Me.NumParts + 16 * Me.NumPoints) \ 2
     End Function
 
     Friend Function LeeMultiPoint(ByVal fs As FileStream) As Integer
@@ -599,7 +594,6 @@ Imports Crisis.Geometry
     ''' emit them.
     ''' </summary>
     Friend Function LeeZ(ByVal fs As FileStream) As Integer
-        Dim endofZ As Integer
         Dim I As Integer
         Dim myBinReader As BinaryReader
 
@@ -619,8 +613,7 @@ Imports Crisis.Geometry
         Next I
 
         ' For example, 5 vertices give 2*(16 + 40) = 112 bytes, which is 56 words.
-        endofZ = 2 * (16 + 8 * mvarNumPoints)
-        LeeZ = endofZ \ 2
+        LeeZ = 2 * (16 + 8 * mvarNumPoints) \ 2
     End Function
 
     Friend Function LeePointZ(ByVal fs As FileStream) As Integer
@@ -643,23 +636,17 @@ Imports Crisis.Geometry
     End Function
 
     Friend Function LeeMultiPointZ(ByVal fs As FileStream) As Integer
-        Dim I As Integer
-
         ' Visual Basic evaluates the operands left to right, so the geometry is read before
         ' the Z and M block that follows it in the file.
-        I = LeeMultiPoint(fs) + LeeZ(fs)
-        Return I
+        Return LeeMultiPoint(fs) + LeeZ(fs)
     End Function
 
     Friend Function LeePolygonPolylineZ(ByVal fs As FileStream) As Integer
         ' Para leer me leo primero los puntos y partes de la figura
         ' estudiada y, luego sus atributos Z y M
 
-        Dim I As Integer
-
         ' The same left-to-right order applies: geometry first, then Z and M.
-        I = Me.LeePolygonPolyLine(fs) + Me.LeeZ(fs)
-        Return I
+        Return Me.LeePolygonPolyLine(fs) + Me.LeeZ(fs)
     End Function
 
 
