@@ -560,17 +560,17 @@ Imports System.Net
         ' Types 1, 3, 5, 8, 11, 13, 15, 18 and 25 are read, PolygonM without its optional M values.
         ' Any other type leaves RecordSHP as Nothing.
         Select Case HeaderSHP.ShapeType
-            Case 1 ' Point
+            Case TiposShape.Point
                 mvarRecordSHP.LeePoint(fsSHP)
-            Case 3, 5, 25 'Polygons and polylines
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolygonM 'Polygons and polylines
                 mvarRecordSHP.LeePolygonPolyLine(fsSHP)
-            Case 8
+            Case TiposShape.MultiPoint
                 mvarRecordSHP.LeeMultiPoint(fsSHP)
-            Case 11 ' Z-Shapes
+            Case TiposShape.PointZ ' Z-Shapes
                 mvarRecordSHP.LeePointZ(fsSHP)
-            Case 18
+            Case TiposShape.MultiPointZ
                 mvarRecordSHP.LeeMultiPointZ(fsSHP)
-            Case 13, 15
+            Case TiposShape.PolyLineZ, TiposShape.PolygonZ
                 mvarRecordSHP.LeePolygonPolylineZ(fsSHP)
             Case Else
                 mvarRecordSHP = Nothing
@@ -679,7 +679,7 @@ Imports System.Net
         FileOpen(ifile, Archivo, OpenMode.Output)
         For i As Integer = 1 To NumRecords
             LeeRecordSHP(i)
-            If ShapeType = 3 Or ShapeType = 13 Then RecordSHP.EscribePolilineaBNA(ifile) Else RecordSHP.EscribePoligonoBNA(ifile)
+            If ShapeType = TiposShape.PolyLine Or ShapeType = TiposShape.PolyLineZ Then RecordSHP.EscribePolilineaBNA(ifile) Else RecordSHP.EscribePoligonoBNA(ifile)
         Next
         FileClose(ifile)
     End Sub
@@ -703,7 +703,7 @@ Imports System.Net
 
         ' Only types 5, 15 and 25 are measured. Anything else has area 0.
         Select Case ShapeType
-            Case 5, 25, 15
+            Case TiposShape.Polygon, TiposShape.PolygonM, TiposShape.PolygonZ
             Case Else
                 Return 0.0
         End Select
@@ -855,7 +855,7 @@ Imports System.Net
         Dim OperacionMayus As String = UCase(Operacion)
 
         ' 1 Only point shapes are rasterized
-        If ShapeType <> 1 Then Return Nothing
+        If ShapeType <> TiposShape.Point Then Return Nothing
 
         Dim PuntoShape As PointType
         Dim ValorShape As Single
@@ -1318,7 +1318,7 @@ Imports System.Net
         Dim Estado As Integer
 
         Select Case HeaderSHP.ShapeType
-            Case 15, 25, 5
+            Case TiposShape.PolygonZ, TiposShape.PolygonM, TiposShape.Polygon
             Case Else
                 Return False
         End Select
@@ -1417,7 +1417,7 @@ Imports System.Net
 
         ' 0 checks if the shape object is Polygons, Polylines or Polygon Zetas
         Select Case HeaderSHP.ShapeType
-            Case 15, 25, 5
+            Case TiposShape.PolygonZ, TiposShape.PolygonM, TiposShape.Polygon
             Case Else
                 Return Nothing
         End Select
@@ -1446,7 +1446,7 @@ Imports System.Net
 
         ' Static locals keep the last hit per instance between calls. The DBF record is sized
         ' by the field count at the first call.
-        Static CurrentSHPRecord As New ShapeRecord(5)
+        Static CurrentSHPRecord As New ShapeRecord(TiposShape.Polygon)
         Static CurrentDBFRecord As New DBFRecord(True, NumCampos)
         Static LastIndex As Integer
         Dim isearch As Integer, i1, i2 As Integer
@@ -1454,7 +1454,7 @@ Imports System.Net
 
         ' 0 checks if the shape object is Polygons, Polylines or Polygon Zetas
         Select Case HeaderSHP.ShapeType
-            Case 15, 25, 5
+            Case TiposShape.PolygonZ, TiposShape.PolygonM, TiposShape.Polygon
             Case Else
                 Return Nothing
         End Select

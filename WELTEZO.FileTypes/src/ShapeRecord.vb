@@ -143,9 +143,9 @@ Imports Crisis.Geometry
             ' medida de valores Z y M
 
             Select Case Me.mvarType
-                Case 11, 13, 15, 18
+                Case TiposShape.PointZ, TiposShape.PolyLineZ, TiposShape.PolygonZ, TiposShape.MultiPointZ
                     EsFamiliaZ = True
-                Case 1, 3, 5, 8
+                Case TiposShape.Point, TiposShape.PolyLine, TiposShape.Polygon, TiposShape.MultiPoint
                     EsFamiliaZ = False
             End Select
         End Get
@@ -287,21 +287,21 @@ Imports Crisis.Geometry
         ' puntos, y del tipo de información que se almacena
 
         Select Case Me.mvarType
-            Case 1
+            Case TiposShape.Point
                 ' Es un punto normal
                 ContentLength = 10
-            Case 8
+            Case TiposShape.MultiPoint
                 ' Multipoint   32+16*numPoints bytes
                 ContentLength = ((40 + 16 * Me.NumPoints) \ 2)
-            Case 3, 5
+            Case TiposShape.PolyLine, TiposShape.Polygon
                 ' PolyLine and Polygon    36+4numParts+16*numPoints bytes
                 ContentLength = ((44 + 4 * Me.NumParts + 16 * Me.NumPoints) \ 2)
-            Case 11 ' Punto Z
+            Case TiposShape.PointZ
                 ' 18 words = 36 bytes: the type plus x, y, z and m.
                 ContentLength = 18
-            Case 18 ' Multipoint with Z and M 40 + 16*numpoints + 2*(16 + 8*numpoints) bytes
+            Case TiposShape.MultiPointZ ' Multipoint with Z and M 40 + 16*numpoints + 2*(16 + 8*numpoints) bytes
                 ContentLength = ((40 + 16 * Me.NumPoints + 2 * (16 + 8 * Me.NumPoints)) \ 2)
-            Case 13, 15 ' PolyLine with Z and M
+            Case TiposShape.PolyLineZ, TiposShape.PolygonZ ' PolyLine with Z and M
                 ' The Z block adds Zmin, Zmax and one z per vertex, and the M block does the
                 ' same for M, giving 2*(16 + 8*n) bytes.
                 ContentLength = ((44 + 4 * Me.NumParts + 16 * Me.NumPoints + 2 * (16 + 8 * Me.NumPoints)) \ 2)
@@ -322,7 +322,7 @@ Imports Crisis.Geometry
 
         Select Case mvarType
             ' Es una figura multiparte
-            Case 3, 5, 13, 15, 25
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolyLineZ, TiposShape.PolygonZ, TiposShape.PolygonM
 
                 If Part > 0 Then
                     Dim first As Integer = Parts(Part - 1)
@@ -350,7 +350,7 @@ Imports Crisis.Geometry
 
         Select Case mvarType
             ' Es una figura multiparte
-            Case 13, 15
+            Case TiposShape.PolyLineZ, TiposShape.PolygonZ
                 If Part > 0 Then
                     Dim first As Integer = Parts(Part - 1)
                     Dim realVertex As Integer = first + Vertex - 1
@@ -412,7 +412,7 @@ Imports Crisis.Geometry
 
         ' Lo aplicamos actualmente para las líneas y los polígonos, nada más
         Select Case Me.mvarType
-            Case 3, 5, 13, 15
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolyLineZ, TiposShape.PolygonZ
                 ' Esto es una paradoja, estamos agrupando en multiparte
                 ' elementos simples!
                 Dim numpuntos As Integer
