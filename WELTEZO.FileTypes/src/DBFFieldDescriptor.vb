@@ -40,7 +40,7 @@ Imports System.IO
         End Get
     End Property
 
-    Friend Sub Lee(ByVal fs As System.IO.FileStream)
+    Friend Sub Lee(ByVal fs As FileStream)
         ' Lee and Escribe must keep the same field order and widths, or every later descriptor in
         ' the stream is shifted.
         Dim br As New BinaryReader(fs, System.Text.Encoding.Default)
@@ -60,7 +60,7 @@ Imports System.IO
         IndexFieldFlag = br.ReadByte()
     End Sub
 
-    Friend Sub Escribe(ByVal fs As System.IO.FileStream)
+    Friend Sub Escribe(ByVal fs As FileStream)
         Dim bw As New BinaryWriter(fs, System.Text.Encoding.Default)
 
         ' Chars are written in the code page the table records use, which Lee reads back. That

@@ -288,9 +288,9 @@ Imports System.Net
         HeaderSHX = New SHPHeader(TipoShape)
 
         ' ahora abre los archivos para escritura
-        System.IO.File.Delete(FileName_shp)
-        System.IO.File.Delete(FileName_shx)
-        System.IO.File.Delete(FileName_dbf)
+        File.Delete(FileName_shp)
+        File.Delete(FileName_shx)
+        File.Delete(FileName_dbf)
 
         fsSHP = New FileStream(FileName_shp, FileMode.Create, FileAccess.Write)
         fsSHX = New FileStream(FileName_shx, FileMode.Create, FileAccess.Write)
@@ -684,7 +684,7 @@ Imports System.Net
         FileClose(ifile)
     End Sub
 
-    Public Function Bounds() As Crisis.Geometry.BoundingBox
+    Public Function Bounds() As BoundingBox
 
         ' ahora actualiza la Bounding Box
         Bounds = HeaderSHP.Box
@@ -696,10 +696,10 @@ Imports System.Net
     Public Overloads Function Area(ByVal numObject As Integer, ByVal numPart As Integer, _
                          Optional ByVal degreesToKm2 As Boolean = False) As Double
 
-        Dim Poligonos() As Crisis.Geometry.Poligono
+        Dim Poligonos() As Poligono
         Dim A As Double
         Dim i, j, NumPoly As Integer
-        Dim PO, P2 As Crisis.Geometry.PointType
+        Dim PO, P2 As PointType
 
         ' Only types 5, 15 and 25 are measured. Anything else has area 0.
         Select Case ShapeType
@@ -993,13 +993,13 @@ Imports System.Net
             ' The file code and length are stored big-endian while version, type and box are
             ' little-endian. NetworkToHostOrder only swaps bytes, so the same call converts in
             ' both directions.
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.FileCode))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_1))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_2))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_3))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_4))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_5))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.FileLength))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.FileCode))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_1))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_2))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_3))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_4))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_5))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.FileLength))
             bw.Write(Me.Version)
             bw.Write(Me.ShapeType)
             Me.Box.Escribe(fs)
@@ -1208,8 +1208,8 @@ Imports System.Net
 
             Dim bw As BinaryWriter
             bw = New BinaryWriter(fs)
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Offset))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.ContentLength))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Offset))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.ContentLength))
 
         End Sub
     End Class
