@@ -1415,7 +1415,7 @@ Imports System.Net
 
         Dim l As Integer
 
-        ' 0 checks if the shape object is Polygons, Polylines or Polygon Zetas
+        ' 0 checks if the shape object is Polygons, Polygon Ms or Polygon Zetas
         Select Case HeaderSHP.ShapeType
             Case TiposShape.PolygonZ, TiposShape.PolygonM, TiposShape.Polygon
             Case Else
@@ -1452,7 +1452,7 @@ Imports System.Net
         Dim isearch As Integer, i1, i2 As Integer
         Dim Busca As Boolean
 
-        ' 0 checks if the shape object is Polygons, Polylines or Polygon Zetas
+        ' 0 checks if the shape object is Polygons, Polygon Ms or Polygon Zetas
         Select Case HeaderSHP.ShapeType
             Case TiposShape.PolygonZ, TiposShape.PolygonM, TiposShape.Polygon
             Case Else
