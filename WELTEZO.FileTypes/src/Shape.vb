@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Drawing
 
 Imports Crisis.Geometry
-Imports WELTEZO.Enumeraciones
 Imports System.Net
 
 ''' <summary>
@@ -289,9 +288,9 @@ Imports System.Net
         HeaderSHX = New SHPHeader(TipoShape)
 
         ' ahora abre los archivos para escritura
-        System.IO.File.Delete(FileName_shp)
-        System.IO.File.Delete(FileName_shx)
-        System.IO.File.Delete(FileName_dbf)
+        File.Delete(FileName_shp)
+        File.Delete(FileName_shx)
+        File.Delete(FileName_dbf)
 
         fsSHP = New FileStream(FileName_shp, FileMode.Create, FileAccess.Write)
         fsSHX = New FileStream(FileName_shx, FileMode.Create, FileAccess.Write)
@@ -410,11 +409,8 @@ Imports System.Net
         End If
 
         Dim IndiceRec As New SHPIndexRecord
-        Dim bw As BinaryWriter
         Dim Offset, OffsetIndex As Long
         Dim ShapeOffset, ActualFileLength As Integer
-
-        bw = New BinaryWriter(fsDBF)
 
         ' Record numbers are 1-based, so the counter is raised before any offset is computed
         ' from it.
@@ -564,17 +560,17 @@ Imports System.Net
         ' Types 1, 3, 5, 8, 11, 13, 15, 18 and 25 are read, PolygonM without its optional M values.
         ' Any other type leaves RecordSHP as Nothing.
         Select Case HeaderSHP.ShapeType
-            Case 1 ' Point
+            Case TiposShape.Point
                 mvarRecordSHP.LeePoint(fsSHP)
-            Case 3, 5, 25 'Polygons and polylines
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolygonM 'Polygons and polylines
                 mvarRecordSHP.LeePolygonPolyLine(fsSHP)
-            Case 8
+            Case TiposShape.MultiPoint
                 mvarRecordSHP.LeeMultiPoint(fsSHP)
-            Case 11 ' Z-Shapes
+            Case TiposShape.PointZ ' Z-Shapes
                 mvarRecordSHP.LeePointZ(fsSHP)
-            Case 18
+            Case TiposShape.MultiPointZ
                 mvarRecordSHP.LeeMultiPointZ(fsSHP)
-            Case 13, 15
+            Case TiposShape.PolyLineZ, TiposShape.PolygonZ
                 mvarRecordSHP.LeePolygonPolylineZ(fsSHP)
             Case Else
                 mvarRecordSHP = Nothing
@@ -683,12 +679,12 @@ Imports System.Net
         FileOpen(ifile, Archivo, OpenMode.Output)
         For i As Integer = 1 To NumRecords
             LeeRecordSHP(i)
-            If ShapeType = 3 Or ShapeType = 13 Then RecordSHP.EscribePolilineaBNA(ifile) Else RecordSHP.EscribePoligonoBNA(ifile)
+            If ShapeType = TiposShape.PolyLine Or ShapeType = TiposShape.PolyLineZ Then RecordSHP.EscribePolilineaBNA(ifile) Else RecordSHP.EscribePoligonoBNA(ifile)
         Next
         FileClose(ifile)
     End Sub
 
-    Public Function Bounds() As Crisis.Geometry.BoundingBox
+    Public Function Bounds() As BoundingBox
 
         ' ahora actualiza la Bounding Box
         Bounds = HeaderSHP.Box
@@ -700,14 +696,14 @@ Imports System.Net
     Public Overloads Function Area(ByVal numObject As Integer, ByVal numPart As Integer, _
                          Optional ByVal degreesToKm2 As Boolean = False) As Double
 
-        Dim Poligonos() As Crisis.Geometry.Poligono
+        Dim Poligonos() As Poligono
         Dim A As Double
         Dim i, j, NumPoly As Integer
-        Dim PO, P2 As Crisis.Geometry.PointType
+        Dim PO, P2 As PointType
 
         ' Only types 5, 15 and 25 are measured. Anything else has area 0.
         Select Case ShapeType
-            Case 5, 25, 15
+            Case TiposShape.Polygon, TiposShape.PolygonM, TiposShape.PolygonZ
             Case Else
                 Return 0.0
         End Select
@@ -855,11 +851,11 @@ Imports System.Net
         Dim i As Integer
         Dim NumFieldIndex As Integer
         Dim IOpt As New Point
-        Dim ResultMatrix(0, 0) As Integer
+        Dim CountMatrix(0, 0) As Integer
         Dim OperacionMayus As String = UCase(Operacion)
 
         ' 1 Only point shapes are rasterized
-        If ShapeType <> 1 Then Return Nothing
+        If ShapeType <> TiposShape.Point Then Return Nothing
 
         Dim PuntoShape As PointType
         Dim ValorShape As Single
@@ -904,7 +900,7 @@ Imports System.Net
         mapaResultado.LlenaHeaders("I", ny, nx, 32, xi, yu, Dx, -DY)
 
         If OperacionMayus = "PROMEDIO" Then
-            ReDim ResultMatrix(nx, ny)
+            ReDim CountMatrix(nx, ny)
         End If
 
         ' 5 for each record in the DBF...
@@ -928,12 +924,12 @@ Imports System.Net
                 Case "PROMEDIO"
                     Dim vAnterior As Single, Vnuevo As Single
                     vAnterior = CSng(mapaResultado.GetPoint(IOpt.X, IOpt.Y))
-                    ' This is a running mean, where ResultMatrix holds how many points have
+                    ' This is a running mean, where CountMatrix holds how many points have
                     ' fallen in the cell so far. A previous value 4 with count 1 and a new
                     ' value 6 give (4·1 + 6) / 2 = 5.
-                    Vnuevo = (vAnterior * ResultMatrix(IOpt.X, IOpt.Y) + ValorShape) / (ResultMatrix(IOpt.X, IOpt.Y) + 1)
+                    Vnuevo = (vAnterior * CountMatrix(IOpt.X, IOpt.Y) + ValorShape) / (CountMatrix(IOpt.X, IOpt.Y) + 1)
                     mapaResultado.PutPoint(IOpt.X, IOpt.Y, Vnuevo)
-                    ResultMatrix(IOpt.X, IOpt.Y) += 1
+                    CountMatrix(IOpt.X, IOpt.Y) += 1
             End Select
 
         Next
@@ -997,13 +993,13 @@ Imports System.Net
             ' The file code and length are stored big-endian while version, type and box are
             ' little-endian. NetworkToHostOrder only swaps bytes, so the same call converts in
             ' both directions.
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.FileCode))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_1))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_2))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_3))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_4))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Unused_5))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.FileLength))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.FileCode))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_1))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_2))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_3))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_4))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Unused_5))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.FileLength))
             bw.Write(Me.Version)
             bw.Write(Me.ShapeType)
             Me.Box.Escribe(fs)
@@ -1197,14 +1193,14 @@ Imports System.Net
 
         Public Sub Lee(ByVal fs As FileStream)
 
-            Dim bw As BinaryReader
-            bw = New BinaryReader(fs)
+            Dim bs As BinaryReader
+            bs = New BinaryReader(fs)
 
 
             ' Lee does not seek. Entries are read one after another from wherever the stream
             ' stands.
-            Me.Offset = IPAddress.NetworkToHostOrder(bw.ReadInt32)
-            Me.ContentLength = IPAddress.NetworkToHostOrder(bw.ReadInt32)
+            Me.Offset = IPAddress.NetworkToHostOrder(bs.ReadInt32)
+            Me.ContentLength = IPAddress.NetworkToHostOrder(bs.ReadInt32)
 
         End Sub
 
@@ -1212,8 +1208,8 @@ Imports System.Net
 
             Dim bw As BinaryWriter
             bw = New BinaryWriter(fs)
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.Offset))
-            bw.Write(System.Net.IPAddress.NetworkToHostOrder(Me.ContentLength))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.Offset))
+            bw.Write(IPAddress.NetworkToHostOrder(Me.ContentLength))
 
         End Sub
     End Class
@@ -1275,7 +1271,6 @@ Imports System.Net
         Dim ValVac As String = Space(Longitud)
         CadenaBase = ""
         Dim sVal As String
-        Dim mibyte(0) As Char
 
         Select Case Campos(NCampo).FieldType
 
@@ -1323,7 +1318,7 @@ Imports System.Net
         Dim Estado As Integer
 
         Select Case HeaderSHP.ShapeType
-            Case 15, 25, 5
+            Case TiposShape.PolygonZ, TiposShape.PolygonM, TiposShape.Polygon
             Case Else
                 Return False
         End Select
@@ -1420,9 +1415,9 @@ Imports System.Net
 
         Dim l As Integer
 
-        ' 0 checks if the shape object is Polygons, Polylines or Polygon Zetas
+        ' 0 checks if the shape object is Polygons, Polygon Ms or Polygon Zetas
         Select Case HeaderSHP.ShapeType
-            Case 15, 25, 5
+            Case TiposShape.PolygonZ, TiposShape.PolygonM, TiposShape.Polygon
             Case Else
                 Return Nothing
         End Select
@@ -1451,15 +1446,15 @@ Imports System.Net
 
         ' Static locals keep the last hit per instance between calls. The DBF record is sized
         ' by the field count at the first call.
-        Static CurrentSHPRecord As New ShapeRecord(5)
+        Static CurrentSHPRecord As New ShapeRecord(TiposShape.Polygon)
         Static CurrentDBFRecord As New DBFRecord(True, NumCampos)
         Static LastIndex As Integer
         Dim isearch As Integer, i1, i2 As Integer
         Dim Busca As Boolean
 
-        ' 0 checks if the shape object is Polygons, Polylines or Polygon Zetas
+        ' 0 checks if the shape object is Polygons, Polygon Ms or Polygon Zetas
         Select Case HeaderSHP.ShapeType
-            Case 15, 25, 5
+            Case TiposShape.PolygonZ, TiposShape.PolygonM, TiposShape.Polygon
             Case Else
                 Return Nothing
         End Select
@@ -1604,14 +1599,12 @@ Imports System.Net
                 For iy = 1 To j
 
                     ' Lee un punto del modelo de datos
-                    Dim ShapePoint As New PointType()
-                    ShapePoint = Resultados(1).GetCoordinates(ix, iy)
+                    Dim ShapePoint As PointType = Resultados(1).GetCoordinates(ix, iy)
 
                     ' InsideShape applies the even/odd rule, and SacaAtributo then supplies the
                     ' first containing record's values.
                     If ShapeFile.InsideShape(ShapePoint) Then
-                        Dim registroDBF As New DBFRecord(True, ShapeFile.NumCampos)
-                        registroDBF = ShapeFile.SacaAtributo(ShapePoint)
+                        Dim registroDBF As DBFRecord = ShapeFile.SacaAtributo(ShapePoint)
                         For NumCamp = 1 To Variables
                             Dim valorVariable As Double = CDbl(registroDBF(NumCampo(NumCamp)))
                             Resultados(NumCamp).SetZValue(ix, iy, valorVariable)

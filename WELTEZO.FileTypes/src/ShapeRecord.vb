@@ -143,9 +143,9 @@ Imports Crisis.Geometry
             ' medida de valores Z y M
 
             Select Case Me.mvarType
-                Case 11, 13, 15, 18
+                Case TiposShape.PointZ, TiposShape.PolyLineZ, TiposShape.PolygonZ, TiposShape.MultiPointZ
                     EsFamiliaZ = True
-                Case 1, 3, 5, 8
+                Case TiposShape.Point, TiposShape.PolyLine, TiposShape.Polygon, TiposShape.MultiPoint
                     EsFamiliaZ = False
             End Select
         End Get
@@ -212,7 +212,7 @@ Imports Crisis.Geometry
                 Dim NIntersec As Integer    'Número de intersecciones
                 Dim totalIntersec As Integer    'Intersecciones totales
 
-                Dim siguiente As Integer    ' siguiente con divisor circular
+                Dim anterior As Integer    ' anterior con divisor circular
                 Dim In_Out As Integer   ' 1 if inside that part; 0 if outside it
                 Dim TotalInParts As Integer  ' the sum of all In_Out to count the number of inner rings
 
@@ -239,16 +239,16 @@ Imports Crisis.Geometry
                         For i = 0 To partPoints - 1
                             ' Index of the previous vertex, wrapping vertex 0 to the last one,
                             ' so the edge that closes the ring is also tested.
-                            siguiente = (i + partPoints - 1) Mod partPoints
+                            anterior = (i + partPoints - 1) Mod partPoints
 
                             ' Half-open rule: one end must be strictly above 0 and the other
                             ' at or below. A vertex lying exactly on the ray is counted once,
                             ' horizontal edges never count, and the denominator below cannot
                             ' be 0.
-                            If (y(i) > 0 And y(siguiente) <= 0) Or (y(siguiente) > 0 And y(i) <= 0) Then
+                            If (y(i) > 0 And y(anterior) <= 0) Or (y(anterior) > 0 And y(i) <= 0) Then
                                 ' Gives the x where the edge meets y = 0. For an edge from
                                 ' (2,-1) to (4,1): (2*1 - 4*(-1)) / (1 - (-1)) = 3.
-                                xint = (x(i) * y(siguiente) - x(siguiente) * y(i)) / (y(siguiente) - y(i))
+                                xint = (x(i) * y(anterior) - x(anterior) * y(i)) / (y(anterior) - y(i))
                                 ' Only crossings to the right of Sitio count. A crossing
                                 ' exactly at Sitio (0) does not.
                                 If xint > 0 Then
@@ -287,21 +287,21 @@ Imports Crisis.Geometry
         ' puntos, y del tipo de información que se almacena
 
         Select Case Me.mvarType
-            Case 1
+            Case TiposShape.Point
                 ' Es un punto normal
                 ContentLength = 10
-            Case 8
+            Case TiposShape.MultiPoint
                 ' Multipoint   32+16*numPoints bytes
                 ContentLength = ((40 + 16 * Me.NumPoints) \ 2)
-            Case 3, 5
+            Case TiposShape.PolyLine, TiposShape.Polygon
                 ' PolyLine and Polygon    36+4numParts+16*numPoints bytes
                 ContentLength = ((44 + 4 * Me.NumParts + 16 * Me.NumPoints) \ 2)
-            Case 11 ' Punto Z
+            Case TiposShape.PointZ
                 ' 18 words = 36 bytes: the type plus x, y, z and m.
                 ContentLength = 18
-            Case 18 ' Multipoint with Z and M 40 + 16*numpoints + 2*(16 + 8*numpoints) bytes
+            Case TiposShape.MultiPointZ ' Multipoint with Z and M 40 + 16*numpoints + 2*(16 + 8*numpoints) bytes
                 ContentLength = ((40 + 16 * Me.NumPoints + 2 * (16 + 8 * Me.NumPoints)) \ 2)
-            Case 13, 15 ' PolyLine with Z and M
+            Case TiposShape.PolyLineZ, TiposShape.PolygonZ ' PolyLine with Z and M
                 ' The Z block adds Zmin, Zmax and one z per vertex, and the M block does the
                 ' same for M, giving 2*(16 + 8*n) bytes.
                 ContentLength = ((44 + 4 * Me.NumParts + 16 * Me.NumPoints + 2 * (16 + 8 * Me.NumPoints)) \ 2)
@@ -322,7 +322,7 @@ Imports Crisis.Geometry
 
         Select Case mvarType
             ' Es una figura multiparte
-            Case 3, 5, 13, 15, 25
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolyLineZ, TiposShape.PolygonZ, TiposShape.PolygonM
 
                 If Part > 0 Then
                     Dim first As Integer = Parts(Part - 1)
@@ -350,7 +350,7 @@ Imports Crisis.Geometry
 
         Select Case mvarType
             ' Es una figura multiparte
-            Case 13, 15
+            Case TiposShape.PolyLineZ, TiposShape.PolygonZ
                 If Part > 0 Then
                     Dim first As Integer = Parts(Part - 1)
                     Dim realVertex As Integer = first + Vertex - 1
@@ -412,7 +412,7 @@ Imports Crisis.Geometry
 
         ' Lo aplicamos actualmente para las líneas y los polígonos, nada más
         Select Case Me.mvarType
-            Case 3, 5, 13, 15
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolyLineZ, TiposShape.PolygonZ
                 ' Esto es una paradoja, estamos agrupando en multiparte
                 ' elementos simples!
                 Dim numpuntos As Integer
@@ -476,10 +476,6 @@ Imports Crisis.Geometry
         Dim myHeader As New SHPRecordHeader
         Dim myBinReader As BinaryReader
         Dim I As Integer
-        Dim readPoint As PointType
-        Dim ContentLength As Integer
-
-        readPoint = New PointType
 
         ' The reader is not disposed, because disposing a BinaryReader also closes fs, which
         ' the caller keeps using.
@@ -515,8 +511,7 @@ Imports Crisis.Geometry
         Next I
         ' 52 = 8 header + 4 type + 32 box + 4 + 4 counts. One part with 5 points gives 52 + 4
         ' + 80 = 136 bytes, which is 68 words.
-        ContentLength = 52 + 4 * Me.NumParts + 16 * Me.NumPoints
-        LeePolygonPolyLine = ContentLength \ 2
+        LeePolygonPolyLine = (52 + 4 * Me.NumParts + 16 * Me.NumPoints) \ 2
     End Function
 
     Friend Function LeeMultiPoint(ByVal fs As FileStream) As Integer
@@ -599,7 +594,6 @@ Imports Crisis.Geometry
     ''' emit them.
     ''' </summary>
     Friend Function LeeZ(ByVal fs As FileStream) As Integer
-        Dim endofZ As Integer
         Dim I As Integer
         Dim myBinReader As BinaryReader
 
@@ -619,8 +613,7 @@ Imports Crisis.Geometry
         Next I
 
         ' For example, 5 vertices give 2*(16 + 40) = 112 bytes, which is 56 words.
-        endofZ = 2 * (16 + 8 * mvarNumPoints)
-        LeeZ = endofZ \ 2
+        LeeZ = 2 * (16 + 8 * mvarNumPoints) \ 2
     End Function
 
     Friend Function LeePointZ(ByVal fs As FileStream) As Integer
@@ -643,23 +636,17 @@ Imports Crisis.Geometry
     End Function
 
     Friend Function LeeMultiPointZ(ByVal fs As FileStream) As Integer
-        Dim I As Integer
-
         ' Visual Basic evaluates the operands left to right, so the geometry is read before
         ' the Z and M block that follows it in the file.
-        I = LeeMultiPoint(fs) + LeeZ(fs)
-        Return I
+        Return LeeMultiPoint(fs) + LeeZ(fs)
     End Function
 
     Friend Function LeePolygonPolylineZ(ByVal fs As FileStream) As Integer
         ' Para leer me leo primero los puntos y partes de la figura
         ' estudiada y, luego sus atributos Z y M
 
-        Dim I As Integer
-
         ' The same left-to-right order applies: geometry first, then Z and M.
-        I = Me.LeePolygonPolyLine(fs) + Me.LeeZ(fs)
-        Return I
+        Return Me.LeePolygonPolyLine(fs) + Me.LeeZ(fs)
     End Function
 
 
