@@ -7,7 +7,6 @@ Imports Crisis.Geometry
 Imports Crisis.Attenuation
 Imports Crisis.Graph2
 Imports Crisis.GeneralFunctions
-Imports Crisis.GeneralFunctions.Distribuciones
 
 ''' <summary>
    ''' A generic scenario-based Hazard class. Handles intensity and earthquake rupture grids for each scenario

@@ -3,7 +3,6 @@ Imports Crisis.GeneralClasses.Clases
 Imports WELTEZO.FileTypes.GridHeader
 Imports WELTEZO.FileTypes
 Imports WELTEZO.RandomFunctions
-Imports WELTEZO.RandomFunctions.SimpleRandomVariableWithTruncation
 Imports WELTEZO.SiteEffects
 Imports System.Math
 Imports WELTEZO.MetadatosCAPRA
