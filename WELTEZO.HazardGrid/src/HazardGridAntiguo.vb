@@ -222,8 +222,6 @@ Partial Public Class HazardGridAntiguo
     ''' with row and column 0 unused.
     ''' </summary>
     Sub GetIntensityGrid(ByRef Grid(,) As Double, ByVal numScenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer)
-        'IntTool 4.1
-
         Dim ip As Integer, jp As Integer
 
         If numScenario <= 0 Or numScenario > NumScenarios Then
@@ -794,7 +792,6 @@ Partial Public Class HazardGridAntiguo
     End Sub
 
     Function ComputeHazardMaps(ByVal ComputationGrid As MallaCalculo, ByVal NumIntensity As Integer, ByVal ReturnPeriod() As Double, ByVal NumIntensityPoints As Integer, ByVal Zini As Double, ByVal Zfin As Double) As ModGRN()
-        ' IntTool 4.2 --------------------------------------------
         Select Case mvarModo
             Case TipoAME.Normal, TipoAME.Parametrico
                 Return ComputeHazardMapsNormal(ComputationGrid, NumIntensity, ReturnPeriod, NumIntensityPoints, Zini, Zfin)
@@ -810,7 +807,6 @@ Partial Public Class HazardGridAntiguo
     ''' Ny found. Cost grows with NumScenarios.
     ''' </summary>
     Function GetBoundsXYZ(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As GridHeader
-        ' IntTool 4.3
         Dim i As Integer, cs As Integer
 
         cs = mvarCurrentScenario
@@ -897,7 +893,6 @@ Partial Public Class HazardGridAntiguo
     ''' scenario 1 only.
     ''' </summary>
     Private Function ComputeHazardMapsLineal(ByVal ComputationGrid As MallaCalculo, ByVal NumIntensity As Integer, ByVal ReturnPeriod() As Double, ByVal NumIntensityPoints As Integer, ByVal Zini As Double, ByVal Zfin As Double) As ModGRN()
-        ' IntTool 4.2
         'Calcula los mapas de amenaza y los devuelve en un array de grids
         Dim RetPeriodCount As Integer
         Dim i As Integer, j As Integer

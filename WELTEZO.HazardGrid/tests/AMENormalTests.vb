@@ -1,5 +1,5 @@
 Public Class AMENormalTests
-    ' J21: two scenarios written, read back, looked up and turned into hazard maps for two return periods.
+    ' Two scenarios written, read back, looked up and turned into hazard maps for two return periods.
     <Fact>
     Public Sub EscenariosEscritosLeidosYMapasDeAmenaza()
         Dim arch As String = Path.Combine(Carpeta(), "normal.ame")
@@ -41,7 +41,7 @@ Public Class AMENormalTests
         ame.Close()
     End Sub
 
-    ' J21: the bitmap of scenario 1, intensity 2, coloured over that grid's own Z range (10 to 110).
+    ' The bitmap of scenario 1, intensity 2, coloured over that grid's own Z range (10 to 110).
     <Fact>
     Public Sub DrawPureBitMapPintaLaMallaPedida()
         Dim arch As String = Path.Combine(Carpeta(), "normal.ame")
@@ -58,7 +58,7 @@ Public Class AMENormalTests
         ame.Close()
     End Sub
 
-    ' J23: the registry finds both hazard classes beside the libraries and opens each file by its class name.
+    ' The registry finds both hazard classes beside the libraries and opens each file by its class name.
     <Fact>
     Public Sub AMEFactoryAbreCadaClase()
         Dim dir As String = Carpeta()

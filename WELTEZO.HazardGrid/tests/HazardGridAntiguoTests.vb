@@ -2,7 +2,7 @@ Public Class HazardGridAntiguoTests
     Private Shared ReadOnly Frecuencias() As Double = {0, 0.01, 0.002}
     Private Shared ReadOnly Nombres() As String = {"", "Uno", "Dos"}
 
-    ' J24: a normal file (the two scenarios of Comun) with its bounds updated, read with OpenRead, and its hazard maps.
+    ' A normal file (the two scenarios of Comun) with its bounds updated, read with OpenRead, and its hazard maps.
     <Fact>
     Public Sub NormalEscritoLeidoYMapas()
         Dim arch As String = Path.Combine(Carpeta(), "normal.hg")
@@ -41,7 +41,7 @@ Public Class HazardGridAntiguoTests
         r.Close()
     End Sub
 
-    ' J24: a linear file (points in row 1 X, row 2 Y, row 3 value) and its hazard map; each node takes
+    ' A linear file (points in row 1 X, row 2 Y, row 3 value) and its hazard map; each node takes
     ' the nearest point, and the third point has no second scenario.
     <Fact>
     Public Sub LinealEscritoLeidoYMapas()
@@ -77,7 +77,7 @@ Public Class HazardGridAntiguoTests
         r.Close()
     End Sub
 
-    ' J24 and J26: a parametric file written with AddSismoParFromCRISIS, its 200-year map (the median,
+    ' A parametric file written with AddSismoParFromCRISIS, its 200-year map (the median,
     ' frequency 0.01), its scenario written again and read with Lee, and one built from its parts.
     <Fact>
     Public Sub ParametricoEscritoLeidoYSismoParametrico()
@@ -130,7 +130,7 @@ Public Class HazardGridAntiguoTests
         r.Close()
     End Sub
 
-    ' J25: two sections of three points carrying the plane z = x + 2y, interpolated, written and read.
+    ' Two sections of three points carrying the plane z = x + 2y, interpolated, written and read.
     <Fact>
     Public Sub EscenarioLinealInterpolaEscribeYLee()
         Dim X() As Double = {0, 0, 0, 0, 1, 1, 1}, Y() As Double = {0, 0, 1, 2, 0, 1, 2}
@@ -157,7 +157,7 @@ Public Class HazardGridAntiguoTests
         Assert.Equal(3.6, r.GetZValueTriangular(New PointType(0.8, 1.4, 0), 1, 1), 9)
     End Sub
 
-    ' Issue 14: a linear file drawn along its points in the ramp's colour for their values (0, 60 and
+    ' A linear file drawn along its points in the ramp's colour for their values (0, 60 and
     ' 100 at -100, -99.5 and -99), a cross-section scenario drawn in a view wider than its mesh, and
     ' copies by IgualaCon of a file with a loaded scenario, linear (as normal files) and parametric.
     <Fact>

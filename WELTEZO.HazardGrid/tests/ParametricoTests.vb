@@ -21,7 +21,7 @@ Public Class ParametricoTests
         Return s
     End Function
 
-    ' J22: written with a built-in model, read back; with frequency 0.01 the 200-year map is the
+    ' Written with a built-in model, read back; with frequency 0.01 the 200-year map is the
     ' median (rate 0.01 * 0.5) and twice it with an amplification of 2.
     <Fact>
     Public Sub AMEParametricoEscritoLeidoYMapas()
