@@ -371,18 +371,18 @@ Public Class AMENormal : Implements IAME
       If NumPer <= 0 Then Return Nothing
 
       'Compute the Exceedance map for each scenario
-      Zlo = 10 ^ (CInt(Math.Log10(Zfin)) + 1)
-      Zhi = Zini
-      ' Zhi is the lower end of the levels. Zini=0 would make Log10 return -infinity, so it falls
-      ' back to Zlo/10000. Zini=5 gives log10=0.70, rounded to 1, so 10^0=1.
-      If Zhi = 0 Then
-         Zhi = Zlo / 10000
+      Zhi = 10 ^ (CInt(Math.Log10(Zfin)) + 1)
+      Zlo = Zini
+      ' Zlo is the lower end of the levels. Zini=0 would make Log10 return -infinity, so it falls
+      ' back to Zhi/10000. Zini=5 gives log10=0.70, rounded to 1, so 10^0=1.
+      If Zlo = 0 Then
+         Zlo = Zhi / 10000
       Else
-         Zhi = 10 ^ (CInt(Math.Log10(Zini)) - 1)
+         Zlo = 10 ^ (CInt(Math.Log10(Zini)) - 1)
       End If
 
       'Fill the intesnity levels for interpolation
-      esf.Llena(Zhi, Zlo, 1.0, "Nothing")
+      esf.Llena(Zlo, Zhi, 1.0, "Nothing")
       esf.SetNA(NumIntensityPoints)
 
       pos = New PointType
@@ -426,8 +426,8 @@ Public Class AMENormal : Implements IAME
          If ReturnPeriod(i) > 0 Then
             res(i) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla,
                                 ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0.0, 0.0)
-            Zhi = +1.0E+20
-            Zlo = -1.0E+20
+            Zlo = +1.0E+20
+            Zhi = -1.0E+20
 
             For j = 1 To ComputationGrid.Nlo
                For k = 1 To ComputationGrid.Nla
@@ -439,13 +439,13 @@ Public Class AMENormal : Implements IAME
                   mediana = Interpolation.AInterpola(LnIntensidades, Exceedances, NumIntensityPoints, 1 / ReturnPeriod(i), nu)
                   res(i).SetZValue(j, k, mediana)
                   'Update Zlo and Zhi
-                  Zhi = Math.Min(Zhi, mediana)
-                  Zlo = Math.Max(Zlo, mediana)
+                  Zlo = Math.Min(Zlo, mediana)
+                  Zhi = Math.Max(Zhi, mediana)
                Next
             Next
             'Put the values
-            CType(res(i), GridHeader).SetZlo(Zhi)
-            CType(res(i), GridHeader).SetZhi(Zlo)
+            CType(res(i), GridHeader).SetZlo(Zlo)
+            CType(res(i), GridHeader).SetZhi(Zhi)
          Else
             res(i) = Nothing
          End If
