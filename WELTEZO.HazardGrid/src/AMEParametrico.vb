@@ -144,7 +144,7 @@ Public Class AMEParametrico
     ''' </summary>
     Public Function ComputeHazardMaps(ByVal ComputationGrid As Crisis.GeneralClasses.Clases.MallaCalculo, ByVal NumIntensity As Integer, ByVal ReturnPeriod() As Double, ByVal NumIntensityPoints As Integer, ByVal Zini As Double, ByVal Zfin As Double, ByVal SiteEffects() As WELTEZO.SiteEffects.MallaEfectosSitioSismo) As FileTypes.ModGRN() Implements IAME.ComputeHazardMaps 'calculates hazard maps
 
-        Dim loga, vIntensidades(), mPosiciones() As Double
+        Dim loga, vExcedencias(), mPosiciones() As Double
         Dim NumGrNew As Integer
         Dim point As Crisis.Geometry.PointType
         Dim ModAm As Boolean
@@ -153,7 +153,7 @@ Public Class AMEParametrico
         Dim Ordenada As Crisis.Attenuation.Attenuation.Ordenadas
         Dim GrBound As Crisis.Geometry.BoundingBox
         Dim VarAleat As WELTEZO.RandomFunctions.VariableAleatoria
-        Dim Zmin As Double
+        Dim Zmax As Double
         Dim indice As Integer
         Dim efSit As Boolean
         Dim NumPoint As Long
@@ -177,7 +177,7 @@ Public Class AMEParametrico
         End If
 
 
-        ReDim vIntensidades(NumIntensityPoints)
+        ReDim vExcedencias(NumIntensityPoints)
         ReDim mPosiciones(NumIntensityPoints)
 
         Ordenada = New Crisis.Attenuation.Attenuation.Ordenadas
@@ -196,18 +196,18 @@ Public Class AMEParametrico
         ' Top of the intensity range: one power of ten above Zfin rounded to a power of ten. For
         ' example, Zfin = 350 gives log10 2.54, rounded to 3, so the top is 10^4 = 10000. Zfin
         ' must be positive, because a zero or negative value makes CInt overflow.
-        Zmin = 10 ^ (CInt(Math.Round(Math.Log10(Zfin))) + 1)
+        Zmax = 10 ^ (CInt(Math.Round(Math.Log10(Zfin))) + 1)
 
         ' With Zini = 0 the range starts four decades below the top, so 10000 gives 1. Otherwise
         ' the start is one power of ten below Zini, so 0.05 gives log10 -1.3, rounded to -1, then
         ' 10^-2 = 0.01.
         If Zini = 0 Then
-            Zini = Zmin / 10000
+            Zini = Zmax / 10000
         Else
             Zini = 10 ^ (CInt(Math.Round(Math.Log10(Zini))) - 1)
         End If
 
-        Call Ordenada.Llena(Zini, Zmin, 1, "Nothing")
+        Call Ordenada.Llena(Zini, Zmax, 1, "Nothing")
         Call Crisis.Attenuation.Attenuation.Ordenadas.SetNA(NumIntensityPoints)
 
         point = New Crisis.Geometry.PointType
@@ -283,7 +283,7 @@ Public Class AMEParametrico
         Next
 
         Dim indice1 As Integer
-        Dim zzzz As Double
+        Dim HazInterp As Double
         Dim returnedModulo() As ModGRN
         Dim iNlo, jNla, ilog As Integer
 
@@ -296,30 +296,30 @@ Public Class AMEParametrico
             ' Return periods of zero or less leave a Nothing entry at that index.
             If ReturnPeriod(indice) > 0 Then
                 returnedModulo(indice) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0.0#, 0.0#)
-                ' Zini and Zmin are reused here as the running minimum and maximum of this map,
+                ' Zini and Zmax are reused here as the running minimum and maximum of this map,
                 ' which are written into its header.
                 Zini = 1.0E+20
-                Zmin = -1.0E+20
+                Zmax = -1.0E+20
                 For iNlo = 1 To ComputationGrid.Nlo
                     For jNla = 1 To ComputationGrid.Nla
                         'we build the function of the probabilities
                         'alculated in each grid point
                         For ilog = 1 To NumIntensityPoints
-                            vIntensidades(ilog) = mImrs(iNlo, jNla, ilog)
+                            vExcedencias(ilog) = mImrs(iNlo, jNla, ilog)
                             mPosiciones(ilog) = Math.Log(Ordenada.IntensityLevel(ilog))  'logs
                         Next
                         'we interpolate and get the value
-                        zzzz = Crisis.GeneralFunctions.Interpolation.AInterpola(mPosiciones, vIntensidades, NumIntensityPoints, 1.0# / ReturnPeriod(indice), indice1)
+                        HazInterp = Crisis.GeneralFunctions.Interpolation.AInterpola(mPosiciones, vExcedencias, NumIntensityPoints, 1.0# / ReturnPeriod(indice), indice1)
 
-                        returnedModulo(indice).SetZValue(iNlo, jNla, zzzz)
+                        returnedModulo(indice).SetZValue(iNlo, jNla, HazInterp)
 
-                        Zini = Math.Min(Zini, zzzz)
-                        Zmin = Math.Max(Zmin, zzzz)
+                        Zini = Math.Min(Zini, HazInterp)
+                        Zmax = Math.Max(Zmax, HazInterp)
                     Next
                 Next
 
                 DirectCast(returnedModulo(indice), GridHeader).SetZlo(Zini)
-                DirectCast(returnedModulo(indice), GridHeader).SetZhi(Zmin)
+                DirectCast(returnedModulo(indice), GridHeader).SetZhi(Zmax)
             Else
                 returnedModulo(indice) = Nothing
 
@@ -635,7 +635,7 @@ Public Class AMEParametrico
             If index > 0 And index <= mvarNumScenarios Then
                 mvarFs.Position = mvarPointers(index) - 1
                 Dim br As New BinaryReader(mvarFs)
-                Dim ClassName As String = br.ReadString
+                Dim Nombre As String = br.ReadString
                 Return br.ReadDouble
             Else
                 Throw New IndexOutOfRangeException("An attempt has been made to retrieve an unexistent scenario name, number " & index)
