@@ -15,7 +15,7 @@ Public Class AMEFactory
     Shared Sub New()
         clasesValidas = New Hashtable
         clasesValidas.Clear()
-        Dim mesa As Reflection.Assembly
+        Dim ensamblado As Reflection.Assembly
 
         ' Get dll files
         Dim dirInfo As IO.DirectoryInfo = My.Computer.FileSystem.GetDirectoryInfo(My.Application.Info.DirectoryPath)
@@ -44,8 +44,8 @@ Public Class AMEFactory
                 ' Assembly.Load takes an assembly name, not a path. Any failure to load the
                 ' assembly or get its types leaves the type list empty, so that file adds no
                 ' classes.
-                mesa = Assembly.Load(assemblyName)
-                types = mesa.GetTypes()
+                ensamblado = Assembly.Load(assemblyName)
+                types = ensamblado.GetTypes()
             Catch
                 types = New System.Type() {}
             End Try

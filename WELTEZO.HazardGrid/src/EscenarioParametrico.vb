@@ -187,7 +187,7 @@ Public Class EscenarioParametrico
         Dim FocalCenter As New PointType
         Dim CabezaGrid As GridHeader
         Dim numImos As Integer
-        Dim NumPolAte As Integer
+        Dim sizeBlockTot As Integer
         Dim NumPolAteKonst As Integer
         Dim nver As Integer
         Dim Triangle As Triangulo
@@ -202,7 +202,7 @@ Public Class EscenarioParametrico
         mvarFrequency = br.ReadDouble
         CabezaGrid = New GridHeader
         CabezaGrid.ReadGridHeader(br, True)
-        NumPolAte = br.ReadInt32
+        sizeBlockTot = br.ReadInt32
         mvarMagnitud = br.ReadDouble
         FocalCenter.x = br.ReadDouble
         FocalCenter.y = br.ReadDouble
@@ -266,8 +266,8 @@ Public Class EscenarioParametrico
                 ' The header for this pair must be assigned before this call, since
                 ' GetIntensity first checks InsideGrid against it.
                 Dim Center As Double = GetIntensity(cz, IntensityIndex, Moment)
-                Dim ZophiZint As New PointType(gh.Xlo, gh.Yhi, 0)
-                Dim Border As Double = GetIntensity(ZophiZint, IntensityIndex, Moment)
+                Dim Corner As New PointType(gh.Xlo, gh.Yhi, 0)
+                Dim Border As Double = GetIntensity(Corner, IntensityIndex, Moment)
                 ' Zhi and Zlo set the colour range that DrawBitMap passes to
                 ' ColorStructure.GetColor.
                 mvarCabeza(IntensityIndex, Moment).SetZhi(Center)
@@ -464,11 +464,11 @@ Public Class DatosExtraParametrico
     End Sub
 
     Public Function Read(ByVal br As System.IO.BinaryReader, ByVal numIntensities As Integer) As Boolean
-        Dim reservadosModAtt As New System.Collections.ArrayList
-        reservadosModAtt = LeeModelos(br)
+        Dim avisosModAtt As New System.Collections.ArrayList
+        avisosModAtt = LeeModelos(br)
         ' If any model reports warnings, the method returns False before the periods are read,
         ' leaving the stream partway through the block.
-        If reservadosModAtt.Count > 0 Then Return False
+        If avisosModAtt.Count > 0 Then Return False
         ' Exactly numIntensities periods are read, because WritePeriodos stores no count.
         ReDim mvarPeriodo(numIntensities)
         For i As Integer = 1 To numIntensities

@@ -91,7 +91,7 @@ Public Class SismoParametrico
         Dim vf1 As New PointType
         Dim vf2 As New PointType
         Dim vf3 As New PointType
-        Dim az1 As New Triangulo
+        Dim TrianguloFoco As New Triangulo
         Dim XCor As Double
         Dim YCor As Double
 
@@ -112,11 +112,11 @@ Public Class SismoParametrico
         vf3.x = br.ReadDouble
         vf3.y = br.ReadDouble
         vf3.z = br.ReadDouble
-        az1 = Triangulo.LlenaConVertices(vf1, vf2, vf3)
+        TrianguloFoco = Triangulo.LlenaConVertices(vf1, vf2, vf3)
 
         ' The three vectors written as Foco.VectorUnitario are read back as triangle vertices.
         ' The other ParamJB arguments are fixed here and are not stored in the file.
-        Me.mvarFoco = New ParamJB(az1, CentroFoco, 0.0, 0.0, 1.0, 1.0)
+        Me.mvarFoco = New ParamJB(TrianguloFoco, CentroFoco, 0.0, 0.0, 1.0, 1.0)
 
         mvarOrigen.x = br.ReadDouble
         mvarOrigen.y = br.ReadDouble
