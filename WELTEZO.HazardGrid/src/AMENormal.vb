@@ -631,17 +631,17 @@ Public Class AMENormal : Implements IAME
    End Sub
    Private mvarPointers() As Long
    ''' <summary>
-   ''' Yields the lenghts of the next scenario. Reads the file sequentially.
+   ''' Yields the length of the next scenario. Reads the file sequentially.
    ''' </summary>
    ''' <returns>Distance in bytes from the beginning of the file to the new scenario</returns>
    ''' <remarks></remarks>
-   Private Function GetLenghtNextScenario() As Long
+   Private Function GetLengthNextScenario() As Long
       Dim br As New IO.BinaryReader(mvarFS)
       Dim header As GridHeader
       Dim nombre As String
       Dim frequ As Double
       Dim endScenario As Long
-      Dim lenghtGRN As Long
+      Dim lengthGRN As Long
       Dim posicion As Long
 
       posicion = mvarFS.Position
@@ -657,10 +657,10 @@ Public Class AMENormal : Implements IAME
       ' grids are taken to share its Nx and Ny. The product is built in Long so that Nx*Ny*bytes
       ' cannot overflow Int32. For example, Nx=400, Ny=300 and 4-byte values give 480000 data
       ' bytes plus ModGRN.HeaderLength per grid.
-      lenghtGRN = ModGRN.HeaderLength + CLng(header.Nx) * CLng(header.Ny) * Enumeraciones.TamañoEnBytes(Me.mvarVariableType)
+      lengthGRN = ModGRN.HeaderLength + CLng(header.Nx) * CLng(header.Ny) * Enumeraciones.TamañoEnBytes(Me.mvarVariableType)
       ' The scenario length is the name and frequency bytes plus NumIntensities*NumMoments grids
-      ' of equal length. With 2 intensities and 2 moments, that is endScenario + 4*lenghtGRN.
-      GetLenghtNextScenario = endScenario + CInt(Me.NumIntensities * Me.NumMoments) * lenghtGRN
+      ' of equal length. With 2 intensities and 2 moments, that is endScenario + 4*lengthGRN.
+      GetLengthNextScenario = endScenario + CInt(Me.NumIntensities * Me.NumMoments) * lengthGRN
    End Function
    ''' <summary>
    ''' Opens a file for reading and updates all controls
@@ -687,7 +687,7 @@ Public Class AMENormal : Implements IAME
             ' Each pointer is derived from the one before, so a wrong length for any scenario
             ' shifts every later scenario.
             mvarFS.Position = mvarPointers(i) - 1
-            Dim endScenario As Long = GetLenghtNextScenario()
+            Dim endScenario As Long = GetLengthNextScenario()
             mvarPointers(i + 1) = mvarPointers(i) + endScenario
          Next
 

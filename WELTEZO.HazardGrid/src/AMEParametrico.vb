@@ -460,7 +460,7 @@ Public Class AMEParametrico
 
     End Sub
 
-    Private Function GetLenghtNextScenario() As Long
+    Private Function GetLengthNextScenario() As Long
 
         Dim br As New BinaryReader(Me.mvarFs)
         Dim mHead As New WELTEZO.FileTypes.GridHeader
@@ -470,7 +470,7 @@ Public Class AMEParametrico
         Dim Temp As Integer
         Temp = br.ReadInt32
 
-        GetLenghtNextScenario = Temp
+        GetLengthNextScenario = Temp
 
     End Function
 

@@ -283,7 +283,7 @@ Public Class EscenarioParametrico
         bw.Write(Frequency)
         ' This counts the length-prefixed name plus the 8-byte frequency, so it varies with
         ' the name. For example, a two-character ASCII name gives 1 + 2 + 8 = 11 bytes.
-        Dim LenghtHeaderInterfase As Long = fs.Position - currentPos
+        Dim LengthHeaderInterfase As Long = fs.Position - currentPos
 
         bw.Write(ModGRN.IDDefault)
         ' The stored grid header comes from intensity 1, moment 1. Read recomputes the
@@ -297,7 +297,7 @@ Public Class EscenarioParametrico
         bw.Write(mvarCabeza(1, 1).Zlo)     'Zlo
         bw.Write(mvarCabeza(1, 1).Zhi)     'Zhi
         'Create sizeblock
-        Dim sizeBlockTot As Integer = CInt(LenghtHeaderInterfase + ModGRN.HeaderLength)
+        Dim sizeBlockTot As Integer = CInt(LengthHeaderInterfase + ModGRN.HeaderLength)
         ' These constants must match, in order, the bytes written below: 4 for this size
         ' field, then 8 magnitude, 24 centre, 72 for three vectors, 24 origin, 4 source type,
         ' 16 for K1 and K2, 4 default model and 4 polygon count.

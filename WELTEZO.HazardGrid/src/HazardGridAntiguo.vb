@@ -427,7 +427,7 @@ Partial Public Class HazardGridAntiguo
     ''' AddGRN per scenario, intensity by intensity and moment by moment, the order ReadScenario
     ''' reads them.
     ''' </summary>
-    Sub OpenWrite(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntenisities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
+    Sub OpenWrite(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntensities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
         Dim i As Integer
         MetaDatos.IgualaCon(newMetadatos)
 
@@ -435,7 +435,7 @@ Partial Public Class HazardGridAntiguo
         mvarModo = TipoAME.Normal
         mvarHazardType = newHazardtype
         mvarRandomType = newRandomType
-        mvarNumIntensities = newNumIntenisities
+        mvarNumIntensities = newNumIntensities
         mvarNumScenarios = newNumScenarios
         mvarNumMoments = newNumMoments
         ReDim mvarFrequency(mvarNumScenarios)
@@ -449,7 +449,7 @@ Partial Public Class HazardGridAntiguo
         WriteBase(Archivo)
     End Sub
 
-    Sub OpenWriteLineal(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntenisities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
+    Sub OpenWriteLineal(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntensities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
 
         Dim i As Integer
 
@@ -459,7 +459,7 @@ Partial Public Class HazardGridAntiguo
         mvarModo = TipoAME.Lineal
         mvarHazardType = newHazardtype
         mvarRandomType = newRandomType
-        mvarNumIntensities = newNumIntenisities
+        mvarNumIntensities = newNumIntensities
         mvarNumScenarios = newNumScenarios
         mvarNumMoments = newNumMoments
         ReDim mvarFrequency(mvarNumScenarios)
