@@ -444,8 +444,8 @@ Public Class AMENormal : Implements IAME
                Next
             Next
             'Put the values
-            CType(res(i), GridHeader).SetZlo(Zlo)
-            CType(res(i), GridHeader).SetZhi(Zhi)
+            res(i).SetZlo(Zlo)
+            res(i).SetZhi(Zhi)
          Else
             res(i) = Nothing
          End If
@@ -660,7 +660,7 @@ Public Class AMENormal : Implements IAME
       lengthGRN = ModGRN.HeaderLength + CLng(header.Nx) * CLng(header.Ny) * Enumeraciones.TamañoEnBytes(Me.mvarVariableType)
       ' The scenario length is the name and frequency bytes plus NumIntensities*NumMoments grids
       ' of equal length. With 2 intensities and 2 moments, that is endScenario + 4*lengthGRN.
-      GetLengthNextScenario = endScenario + CInt(Me.NumIntensities * Me.NumMoments) * lengthGRN
+      GetLengthNextScenario = endScenario + Me.NumIntensities * Me.NumMoments * lengthGRN
    End Function
    ''' <summary>
    ''' Opens a file for reading and updates all controls

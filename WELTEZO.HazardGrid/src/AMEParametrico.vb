@@ -318,8 +318,8 @@ Public Class AMEParametrico
                     Next
                 Next
 
-                DirectCast(returnedModulo(indice), GridHeader).SetZlo(Zini)
-                DirectCast(returnedModulo(indice), GridHeader).SetZhi(Zmax)
+                returnedModulo(indice).SetZlo(Zini)
+                returnedModulo(indice).SetZhi(Zmax)
             Else
                 returnedModulo(indice) = Nothing
 

@@ -341,8 +341,8 @@ Public Class EscenarioParametrico
         For PolygonIndex As Integer = 1 To Me.NumPolate
             bw.Write(Me(PolygonIndex))
             For vertex As Integer = 1 To Me(PolygonIndex)
-                bw.Write(CDbl((Me.mvarPolate(PolygonIndex).Vertice(vertex).x)))
-                bw.Write(CDbl((Me.mvarPolate(PolygonIndex).Vertice(vertex).y)))
+                bw.Write(Me.mvarPolate(PolygonIndex).Vertice(vertex).x)
+                bw.Write(Me.mvarPolate(PolygonIndex).Vertice(vertex).y)
             Next
             bw.Write(CInt(Me.mvarImo(PolygonIndex)))
         Next
@@ -532,7 +532,7 @@ Public Class DatosExtraParametrico
 
     Private Sub WritePeriodos(ByVal bw As System.IO.BinaryWriter)
         For i As Integer = 1 To UBound(mvarPeriodo)
-            bw.Write(CDbl(mvarPeriodo(i)))
+            bw.Write(mvarPeriodo(i))
         Next
     End Sub
 
