@@ -730,7 +730,7 @@ Partial Public Class HazardGridAntiguo
                 For i = 1 To mvarNumIntensities
                     For j = 1 To mvarNumMoments
                         'Lee los parámetros del grid y crea el grid
-                        ScenarioGrids(i, j) = New ModGRN(5)
+                        ScenarioGrids(i, j) = New ModGRN(Enumeraciones.TipoVariable.TipoDouble)
                         ' In parametric mode the header always comes from mvarSismoPar, so every
                         ' intensity and moment grid of the scenario has the same extent.
                         Nx = CurrentScenarioGridHeader(i, j).Nx
@@ -1055,7 +1055,7 @@ Partial Public Class HazardGridAntiguo
         For Gx = 1 To RetPeriodCount
             If ReturnPeriod(Gx) > 0 Then
 
-                Mapas(Gx) = New ModGRN(4, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
+                Mapas(Gx) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
                 'Iterar GetIntensidadIJ y meterlo en el grid
                 MinMat = 1E+20 : MaxMat = -MinMat
                 For IX = 1 To ComputationGrid.Nlo
@@ -1164,7 +1164,7 @@ Partial Public Class HazardGridAntiguo
             ' each entry.
             If ReturnPeriod(ii) > 0 Then
 
-                Mapas(ii) = New ModGRN(4, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
+                Mapas(ii) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
                 MinMat = 1.0E+20 : MaxMat = -MinMat
 
                 For j = 1 To ComputationGrid.Nlo
