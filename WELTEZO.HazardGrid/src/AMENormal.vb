@@ -284,7 +284,6 @@ Public Class AMENormal : Implements IAME
    ''' <remarks>Should not be used! Instead, they sould be internally produced by the AME</remarks>
    Public Sub AddScenario(ByVal Esc As EscenarioNormal)
       Dim hed As GridHeader
-      Dim bb As BoundingBox
 
       ' The scenario is written at the stream's current position, so OpenWrite must have been
       ' called first. Scenarios are then appended in call order.
@@ -293,7 +292,6 @@ Public Class AMENormal : Implements IAME
       mvarNumScenarios += 1
 
       hed = New GridHeader
-      bb = New BoundingBox
 
       For i = 1 To Esc.NumIntensities
          For j = 1 To Esc.NumMoments

@@ -467,10 +467,7 @@ Public Class AMEParametrico
 
         mHead.ReadGridHeader(br, True)
 
-        Dim Temp As Integer
-        Temp = br.ReadInt32
-
-        GetLengthNextScenario = Temp
+        GetLengthNextScenario = br.ReadInt32
 
     End Function
 

@@ -441,8 +441,7 @@ Public Class EscenarioLineal
     End Function
 
     Private Function GetIndiceLinealIJ(ByVal ISeccion As Integer, ByVal JPunto As Integer) As Integer
-        Dim ind As Integer = (ISeccion - 1) * Me.mvarNPorSeccion + JPunto
-        Return ind
+        Return (ISeccion - 1) * Me.mvarNPorSeccion + JPunto
     End Function
 
     Private Function GetTriangulo(ByVal index As Integer, ByVal numInt As Integer, ByVal numMom As Integer) As Triangulo
@@ -452,8 +451,7 @@ Public Class EscenarioLineal
         p1 = New PointType(X(Indices(1)), Y(Indices(1)), Z(Indices(1), numInt, numMom))
         p2 = New PointType(X(Indices(2)), Y(Indices(2)), Z(Indices(2), numInt, numMom))
         p3 = New PointType(X(Indices(3)), Y(Indices(3)), Z(Indices(3), numInt, numMom))
-        Dim Triang As Triangulo = Triangulo.LlenaConVertices(p1, p2, p3)
-        Return Triang
+        Return Triangulo.LlenaConVertices(p1, p2, p3)
     End Function
 
     Public Function GetZValueTriangular(ByVal Posicion As PointType, ByVal numIntensity As Integer, ByVal numMoment As Integer) As Double

@@ -121,7 +121,7 @@ Public Class EscenarioParametrico
         Dim modelIndex As Integer
         Dim RODisc As Double
         Dim Intensity As VariableAleatoria
-        Dim ROCalaca As New PointType
+        Dim ROCalaca As PointType
 
         ' Points outside the grid return 0, so a zero result cannot be told apart from a real
         ' zero intensity.
@@ -194,7 +194,6 @@ Public Class EscenarioParametrico
         Dim v1 As New PointType
         Dim v2 As New PointType
         Dim v3 As New PointType
-        Triangle = New Triangulo
 
         mvarNumIntensities = numIntensities
         Dim br As New System.IO.BinaryReader(fs)
@@ -448,7 +447,6 @@ Public Class DatosExtraParametrico
         Dim n As Integer = UBound(atMod)
         ReDim mvarAtMod(n)
         For i As Integer = 1 To n
-            mvarAtMod(i) = Nothing
             mvarAtMod(i) = atMod(i)
         Next
         Dim NumPer As Integer = UBound(newPeriodos)
@@ -464,7 +462,7 @@ Public Class DatosExtraParametrico
     End Sub
 
     Public Function Read(ByVal br As System.IO.BinaryReader, ByVal numIntensities As Integer) As Boolean
-        Dim avisosModAtt As New System.Collections.ArrayList
+        Dim avisosModAtt As System.Collections.ArrayList
         avisosModAtt = LeeModelos(br)
         ' If any model reports warnings, the method returns False before the periods are read,
         ' leaving the stream partway through the block.

@@ -91,7 +91,7 @@ Public Class SismoParametrico
         Dim vf1 As New PointType
         Dim vf2 As New PointType
         Dim vf3 As New PointType
-        Dim TrianguloFoco As New Triangulo
+        Dim TrianguloFoco As Triangulo
         Dim XCor As Double
         Dim YCor As Double
 
@@ -250,7 +250,7 @@ Public Class SismoParametrico
         Dim it As Integer
         Dim rd As Double
         Dim inpol As Integer
-        Dim posrel As New PointType
+        Dim posrel As PointType
         Dim varAleat As VariableAleatoria
         If mvarCabeza.InsideGrid(posicion) Then
 
