@@ -15,7 +15,7 @@ Public Class AMEFactory
     Shared Sub New()
         clasesValidas = New Hashtable
         clasesValidas.Clear()
-        Dim ensamblado As Reflection.Assembly
+        Dim ensamblado As Assembly
 
         ' Get dll files
         Dim dirInfo As IO.DirectoryInfo = My.Computer.FileSystem.GetDirectoryInfo(My.Application.Info.DirectoryPath)
@@ -40,7 +40,7 @@ Public Class AMEFactory
             Dim assemblyName As String = ""
             Dim types As System.Type()
             Try ' New lines added because familia names could have spaces
-                assemblyName = System.IO.Path.GetFileNameWithoutExtension(fileInfosTotal.Item(i).ToString)
+                assemblyName = Path.GetFileNameWithoutExtension(fileInfosTotal.Item(i).ToString)
                 ' Assembly.Load takes an assembly name, not a path. Any failure to load the
                 ' assembly or get its types leaves the type list empty, so that file adds no
                 ' classes.

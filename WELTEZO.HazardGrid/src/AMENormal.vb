@@ -472,7 +472,7 @@ Public Class AMENormal : Implements IAME
    ''' </summary>
    ''' <param name="g">Graphics grid</param>
    ''' <remarks>Fills the Bitmap field of the object 'g'</remarks>
-   Public Sub DrawBitMap(ByRef g As Crisis.Graph2.GraficaWELTEZO, ByVal numEscenario As Integer,
+   Public Sub DrawBitMap(ByRef g As GraficaWELTEZO, ByVal numEscenario As Integer,
                          ByVal numIntensity As Integer, ByVal numMoment As Integer, ByVal ce As ColorStructure) Implements IAMEEspecifico.DrawBitMap
       ' The loaded scenario is reused when the same number is asked for again, which avoids
       ' reading its grids once more.

@@ -463,7 +463,7 @@ Public Class AMEParametrico
     Private Function GetLengthNextScenario() As Long
 
         Dim br As New BinaryReader(Me.mvarFs)
-        Dim mHead As New WELTEZO.FileTypes.GridHeader
+        Dim mHead As New GridHeader
 
         mHead.ReadGridHeader(br, True)
 

@@ -182,7 +182,7 @@ Public Class EscenarioLineal
             g.BM = New Bitmap(g.EscalaPixels.Width, g.EscalaPixels.Height)
         End If
 
-        Dim myColor As System.Drawing.Color
+        Dim myColor As Color
         Dim myValue As Double
         Dim cabeza As GridHeader = CurrentScenarioHeader(numIntensity, numMoment)
         Dim ptoInic As New PointType

@@ -15,7 +15,7 @@ Public Class EscenarioParametrico
     Private mvarFoco As ParamJB
     Private mvarOrigen As PointType
     Private mvarMagnitud As Double
-    Private mvarTipoFuente As Crisis.Generalfunctions.Enumerations.TipoSource
+    Private mvarTipoFuente As Enumerations.TipoSource
     Private mvarK1 As Double
     Private mvarK2 As Double
     Private mvarImo() As Short
@@ -50,7 +50,7 @@ Public Class EscenarioParametrico
         mvarPolate(0) = New Poligono(0)
     End Sub
 
-    Public Sub New(ByVal grdHeader As GridHeader, ByVal foco As ParamJB, ByVal newOrigen As PointType, ByVal newMag As Double, ByVal newTipo As Crisis.Generalfunctions.Enumerations.TipoSource, ByVal newK1 As Double,
+    Public Sub New(ByVal grdHeader As GridHeader, ByVal foco As ParamJB, ByVal newOrigen As PointType, ByVal newMag As Double, ByVal newTipo As Enumerations.TipoSource, ByVal newK1 As Double,
                    ByVal newK2 As Double, ByVal NPolAte As Integer, ByVal Imo() As Short, ByVal PolAte() As Poligono, ByVal newExtraData As DatosExtraParametrico, ByVal newFrecuency As Double, ByVal newName As String)
         mvarFrequency = newFrecuency
         mvarName = newName
@@ -378,7 +378,7 @@ Public Class EscenarioParametrico
         End Get
     End Property
 
-    ReadOnly Property Foco As Crisis.GeneralClasses.Clases.ParamJB
+    ReadOnly Property Foco As ParamJB
         Get
             Return mvarFoco
         End Get
@@ -390,7 +390,7 @@ Public Class EscenarioParametrico
         End Get
     End Property
 
-    ReadOnly Property TipoFuente As Crisis.Generalfunctions.Enumerations.TipoSource
+    ReadOnly Property TipoFuente As Enumerations.TipoSource
         Get
             Return mvarTipoFuente
         End Get

@@ -17,7 +17,7 @@ Partial Public Class HazardGridAntiguo
     Public Const NumBytesNombre As Integer = 40
     Const Rmax As Double = 10#
 
-    Private mvarVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable
+    Private mvarVariableType As Enumeraciones.TipoVariable
     Private mvarHazardType As TipoAmenaza
     Private mvarModo As TipoAME
     Private mvarRandomType As TipoDistribucion
@@ -175,7 +175,7 @@ Partial Public Class HazardGridAntiguo
 
 #End Region
 
-    ReadOnly Property VariableType() As WELTEZO.FileTypes.Enumeraciones.TipoVariable
+    ReadOnly Property VariableType() As Enumeraciones.TipoVariable
         Get
             Return mvarVariableType
         End Get
@@ -427,7 +427,7 @@ Partial Public Class HazardGridAntiguo
     ''' AddGRN per scenario, intensity by intensity and moment by moment, the order ReadScenario
     ''' reads them.
     ''' </summary>
-    Sub OpenWrite(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntensities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
+    Sub OpenWrite(ByVal Archivo As String, ByVal newVariableType As Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntensities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
         Dim i As Integer
         MetaDatos.IgualaCon(newMetadatos)
 
@@ -449,7 +449,7 @@ Partial Public Class HazardGridAntiguo
         WriteBase(Archivo)
     End Sub
 
-    Sub OpenWriteLineal(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntensities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
+    Sub OpenWriteLineal(ByVal Archivo As String, ByVal newVariableType As Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntensities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
 
         Dim i As Integer
 
@@ -477,7 +477,7 @@ Partial Public Class HazardGridAntiguo
     ''' One intensity per period, numbered from 1. File order is header, attenuation models,
     ''' periods, then the scenarios added with AddSismoPar or AddSismoParFromCRISIS.
     ''' </summary>
-    Sub OpenWriteParametrico(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal AtMod() As ModeloAtenuacion, ByVal Periodos() As Double, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
+    Sub OpenWriteParametrico(ByVal Archivo As String, ByVal newVariableType As Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal AtMod() As ModeloAtenuacion, ByVal Periodos() As Double, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
         Dim i As Integer, j As Integer, n As Integer
 
         'Sólo tiene sentido el paramétrico para sismos

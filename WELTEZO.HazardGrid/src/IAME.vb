@@ -171,7 +171,7 @@ Public Interface IAMEEspecifico
     ''' Grid bounds for the current scenario can differ by intensity and moment, so both are
     ''' passed.
     ''' </summary>
-    ReadOnly Property CurrentScenarioGridHeader(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As WELTEZO.FileTypes.GridHeader
+    ReadOnly Property CurrentScenarioGridHeader(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As GridHeader
     ''' <summary>
     ''' Returns the intensity value for a specific scenario, itensity moment and a given point xy location given in KM
     ''' </summary>
@@ -215,7 +215,7 @@ Public Interface IAMEEspecifico
     ''' Takes the same intensity and moment pair as CurrentScenarioGridHeader but no scenario
     ''' argument.
     ''' </summary>
-    Function GetBoundsXYZ(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As WELTEZO.FileTypes.GridHeader
+    Function GetBoundsXYZ(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As GridHeader
     ''' <summary>
     ''' Gives only the horizontal extent, with no intensity or moment argument.
     ''' </summary>
