@@ -465,7 +465,7 @@ Public Class EscenarioLineal
         End If
 
         'Busca Triangulo de la malla, para interpolar linealmente dentro de ella
-        'Hay dos TriangulosAcumula de la malla para cada seccion
+        'Hay dos Triangulos de la malla para cada seccion
         Dim trianTest As Triangulo
         Dim ternVal As Double
 

@@ -6,7 +6,7 @@ Imports WELTEZO.RandomFunctions
 Imports WELTEZO.FileTypes
 Imports Crisis.Geometry
 Imports Crisis.Graph2
-Imports Crisis.Generalfunctions
+Imports Crisis.GeneralFunctions
 Imports Crisis.GeneralClasses
 Imports Crisis.GeneralClasses.Clases
 
@@ -490,7 +490,7 @@ Public Class DatosExtraParametrico
             Next
             bw.Write(mvarAtMod(i).WAmaxBI)
             bw.Write(mvarAtMod(i).CoefUnidades)
-            bw.Write(Crisis.Generalfunctions.Text.QuitaPath(mvarAtMod(i).NombreModelo))  '24 bytes largo
+            bw.Write(Crisis.GeneralFunctions.Text.QuitaPath(mvarAtMod(i).NombreModelo))  '24 bytes largo
             ' Only models with TipoBuiltIn = 0 write a binary table after their name.
             If mvarAtMod(i).TipoBuiltIn = 0 Then mvarAtMod(i).WriteTablaBinaria(bw)
         Next

@@ -904,7 +904,7 @@ Partial Public Class HazardGridAntiguo
         Dim Min() As Double, Max() As Double
         Dim MinMat As Double, MaxMat As Double
         Dim Hazard(,) As Double
-        Dim intSpecial() As Double
+        Dim IntSpecial() As Double
         Dim NewScen As HazardGridAntiguo  'temporal
         Dim nombreTemporal As String
         Dim NumGrid As Integer
