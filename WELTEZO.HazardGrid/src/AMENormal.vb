@@ -7,7 +7,6 @@ Imports Crisis.Geometry
 Imports Crisis.Attenuation
 Imports Crisis.Graph2
 Imports Crisis.GeneralFunctions
-Imports Crisis.GeneralFunctions.Distribuciones
 
 ''' <summary>
    ''' A generic scenario-based Hazard class. Handles intensity and earthquake rupture grids for each scenario
@@ -285,7 +284,6 @@ Public Class AMENormal : Implements IAME
    ''' <remarks>Should not be used! Instead, they sould be internally produced by the AME</remarks>
    Public Sub AddScenario(ByVal Esc As EscenarioNormal)
       Dim hed As GridHeader
-      Dim bb As BoundingBox
 
       ' The scenario is written at the stream's current position, so OpenWrite must have been
       ' called first. Scenarios are then appended in call order.
@@ -294,7 +292,6 @@ Public Class AMENormal : Implements IAME
       mvarNumScenarios += 1
 
       hed = New GridHeader
-      bb = New BoundingBox
 
       For i = 1 To Esc.NumIntensities
          For j = 1 To Esc.NumMoments
@@ -372,18 +369,18 @@ Public Class AMENormal : Implements IAME
       If NumPer <= 0 Then Return Nothing
 
       'Compute the Exceedance map for each scenario
-      Zlo = 10 ^ (CInt(Math.Log10(Zfin)) + 1)
-      Zhi = Zini
-      ' Zhi is the lower end of the levels. Zini=0 would make Log10 return -infinity, so it falls
-      ' back to Zlo/10000. Zini=5 gives log10=0.70, rounded to 1, so 10^0=1.
-      If Zhi = 0 Then
-         Zhi = Zlo / 10000
+      Zhi = 10 ^ (CInt(Math.Log10(Zfin)) + 1)
+      Zlo = Zini
+      ' Zlo is the lower end of the levels. Zini=0 would make Log10 return -infinity, so it falls
+      ' back to Zhi/10000. Zini=5 gives log10=0.70, rounded to 1, so 10^0=1.
+      If Zlo = 0 Then
+         Zlo = Zhi / 10000
       Else
-         Zhi = 10 ^ (CInt(Math.Log10(Zini)) - 1)
+         Zlo = 10 ^ (CInt(Math.Log10(Zini)) - 1)
       End If
 
       'Fill the intesnity levels for interpolation
-      esf.Llena(Zhi, Zlo, 1.0, "Nothing")
+      esf.Llena(Zlo, Zhi, 1.0, "Nothing")
       esf.SetNA(NumIntensityPoints)
 
       pos = New PointType
@@ -427,8 +424,8 @@ Public Class AMENormal : Implements IAME
          If ReturnPeriod(i) > 0 Then
             res(i) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla,
                                 ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0.0, 0.0)
-            Zhi = +1.0E+20
-            Zlo = -1.0E+20
+            Zlo = +1.0E+20
+            Zhi = -1.0E+20
 
             For j = 1 To ComputationGrid.Nlo
                For k = 1 To ComputationGrid.Nla
@@ -440,13 +437,13 @@ Public Class AMENormal : Implements IAME
                   mediana = Interpolation.AInterpola(LnIntensidades, Exceedances, NumIntensityPoints, 1 / ReturnPeriod(i), nu)
                   res(i).SetZValue(j, k, mediana)
                   'Update Zlo and Zhi
-                  Zhi = Math.Min(Zhi, mediana)
-                  Zlo = Math.Max(Zlo, mediana)
+                  Zlo = Math.Min(Zlo, mediana)
+                  Zhi = Math.Max(Zhi, mediana)
                Next
             Next
             'Put the values
-            CType(res(i), GridHeader).SetZlo(Zhi)
-            CType(res(i), GridHeader).SetZhi(Zlo)
+            res(i).SetZlo(Zlo)
+            res(i).SetZhi(Zhi)
          Else
             res(i) = Nothing
          End If
@@ -475,7 +472,7 @@ Public Class AMENormal : Implements IAME
    ''' </summary>
    ''' <param name="g">Graphics grid</param>
    ''' <remarks>Fills the Bitmap field of the object 'g'</remarks>
-   Public Sub DrawBitMap(ByRef g As Crisis.Graph2.GraficaWELTEZO, ByVal numEscenario As Integer,
+   Public Sub DrawBitMap(ByRef g As GraficaWELTEZO, ByVal numEscenario As Integer,
                          ByVal numIntensity As Integer, ByVal numMoment As Integer, ByVal ce As ColorStructure) Implements IAMEEspecifico.DrawBitMap
       ' The loaded scenario is reused when the same number is asked for again, which avoids
       ' reading its grids once more.
@@ -632,17 +629,17 @@ Public Class AMENormal : Implements IAME
    End Sub
    Private mvarPointers() As Long
    ''' <summary>
-   ''' Yields the lenghts of the next scenario. Reads the file sequentially.
+   ''' Yields the length of the next scenario. Reads the file sequentially.
    ''' </summary>
    ''' <returns>Distance in bytes from the beginning of the file to the new scenario</returns>
    ''' <remarks></remarks>
-   Private Function GetLenghtNextScenario() As Long
+   Private Function GetLengthNextScenario() As Long
       Dim br As New IO.BinaryReader(mvarFS)
       Dim header As GridHeader
       Dim nombre As String
       Dim frequ As Double
       Dim endScenario As Long
-      Dim lenghtGRN As Long
+      Dim lengthGRN As Long
       Dim posicion As Long
 
       posicion = mvarFS.Position
@@ -658,10 +655,10 @@ Public Class AMENormal : Implements IAME
       ' grids are taken to share its Nx and Ny. The product is built in Long so that Nx*Ny*bytes
       ' cannot overflow Int32. For example, Nx=400, Ny=300 and 4-byte values give 480000 data
       ' bytes plus ModGRN.HeaderLength per grid.
-      lenghtGRN = ModGRN.HeaderLength + CLng(header.Nx) * CLng(header.Ny) * Enumeraciones.TamañoEnBytes(Me.mvarVariableType)
+      lengthGRN = ModGRN.HeaderLength + CLng(header.Nx) * CLng(header.Ny) * Enumeraciones.TamañoEnBytes(Me.mvarVariableType)
       ' The scenario length is the name and frequency bytes plus NumIntensities*NumMoments grids
-      ' of equal length. With 2 intensities and 2 moments, that is endScenario + 4*lenghtGRN.
-      GetLenghtNextScenario = endScenario + CInt(Me.NumIntensities * Me.NumMoments) * lenghtGRN
+      ' of equal length. With 2 intensities and 2 moments, that is endScenario + 4*lengthGRN.
+      GetLengthNextScenario = endScenario + Me.NumIntensities * Me.NumMoments * lengthGRN
    End Function
    ''' <summary>
    ''' Opens a file for reading and updates all controls
@@ -688,7 +685,7 @@ Public Class AMENormal : Implements IAME
             ' Each pointer is derived from the one before, so a wrong length for any scenario
             ' shifts every later scenario.
             mvarFS.Position = mvarPointers(i) - 1
-            Dim endScenario As Long = GetLenghtNextScenario()
+            Dim endScenario As Long = GetLengthNextScenario()
             mvarPointers(i + 1) = mvarPointers(i) + endScenario
          Next
 

@@ -6,7 +6,7 @@ Imports WELTEZO.RandomFunctions
 Imports WELTEZO.FileTypes
 Imports Crisis.Geometry
 Imports Crisis.Graph2
-Imports Crisis.Generalfunctions
+Imports Crisis.GeneralFunctions
 Imports Crisis.GeneralClasses
 Imports Crisis.GeneralClasses.Clases
 
@@ -15,7 +15,7 @@ Public Class EscenarioParametrico
     Private mvarFoco As ParamJB
     Private mvarOrigen As PointType
     Private mvarMagnitud As Double
-    Private mvarTipoFuente As Crisis.Generalfunctions.Enumerations.TipoSource
+    Private mvarTipoFuente As Enumerations.TipoSource
     Private mvarK1 As Double
     Private mvarK2 As Double
     Private mvarImo() As Short
@@ -50,7 +50,7 @@ Public Class EscenarioParametrico
         mvarPolate(0) = New Poligono(0)
     End Sub
 
-    Public Sub New(ByVal grdHeader As GridHeader, ByVal foco As ParamJB, ByVal newOrigen As PointType, ByVal newMag As Double, ByVal newTipo As Crisis.Generalfunctions.Enumerations.TipoSource, ByVal newK1 As Double,
+    Public Sub New(ByVal grdHeader As GridHeader, ByVal foco As ParamJB, ByVal newOrigen As PointType, ByVal newMag As Double, ByVal newTipo As Enumerations.TipoSource, ByVal newK1 As Double,
                    ByVal newK2 As Double, ByVal NPolAte As Integer, ByVal Imo() As Short, ByVal PolAte() As Poligono, ByVal newExtraData As DatosExtraParametrico, ByVal newFrecuency As Double, ByVal newName As String)
         mvarFrequency = newFrecuency
         mvarName = newName
@@ -121,7 +121,7 @@ Public Class EscenarioParametrico
         Dim modelIndex As Integer
         Dim RODisc As Double
         Dim Intensity As VariableAleatoria
-        Dim ROCalaca As New PointType
+        Dim ROCalaca As PointType
 
         ' Points outside the grid return 0, so a zero result cannot be told apart from a real
         ' zero intensity.
@@ -187,14 +187,13 @@ Public Class EscenarioParametrico
         Dim FocalCenter As New PointType
         Dim CabezaGrid As GridHeader
         Dim numImos As Integer
-        Dim NumPolAte As Integer
+        Dim sizeBlockTot As Integer
         Dim NumPolAteKonst As Integer
         Dim nver As Integer
         Dim Triangle As Triangulo
         Dim v1 As New PointType
         Dim v2 As New PointType
         Dim v3 As New PointType
-        Triangle = New Triangulo
 
         mvarNumIntensities = numIntensities
         Dim br As New System.IO.BinaryReader(fs)
@@ -202,7 +201,7 @@ Public Class EscenarioParametrico
         mvarFrequency = br.ReadDouble
         CabezaGrid = New GridHeader
         CabezaGrid.ReadGridHeader(br, True)
-        NumPolAte = br.ReadInt32
+        sizeBlockTot = br.ReadInt32
         mvarMagnitud = br.ReadDouble
         FocalCenter.x = br.ReadDouble
         FocalCenter.y = br.ReadDouble
@@ -266,8 +265,8 @@ Public Class EscenarioParametrico
                 ' The header for this pair must be assigned before this call, since
                 ' GetIntensity first checks InsideGrid against it.
                 Dim Center As Double = GetIntensity(cz, IntensityIndex, Moment)
-                Dim ZophiZint As New PointType(gh.Xlo, gh.Yhi, 0)
-                Dim Border As Double = GetIntensity(ZophiZint, IntensityIndex, Moment)
+                Dim Corner As New PointType(gh.Xlo, gh.Yhi, 0)
+                Dim Border As Double = GetIntensity(Corner, IntensityIndex, Moment)
                 ' Zhi and Zlo set the colour range that DrawBitMap passes to
                 ' ColorStructure.GetColor.
                 mvarCabeza(IntensityIndex, Moment).SetZhi(Center)
@@ -283,7 +282,7 @@ Public Class EscenarioParametrico
         bw.Write(Frequency)
         ' This counts the length-prefixed name plus the 8-byte frequency, so it varies with
         ' the name. For example, a two-character ASCII name gives 1 + 2 + 8 = 11 bytes.
-        Dim LenghtHeaderInterfase As Long = fs.Position - currentPos
+        Dim LengthHeaderInterfase As Long = fs.Position - currentPos
 
         bw.Write(ModGRN.IDDefault)
         ' The stored grid header comes from intensity 1, moment 1. Read recomputes the
@@ -297,7 +296,7 @@ Public Class EscenarioParametrico
         bw.Write(mvarCabeza(1, 1).Zlo)     'Zlo
         bw.Write(mvarCabeza(1, 1).Zhi)     'Zhi
         'Create sizeblock
-        Dim sizeBlockTot As Integer = CInt(LenghtHeaderInterfase + ModGRN.HeaderLength)
+        Dim sizeBlockTot As Integer = CInt(LengthHeaderInterfase + ModGRN.HeaderLength)
         ' These constants must match, in order, the bytes written below: 4 for this size
         ' field, then 8 magnitude, 24 centre, 72 for three vectors, 24 origin, 4 source type,
         ' 16 for K1 and K2, 4 default model and 4 polygon count.
@@ -341,8 +340,8 @@ Public Class EscenarioParametrico
         For PolygonIndex As Integer = 1 To Me.NumPolate
             bw.Write(Me(PolygonIndex))
             For vertex As Integer = 1 To Me(PolygonIndex)
-                bw.Write(CDbl((Me.mvarPolate(PolygonIndex).Vertice(vertex).x)))
-                bw.Write(CDbl((Me.mvarPolate(PolygonIndex).Vertice(vertex).y)))
+                bw.Write(Me.mvarPolate(PolygonIndex).Vertice(vertex).x)
+                bw.Write(Me.mvarPolate(PolygonIndex).Vertice(vertex).y)
             Next
             bw.Write(CInt(Me.mvarImo(PolygonIndex)))
         Next
@@ -379,7 +378,7 @@ Public Class EscenarioParametrico
         End Get
     End Property
 
-    ReadOnly Property Foco As Crisis.GeneralClasses.Clases.ParamJB
+    ReadOnly Property Foco As ParamJB
         Get
             Return mvarFoco
         End Get
@@ -391,7 +390,7 @@ Public Class EscenarioParametrico
         End Get
     End Property
 
-    ReadOnly Property TipoFuente As Crisis.Generalfunctions.Enumerations.TipoSource
+    ReadOnly Property TipoFuente As Enumerations.TipoSource
         Get
             Return mvarTipoFuente
         End Get
@@ -448,7 +447,6 @@ Public Class DatosExtraParametrico
         Dim n As Integer = UBound(atMod)
         ReDim mvarAtMod(n)
         For i As Integer = 1 To n
-            mvarAtMod(i) = Nothing
             mvarAtMod(i) = atMod(i)
         Next
         Dim NumPer As Integer = UBound(newPeriodos)
@@ -464,11 +462,11 @@ Public Class DatosExtraParametrico
     End Sub
 
     Public Function Read(ByVal br As System.IO.BinaryReader, ByVal numIntensities As Integer) As Boolean
-        Dim reservadosModAtt As New System.Collections.ArrayList
-        reservadosModAtt = LeeModelos(br)
+        Dim avisosModAtt As System.Collections.ArrayList
+        avisosModAtt = LeeModelos(br)
         ' If any model reports warnings, the method returns False before the periods are read,
         ' leaving the stream partway through the block.
-        If reservadosModAtt.Count > 0 Then Return False
+        If avisosModAtt.Count > 0 Then Return False
         ' Exactly numIntensities periods are read, because WritePeriodos stores no count.
         ReDim mvarPeriodo(numIntensities)
         For i As Integer = 1 To numIntensities
@@ -492,7 +490,7 @@ Public Class DatosExtraParametrico
             Next
             bw.Write(mvarAtMod(i).WAmaxBI)
             bw.Write(mvarAtMod(i).CoefUnidades)
-            bw.Write(Crisis.Generalfunctions.Text.QuitaPath(mvarAtMod(i).NombreModelo))  '24 bytes largo
+            bw.Write(Crisis.GeneralFunctions.Text.QuitaPath(mvarAtMod(i).NombreModelo))  '24 bytes largo
             ' Only models with TipoBuiltIn = 0 write a binary table after their name.
             If mvarAtMod(i).TipoBuiltIn = 0 Then mvarAtMod(i).WriteTablaBinaria(bw)
         Next
@@ -532,7 +530,7 @@ Public Class DatosExtraParametrico
 
     Private Sub WritePeriodos(ByVal bw As System.IO.BinaryWriter)
         For i As Integer = 1 To UBound(mvarPeriodo)
-            bw.Write(CDbl(mvarPeriodo(i)))
+            bw.Write(mvarPeriodo(i))
         Next
     End Sub
 

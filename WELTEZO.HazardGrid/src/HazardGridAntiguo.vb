@@ -17,7 +17,7 @@ Partial Public Class HazardGridAntiguo
     Public Const NumBytesNombre As Integer = 40
     Const Rmax As Double = 10#
 
-    Private mvarVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable
+    Private mvarVariableType As Enumeraciones.TipoVariable
     Private mvarHazardType As TipoAmenaza
     Private mvarModo As TipoAME
     Private mvarRandomType As TipoDistribucion
@@ -175,7 +175,7 @@ Partial Public Class HazardGridAntiguo
 
 #End Region
 
-    ReadOnly Property VariableType() As WELTEZO.FileTypes.Enumeraciones.TipoVariable
+    ReadOnly Property VariableType() As Enumeraciones.TipoVariable
         Get
             Return mvarVariableType
         End Get
@@ -222,8 +222,6 @@ Partial Public Class HazardGridAntiguo
     ''' with row and column 0 unused.
     ''' </summary>
     Sub GetIntensityGrid(ByRef Grid(,) As Double, ByVal numScenario As Integer, ByVal numIntensity As Integer, ByVal numMoment As Integer)
-        'IntTool 4.1
-
         Dim ip As Integer, jp As Integer
 
         If numScenario <= 0 Or numScenario > NumScenarios Then
@@ -429,7 +427,7 @@ Partial Public Class HazardGridAntiguo
     ''' AddGRN per scenario, intensity by intensity and moment by moment, the order ReadScenario
     ''' reads them.
     ''' </summary>
-    Sub OpenWrite(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntenisities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
+    Sub OpenWrite(ByVal Archivo As String, ByVal newVariableType As Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntensities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
         Dim i As Integer
         MetaDatos.IgualaCon(newMetadatos)
 
@@ -437,7 +435,7 @@ Partial Public Class HazardGridAntiguo
         mvarModo = TipoAME.Normal
         mvarHazardType = newHazardtype
         mvarRandomType = newRandomType
-        mvarNumIntensities = newNumIntenisities
+        mvarNumIntensities = newNumIntensities
         mvarNumScenarios = newNumScenarios
         mvarNumMoments = newNumMoments
         ReDim mvarFrequency(mvarNumScenarios)
@@ -451,7 +449,7 @@ Partial Public Class HazardGridAntiguo
         WriteBase(Archivo)
     End Sub
 
-    Sub OpenWriteLineal(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntenisities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
+    Sub OpenWriteLineal(ByVal Archivo As String, ByVal newVariableType As Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumIntensities As Integer, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
 
         Dim i As Integer
 
@@ -461,7 +459,7 @@ Partial Public Class HazardGridAntiguo
         mvarModo = TipoAME.Lineal
         mvarHazardType = newHazardtype
         mvarRandomType = newRandomType
-        mvarNumIntensities = newNumIntenisities
+        mvarNumIntensities = newNumIntensities
         mvarNumScenarios = newNumScenarios
         mvarNumMoments = newNumMoments
         ReDim mvarFrequency(mvarNumScenarios)
@@ -479,7 +477,7 @@ Partial Public Class HazardGridAntiguo
     ''' One intensity per period, numbered from 1. File order is header, attenuation models,
     ''' periods, then the scenarios added with AddSismoPar or AddSismoParFromCRISIS.
     ''' </summary>
-    Sub OpenWriteParametrico(ByVal Archivo As String, ByVal newVariableType As WELTEZO.FileTypes.Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal AtMod() As ModeloAtenuacion, ByVal Periodos() As Double, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
+    Sub OpenWriteParametrico(ByVal Archivo As String, ByVal newVariableType As Enumeraciones.TipoVariable, ByVal newHazardtype As TipoAmenaza, ByVal newRandomType As TipoDistribucion, ByVal newNumScenarios As Integer, ByVal newNumMoments As Integer, ByVal newFrec() As Double, ByVal newName() As String, ByVal AtMod() As ModeloAtenuacion, ByVal Periodos() As Double, ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
         Dim i As Integer, j As Integer, n As Integer
 
         'Sólo tiene sentido el paramétrico para sismos
@@ -732,7 +730,7 @@ Partial Public Class HazardGridAntiguo
                 For i = 1 To mvarNumIntensities
                     For j = 1 To mvarNumMoments
                         'Lee los parámetros del grid y crea el grid
-                        ScenarioGrids(i, j) = New ModGRN(5)
+                        ScenarioGrids(i, j) = New ModGRN(Enumeraciones.TipoVariable.TipoDouble)
                         ' In parametric mode the header always comes from mvarSismoPar, so every
                         ' intensity and moment grid of the scenario has the same extent.
                         Nx = CurrentScenarioGridHeader(i, j).Nx
@@ -794,7 +792,6 @@ Partial Public Class HazardGridAntiguo
     End Sub
 
     Function ComputeHazardMaps(ByVal ComputationGrid As MallaCalculo, ByVal NumIntensity As Integer, ByVal ReturnPeriod() As Double, ByVal NumIntensityPoints As Integer, ByVal Zini As Double, ByVal Zfin As Double) As ModGRN()
-        ' IntTool 4.2 --------------------------------------------
         Select Case mvarModo
             Case TipoAME.Normal, TipoAME.Parametrico
                 Return ComputeHazardMapsNormal(ComputationGrid, NumIntensity, ReturnPeriod, NumIntensityPoints, Zini, Zfin)
@@ -810,7 +807,6 @@ Partial Public Class HazardGridAntiguo
     ''' Ny found. Cost grows with NumScenarios.
     ''' </summary>
     Function GetBoundsXYZ(ByVal NumIntensity As Integer, ByVal NumMoment As Integer) As GridHeader
-        ' IntTool 4.3
         Dim i As Integer, cs As Integer
 
         cs = mvarCurrentScenario
@@ -897,7 +893,6 @@ Partial Public Class HazardGridAntiguo
     ''' scenario 1 only.
     ''' </summary>
     Private Function ComputeHazardMapsLineal(ByVal ComputationGrid As MallaCalculo, ByVal NumIntensity As Integer, ByVal ReturnPeriod() As Double, ByVal NumIntensityPoints As Integer, ByVal Zini As Double, ByVal Zfin As Double) As ModGRN()
-        ' IntTool 4.2
         'Calcula los mapas de amenaza y los devuelve en un array de grids
         Dim RetPeriodCount As Integer
         Dim i As Integer, j As Integer
@@ -909,7 +904,7 @@ Partial Public Class HazardGridAntiguo
         Dim Min() As Double, Max() As Double
         Dim MinMat As Double, MaxMat As Double
         Dim Hazard(,) As Double
-        Dim intSpecial() As Double
+        Dim IntSpecial() As Double
         Dim NewScen As HazardGridAntiguo  'temporal
         Dim nombreTemporal As String
         Dim NumGrid As Integer
@@ -1060,7 +1055,7 @@ Partial Public Class HazardGridAntiguo
         For Gx = 1 To RetPeriodCount
             If ReturnPeriod(Gx) > 0 Then
 
-                Mapas(Gx) = New ModGRN(4, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
+                Mapas(Gx) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
                 'Iterar GetIntensidadIJ y meterlo en el grid
                 MinMat = 1E+20 : MaxMat = -MinMat
                 For IX = 1 To ComputationGrid.Nlo
@@ -1169,7 +1164,7 @@ Partial Public Class HazardGridAntiguo
             ' each entry.
             If ReturnPeriod(ii) > 0 Then
 
-                Mapas(ii) = New ModGRN(4, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
+                Mapas(ii) = New ModGRN(Enumeraciones.TipoVariable.TipoSingle, ComputationGrid.Nlo, ComputationGrid.Nla, ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf, 0, 0)
                 MinMat = 1.0E+20 : MaxMat = -MinMat
 
                 For j = 1 To ComputationGrid.Nlo
