@@ -73,7 +73,7 @@ Imports WELTEZO.FileTypes
                 Punto.x = PixToLogX(K) : Punto.y = PixToLogY(L)
                 ' Pixels whose logical point falls outside the grid are left unchanged.
                 If malla.InsideGrid(Punto) Then
-                    zz = malla.GetZValue(Punto, 3) ' Interpolacion spline
+                    zz = malla.GetZValue(Punto, TipoInterpolacion.BiCuadratic) ' Interpolacion spline
                     Col2 = colStruc.GetColor(zz, malla.Zhi, malla.Zlo)
                     ' With blending 0 the new colour replaces the pixel. Otherwise the existing
                     ' pixel, including anything drawn into BM earlier, is read back first.
@@ -206,7 +206,7 @@ Imports WELTEZO.FileTypes
         Select Case Sh.ShapeType
             ' Shapefile type codes: 3 and 13 are polylines, 5 and 15 polygons, 1 points. Other
             ' types draw nothing.
-            Case 3, 5, 13, 15 ' Polylines o Poligono
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolyLineZ, TiposShape.PolygonZ ' Polylines o Poligono
                 For ix = 1 To Sh.NumRecords
                     Sh.LeeRecordSHP(ix)
                     For j = 1 To Sh.RecordSHP.NumParts
@@ -234,7 +234,7 @@ Imports WELTEZO.FileTypes
                         RaiseEvent Refresca()
                     End If
                 Next ix
-            Case 1 ' Puntos
+            Case TiposShape.Point ' Puntos
                 For ix = 1 To Sh.NumRecords
                     Sh.LeeRecordSHP(ix)
                     Punto1 = Sh.RecordSHP.GetPoint(1, 0)
