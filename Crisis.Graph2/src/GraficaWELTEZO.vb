@@ -669,16 +669,16 @@ Imports WELTEZO.FileTypes
         Dim ValMinVert, ValMaxVert As Double, ValMinHor, ValMaxHor As Double
         Dim IncVer, IncHor, Punt1, Punt2 As Double
         Dim NumHorMinor, NumVerMinor As Integer, Texto As String
-        Dim BrocholeHor As String = "0.###"
-        Dim BrocholeVer As String = "0.###"
+        Dim FormatoHor As String = "0.###"
+        Dim FormatoVer As String = "0.###"
         Dim AreaHor As Graphics, AreaVer As Graphics, AreaGr As Graphics
         Dim Punt1Pix As Point, Punt2Pix As Point, MedTex As SizeF
         Dim i As Integer, Hor(N) As Double, h As Double, t As Double
         Dim Ver(N) As Double, v As Double, z As Double, a As Double, b As Double
 
         GrafGral = 0
-        If BanLogX Then BrocholeHor = "0E+00"
-        If BanLogY Then BrocholeVer = "0E+00"
+        If BanLogX Then FormatoHor = "0E+00"
+        If BanLogY Then FormatoVer = "0E+00"
         If Escala Then
             ValMaxHor = -1.0E+20 : ValMinHor = 1.0E+20
             ValMaxVert = -1.0E+20 : ValMinVert = 1.0E+20
@@ -732,7 +732,7 @@ Imports WELTEZO.FileTypes
 
                 Punt2Pix = GVer.LogToPix(ValMinHor, v)
                 If BanLogY Then v = CSng(10 ^ v)
-                Texto = Format(v, BrocholeVer)
+                Texto = Format(v, FormatoVer)
                 MedTex = AreaVer.MeasureString(Texto, GVer.Font)
                 ' Labels are centred across the width of the vertical strip and on the tick's row.
                 AreaVer.DrawString(Texto, GVer.Font, Brushes.Black, _
@@ -745,7 +745,7 @@ Imports WELTEZO.FileTypes
 
                 Punt2Pix = GHor.LogToPix(h, ValMaxVert)
                 If BanLogX Then h = CSng(10 ^ h)
-                Texto = Format(h, BrocholeHor)
+                Texto = Format(h, FormatoHor)
                 MedTex = AreaHor.MeasureString(Texto, GHor.Font)
                 ' Labels are centred on the tick's column and across the height of the horizontal
                 ' strip.
