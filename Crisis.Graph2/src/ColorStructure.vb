@@ -56,7 +56,7 @@
         ' The alpha is interpolated like the other components, so it follows the stored colours.
         Dim a As Byte, b As Byte, g As Byte, r As Byte
         Dim i As Integer, Nrels As Integer = Me.NumColores - 1
-        Dim DeltaA As Double, DeltaR As Double, incG As Double, DeltaB As Double
+        Dim DeltaA As Double, DeltaR As Double, DeltaG As Double, DeltaB As Double
 
         ' Equal limits would divide by zero, so the first colour is returned.
         If Zmax = Zmin Then Return MatColor(1)
@@ -73,14 +73,14 @@
         Next i
         DeltaA = (CInt(MatColor(i).A) - MatColor(i - 1).A) / (Zrel(i) - Zrel(i - 1))
         DeltaR = (CInt(MatColor(i).R) - MatColor(i - 1).R) / (Zrel(i) - Zrel(i - 1))
-        incG = (CInt(MatColor(i).G) - MatColor(i - 1).G) / (Zrel(i) - Zrel(i - 1))
+        DeltaG = (CInt(MatColor(i).G) - MatColor(i - 1).G) / (Zrel(i) - Zrel(i - 1))
         DeltaB = (CInt(MatColor(i).B) - MatColor(i - 1).B) / (Zrel(i) - Zrel(i - 1))
         ' Example with DefaultStructure: z 45 between 0 and 100 gives zz 0.45 on the 0.3 to
         ' 0.6 segment, so R 127.5, G 191.5, B 32, which Byte conversion rounds to 128, 192,
         ' 32.
         a = MatColor(i - 1).A + DeltaA * (zz - Zrel(i - 1))
         r = MatColor(i - 1).R + DeltaR * (zz - Zrel(i - 1))
-        g = MatColor(i - 1).G + incG * (zz - Zrel(i - 1))
+        g = MatColor(i - 1).G + DeltaG * (zz - Zrel(i - 1))
         b = MatColor(i - 1).B + DeltaB * (zz - Zrel(i - 1))
         Return Color.FromArgb(a, r, g, b)
 
