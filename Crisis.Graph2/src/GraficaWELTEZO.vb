@@ -196,7 +196,7 @@ Imports WELTEZO.FileTypes
 
     ' Dibuja el objeto Shape en el objeto bitmap BM con la pluma
     ' definida en el parametro pluma.
-    Public Sub DibujaShape(ByVal Sh As WELTEZO.FileTypes.Shape, ByVal pluma As Pen)
+    Public Sub DibujaShape(ByVal Sh As Shape, ByVal pluma As Pen)
         Dim Area As Graphics, P0, P1, P2 As Point
         Dim ix, i, j As Integer
         Dim Punto1, Punto2 As PointType
@@ -360,7 +360,7 @@ Imports WELTEZO.FileTypes
     ' Dibuja un modelo digital de elevaciones basado en un malla
     ' regular de nodos (objeto topo de tipo modtopo) en el mapa
     ' de bits del objeto grafica.
-    Public Sub DibujaModTopo(ByVal topo As WELTEZO.FileTypes.ModTopo, _
+    Public Sub DibujaModTopo(ByVal topo As ModTopo, _
                              ByVal cl As ColorStructure)
         Dim Col As Color
         Dim ZZ, Zmax, Zmin As Double
@@ -382,7 +382,7 @@ Imports WELTEZO.FileTypes
                 Punto.y = PixToLogY(L)
                 Z(K, L) = Double.NaN
                 If topo.GeneralHeader.InsideGrid(Punto) Then
-                    ZZ = topo.SacaAltitud(Punto, WELTEZO.FileTypes.TipoInterpolacion.BiCuadratic)
+                    ZZ = topo.SacaAltitud(Punto, TipoInterpolacion.BiCuadratic)
                     ' Only points inside the grid with a numeric value count toward the range. The
                     ' rest keep Z = NaN, and the second pass leaves their pixels unchanged, as
                     ' DibujaGRN does off its grid.
@@ -698,20 +698,20 @@ Imports WELTEZO.FileTypes
                 Else
                     ' From here the limits and increments are handled as base-10 exponents: labels
                     ' print 10 ^ value and the data are converted with Log10.
-                    Crisis.Graph2.Graficas.LimGrafLog(ValMinHor, ValMaxHor, NumHorMinor, IncHor)
+                    LimGrafLog(ValMinHor, ValMaxHor, NumHorMinor, IncHor)
                 End If
             Else
-                Crisis.Graph2.Graficas.LimGraf(ValMinHor, ValMaxHor, NumHorMinor, IncHor)
+                LimGraf(ValMinHor, ValMaxHor, NumHorMinor, IncHor)
             End If
             If BanLogY Then
                 If (ValMaxVert <= 0 Or ValMinVert <= 0) Then
                     GrafGral = 2
                     Exit Function
                 Else
-                    Crisis.Graph2.Graficas.LimGrafLog(ValMinVert, ValMaxVert, NumVerMinor, IncVer)
+                    LimGrafLog(ValMinVert, ValMaxVert, NumVerMinor, IncVer)
                 End If
             Else
-                Crisis.Graph2.Graficas.LimGraf(ValMinVert, ValMaxVert, NumVerMinor, IncVer)
+                LimGraf(ValMinVert, ValMaxVert, NumVerMinor, IncVer)
             End If
             ' Dimensiona la escala de las graficas
             PonEscalaLogica(ValMinHor, ValMaxHor, ValMinVert, ValMaxVert)
