@@ -629,21 +629,15 @@ Imports WELTEZO.FileTypes
     End Function
 
     Public Function LogToPixY(ByVal Y As Double) As Integer
-        Dim x As Integer
-        x = (Y - mvarEscLogica.Top) * mvarEscPixels.Height / mvarEscLogica.Height + mvarEscPixels.Top
-        Return x
+        Return (Y - mvarEscLogica.Top) * mvarEscPixels.Height / mvarEscLogica.Height + mvarEscPixels.Top
     End Function
 
     Public Function PixToLogX(ByVal K As Integer) As Double
-        Dim Xi As Double
-        Xi = (K - mvarEscPixels.Left) * mvarEscLogica.Width / mvarEscPixels.Width + mvarEscLogica.Left
-        PixToLogX = Xi
+        Return (K - mvarEscPixels.Left) * mvarEscLogica.Width / mvarEscPixels.Width + mvarEscLogica.Left
     End Function
 
     Public Function PixToLogY(ByVal K As Integer) As Double
-        Dim Yi As Double
-        Yi = (K - mvarEscPixels.Top) * mvarEscLogica.Height / mvarEscPixels.Height + mvarEscLogica.Top
-        PixToLogY = Yi
+        Return (K - mvarEscPixels.Top) * mvarEscLogica.Height / mvarEscPixels.Height + mvarEscLogica.Top
     End Function
 
     ''' <summary>
