@@ -139,8 +139,7 @@ Imports WELTEZO.FileTypes
         INR = CByte(Col(K - 1, 1) + PR * (TC - Prop(K - 1)))
         ING = CByte(Col(K - 1, 2) + PG * (TC - Prop(K - 1)))
         INB = CByte(Col(K - 1, 3) + PB * (TC - Prop(K - 1)))
-        SacaColor = Color.FromArgb(OPACITY, INR, ING, INB)
-        Return SacaColor
+        Return Color.FromArgb(OPACITY, INR, ING, INB)
     End Function
 
     Public Sub DibujaAPictureBox(ByVal P As PictureBox)
@@ -584,14 +583,14 @@ Imports WELTEZO.FileTypes
     ''' </summary>
     Public Function SacaAlturaTexto(ByVal A As String) As Double
         Dim Area As Graphics = Graphics.FromImage(BM)
-        Dim Tam As New SizeF
+        Dim Tam As SizeF
         Tam = Area.MeasureString(A, mvarFont)
         SacaAlturaTexto = Tam.Height
         Area.Dispose()
     End Function
 
     Public Function SacaAnchoTexto(ByVal A As String) As Double
-        Dim Tam As New SizeF
+        Dim Tam As SizeF
         Dim Area As Graphics
         Area = Graphics.FromImage(BM)
         Tam = Area.MeasureString(A, mvarFont)
