@@ -497,7 +497,6 @@ Imports WELTEZO.FileTypes
         Dim Formato As String = "G"
         Dim Izq, Der, DeltaY, Y, Sup As Double
         Dim Txt As String
-        Dim Aux As Double
         Dim K, i As Integer
 
         DeltaY = 1
@@ -521,12 +520,11 @@ Imports WELTEZO.FileTypes
             i = LogToPixY(Y)
             Sup = i - SacaAlturaTexto(Txt) / 2
             Der = i + SacaAlturaTexto(Txt)
-            Aux = Sup
             ' A label is drawn only if it fits in the pixel rectangle, checked from half a text
             ' height above the tick to a full text height below it. Labels sit 2 pixels from the
             ' left edge.
             If Sup >= EscalaPixels.Top And Der <= EscalaPixels.Bottom Then _
-                DibujaLetrero(Txt, Izq, Aux)
+                DibujaLetrero(Txt, Izq, Sup)
 
         Next K
     End Sub
@@ -538,7 +536,6 @@ Imports WELTEZO.FileTypes
         Dim Formato As String = "0.#"
         Dim Izq, Der, DeltaX, X, Inf As Double
         Dim Txt As String
-        Dim Aux As Double
         Dim K, i As Integer
 
         DeltaX = 1
@@ -561,11 +558,10 @@ Imports WELTEZO.FileTypes
             i = LogToPixX(X)
             Izq = i - SacaAnchoTexto(Txt) / 2
             Der = i + SacaAnchoTexto(Txt)
-            Aux = Izq
             ' A label centred on its tick is skipped when it would cross the left or right edge of
             ' the pixel rectangle.
             If Izq >= EscalaPixels.Left And Der <= EscalaPixels.Right Then _
-                DibujaLetrero(Txt, Aux, Inf)
+                DibujaLetrero(Txt, Izq, Inf)
             X = X + DeltaX
         Next K
     End Sub
