@@ -31,7 +31,7 @@ Public Class DrawingTests
     End Function
 
     <Fact>
-    Public Sub J20_DibujaGRN_ColoursTheGridByItsRamp()
+    Public Sub DibujaGRN_ColoursTheGridByItsRamp()
         ' Nodes over 0..10 by 0..10 with z = x; the grid fills the left half of the view.
         Dim malla As New ModGRN(Enumeraciones.TipoVariable.TipoSingle, 3, 3, 0, 10, 0, 10, 0, 10)
         For i As Integer = 1 To 3
