@@ -73,7 +73,7 @@ Imports WELTEZO.FileTypes
                 Punto.x = PixToLogX(K) : Punto.y = PixToLogY(L)
                 ' Pixels whose logical point falls outside the grid are left unchanged.
                 If malla.InsideGrid(Punto) Then
-                    zz = malla.GetZValue(Punto, 3) ' Interpolacion spline
+                    zz = malla.GetZValue(Punto, TipoInterpolacion.BiCuadratic) ' Interpolacion spline
                     Col2 = colStruc.GetColor(zz, malla.Zhi, malla.Zlo)
                     ' With blending 0 the new colour replaces the pixel. Otherwise the existing
                     ' pixel, including anything drawn into BM earlier, is read back first.
@@ -139,8 +139,7 @@ Imports WELTEZO.FileTypes
         INR = CByte(Col(K - 1, 1) + PR * (TC - Prop(K - 1)))
         ING = CByte(Col(K - 1, 2) + PG * (TC - Prop(K - 1)))
         INB = CByte(Col(K - 1, 3) + PB * (TC - Prop(K - 1)))
-        SacaColor = Color.FromArgb(OPACITY, INR, ING, INB)
-        Return SacaColor
+        Return Color.FromArgb(OPACITY, INR, ING, INB)
     End Function
 
     Public Sub DibujaAPictureBox(ByVal P As PictureBox)
@@ -196,7 +195,7 @@ Imports WELTEZO.FileTypes
 
     ' Dibuja el objeto Shape en el objeto bitmap BM con la pluma
     ' definida en el parametro pluma.
-    Public Sub DibujaShape(ByVal Sh As WELTEZO.FileTypes.Shape, ByVal pluma As Pen)
+    Public Sub DibujaShape(ByVal Sh As Shape, ByVal pluma As Pen)
         Dim Area As Graphics, P0, P1, P2 As Point
         Dim ix, i, j As Integer
         Dim Punto1, Punto2 As PointType
@@ -206,7 +205,7 @@ Imports WELTEZO.FileTypes
         Select Case Sh.ShapeType
             ' Shapefile type codes: 3 and 13 are polylines, 5 and 15 polygons, 1 points. Other
             ' types draw nothing.
-            Case 3, 5, 13, 15 ' Polylines o Poligono
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolyLineZ, TiposShape.PolygonZ ' Polylines o Poligono
                 For ix = 1 To Sh.NumRecords
                     Sh.LeeRecordSHP(ix)
                     For j = 1 To Sh.RecordSHP.NumParts
@@ -234,7 +233,7 @@ Imports WELTEZO.FileTypes
                         RaiseEvent Refresca()
                     End If
                 Next ix
-            Case 1 ' Puntos
+            Case TiposShape.Point ' Puntos
                 For ix = 1 To Sh.NumRecords
                     Sh.LeeRecordSHP(ix)
                     Punto1 = Sh.RecordSHP.GetPoint(1, 0)
@@ -360,7 +359,7 @@ Imports WELTEZO.FileTypes
     ' Dibuja un modelo digital de elevaciones basado en un malla
     ' regular de nodos (objeto topo de tipo modtopo) en el mapa
     ' de bits del objeto grafica.
-    Public Sub DibujaModTopo(ByVal topo As WELTEZO.FileTypes.ModTopo, _
+    Public Sub DibujaModTopo(ByVal topo As ModTopo, _
                              ByVal cl As ColorStructure)
         Dim Col As Color
         Dim ZZ, Zmax, Zmin As Double
@@ -382,7 +381,7 @@ Imports WELTEZO.FileTypes
                 Punto.y = PixToLogY(L)
                 Z(K, L) = Double.NaN
                 If topo.GeneralHeader.InsideGrid(Punto) Then
-                    ZZ = topo.SacaAltitud(Punto, WELTEZO.FileTypes.TipoInterpolacion.BiCuadratic)
+                    ZZ = topo.SacaAltitud(Punto, TipoInterpolacion.BiCuadratic)
                     ' Only points inside the grid with a numeric value count toward the range. The
                     ' rest keep Z = NaN, and the second pass leaves their pixels unchanged, as
                     ' DibujaGRN does off its grid.
@@ -498,7 +497,6 @@ Imports WELTEZO.FileTypes
         Dim Formato As String = "G"
         Dim Izq, Der, DeltaY, Y, Sup As Double
         Dim Txt As String
-        Dim Aux As Double
         Dim K, i As Integer
 
         DeltaY = 1
@@ -522,12 +520,11 @@ Imports WELTEZO.FileTypes
             i = LogToPixY(Y)
             Sup = i - SacaAlturaTexto(Txt) / 2
             Der = i + SacaAlturaTexto(Txt)
-            Aux = Sup
             ' A label is drawn only if it fits in the pixel rectangle, checked from half a text
             ' height above the tick to a full text height below it. Labels sit 2 pixels from the
             ' left edge.
             If Sup >= EscalaPixels.Top And Der <= EscalaPixels.Bottom Then _
-                DibujaLetrero(Txt, Izq, Aux)
+                DibujaLetrero(Txt, Izq, Sup)
 
         Next K
     End Sub
@@ -539,7 +536,6 @@ Imports WELTEZO.FileTypes
         Dim Formato As String = "0.#"
         Dim Izq, Der, DeltaX, X, Inf As Double
         Dim Txt As String
-        Dim Aux As Double
         Dim K, i As Integer
 
         DeltaX = 1
@@ -562,11 +558,10 @@ Imports WELTEZO.FileTypes
             i = LogToPixX(X)
             Izq = i - SacaAnchoTexto(Txt) / 2
             Der = i + SacaAnchoTexto(Txt)
-            Aux = Izq
             ' A label centred on its tick is skipped when it would cross the left or right edge of
             ' the pixel rectangle.
             If Izq >= EscalaPixels.Left And Der <= EscalaPixels.Right Then _
-                DibujaLetrero(Txt, Aux, Inf)
+                DibujaLetrero(Txt, Izq, Inf)
             X = X + DeltaX
         Next K
     End Sub
@@ -584,14 +579,14 @@ Imports WELTEZO.FileTypes
     ''' </summary>
     Public Function SacaAlturaTexto(ByVal A As String) As Double
         Dim Area As Graphics = Graphics.FromImage(BM)
-        Dim Tam As New SizeF
+        Dim Tam As SizeF
         Tam = Area.MeasureString(A, mvarFont)
         SacaAlturaTexto = Tam.Height
         Area.Dispose()
     End Function
 
     Public Function SacaAnchoTexto(ByVal A As String) As Double
-        Dim Tam As New SizeF
+        Dim Tam As SizeF
         Dim Area As Graphics
         Area = Graphics.FromImage(BM)
         Tam = Area.MeasureString(A, mvarFont)
@@ -629,21 +624,15 @@ Imports WELTEZO.FileTypes
     End Function
 
     Public Function LogToPixY(ByVal Y As Double) As Integer
-        Dim x As Integer
-        x = (Y - mvarEscLogica.Top) * mvarEscPixels.Height / mvarEscLogica.Height + mvarEscPixels.Top
-        Return x
+        Return (Y - mvarEscLogica.Top) * mvarEscPixels.Height / mvarEscLogica.Height + mvarEscPixels.Top
     End Function
 
     Public Function PixToLogX(ByVal K As Integer) As Double
-        Dim Xi As Double
-        Xi = (K - mvarEscPixels.Left) * mvarEscLogica.Width / mvarEscPixels.Width + mvarEscLogica.Left
-        PixToLogX = Xi
+        Return (K - mvarEscPixels.Left) * mvarEscLogica.Width / mvarEscPixels.Width + mvarEscLogica.Left
     End Function
 
     Public Function PixToLogY(ByVal K As Integer) As Double
-        Dim Yi As Double
-        Yi = (K - mvarEscPixels.Top) * mvarEscLogica.Height / mvarEscPixels.Height + mvarEscLogica.Top
-        PixToLogY = Yi
+        Return (K - mvarEscPixels.Top) * mvarEscLogica.Height / mvarEscPixels.Height + mvarEscLogica.Top
     End Function
 
     ''' <summary>
@@ -669,16 +658,16 @@ Imports WELTEZO.FileTypes
         Dim ValMinVert, ValMaxVert As Double, ValMinHor, ValMaxHor As Double
         Dim IncVer, IncHor, Punt1, Punt2 As Double
         Dim NumHorMinor, NumVerMinor As Integer, Texto As String
-        Dim BrocholeHor As String = "0.###"
-        Dim BrocholeVer As String = "0.###"
+        Dim FormatoHor As String = "0.###"
+        Dim FormatoVer As String = "0.###"
         Dim AreaHor As Graphics, AreaVer As Graphics, AreaGr As Graphics
         Dim Punt1Pix As Point, Punt2Pix As Point, MedTex As SizeF
         Dim i As Integer, Hor(N) As Double, h As Double, t As Double
         Dim Ver(N) As Double, v As Double, z As Double, a As Double, b As Double
 
         GrafGral = 0
-        If BanLogX Then BrocholeHor = "0E+00"
-        If BanLogY Then BrocholeVer = "0E+00"
+        If BanLogX Then FormatoHor = "0E+00"
+        If BanLogY Then FormatoVer = "0E+00"
         If Escala Then
             ValMaxHor = -1.0E+20 : ValMinHor = 1.0E+20
             ValMaxVert = -1.0E+20 : ValMinVert = 1.0E+20
@@ -698,20 +687,20 @@ Imports WELTEZO.FileTypes
                 Else
                     ' From here the limits and increments are handled as base-10 exponents: labels
                     ' print 10 ^ value and the data are converted with Log10.
-                    Crisis.Graph2.Graficas.LimGrafLog(ValMinHor, ValMaxHor, NumHorMinor, IncHor)
+                    LimGrafLog(ValMinHor, ValMaxHor, NumHorMinor, IncHor)
                 End If
             Else
-                Crisis.Graph2.Graficas.LimGraf(ValMinHor, ValMaxHor, NumHorMinor, IncHor)
+                LimGraf(ValMinHor, ValMaxHor, NumHorMinor, IncHor)
             End If
             If BanLogY Then
                 If (ValMaxVert <= 0 Or ValMinVert <= 0) Then
                     GrafGral = 2
                     Exit Function
                 Else
-                    Crisis.Graph2.Graficas.LimGrafLog(ValMinVert, ValMaxVert, NumVerMinor, IncVer)
+                    LimGrafLog(ValMinVert, ValMaxVert, NumVerMinor, IncVer)
                 End If
             Else
-                Crisis.Graph2.Graficas.LimGraf(ValMinVert, ValMaxVert, NumVerMinor, IncVer)
+                LimGraf(ValMinVert, ValMaxVert, NumVerMinor, IncVer)
             End If
             ' Dimensiona la escala de las graficas
             PonEscalaLogica(ValMinHor, ValMaxHor, ValMinVert, ValMaxVert)
@@ -732,7 +721,7 @@ Imports WELTEZO.FileTypes
 
                 Punt2Pix = GVer.LogToPix(ValMinHor, v)
                 If BanLogY Then v = CSng(10 ^ v)
-                Texto = Format(v, BrocholeVer)
+                Texto = Format(v, FormatoVer)
                 MedTex = AreaVer.MeasureString(Texto, GVer.Font)
                 ' Labels are centred across the width of the vertical strip and on the tick's row.
                 AreaVer.DrawString(Texto, GVer.Font, Brushes.Black, _
@@ -745,7 +734,7 @@ Imports WELTEZO.FileTypes
 
                 Punt2Pix = GHor.LogToPix(h, ValMaxVert)
                 If BanLogX Then h = CSng(10 ^ h)
-                Texto = Format(h, BrocholeHor)
+                Texto = Format(h, FormatoHor)
                 MedTex = AreaHor.MeasureString(Texto, GHor.Font)
                 ' Labels are centred on the tick's column and across the height of the horizontal
                 ' strip.
